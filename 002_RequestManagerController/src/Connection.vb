@@ -1,0 +1,52 @@
+Imports System.Security
+Imports System.Data.Common
+Imports System.Data.SqlClient
+Imports System.IO
+
+Public Class Connection
+
+
+    ''' <summary>
+    ''' Test a SqlConnection.
+    ''' </summary>
+    ''' <param name="connectionString">The connection string.</param>
+    ''' <returns>The result of the connection test.</returns>
+    Public Shared Function TestConnection(ByVal connectionString As String) As ConnectionTestResult
+        Return TestConnection(connectionString, "sqlserver")
+    End Function
+
+    ''' <summary>
+    ''' Never throws: an unknown provider or a failed open is reported through IsSuccess and
+    ''' ErrorMessage, so callers must check the result.
+    ''' </summary>
+    Public Shared Function TestConnection(ByVal connectionString As String, ByVal provider As String) As ConnectionTestResult
+        Logger.pg.Warn(": TestConnection " & connectionString & " - " & provider)
+        Dim cRes As New ConnectionTestResult
+        Try
+            ' A missing provider counts as sqlserver and matching ignores case. For "file" the
+            ' connection string is a path, and only its existence is checked.
+            Select Case If(provider, "sqlserver").ToLower()
+                Case "file"
+                    If Not (File.Exists(connectionString)) Then
+                        Throw New FileNotFoundException("File not found.")
+                    End If
+                Case Else
+                    Using conn As DbConnection = DbProviderHelper.CreateConnection(provider, connectionString)
+                        ' A three-second connect timeout makes an unreachable server fail
+                        ' fast. For oledb, excel and odbc no timeout is applied.
+                        DbProviderHelper.SetConnectionTimeout(conn, provider, 3)
+                        conn.Open()
+                    End Using
+            End Select
+            cRes.IsSuccess = True
+            cRes.ErrorMessage = "success"
+        Catch ex As Exception
+            cRes.IsSuccess = False
+            cRes.ErrorMessage = ex.Message
+        End Try
+        Logger.pg.Warn(": TestConnection result.IsSuccess " & cRes.IsSuccess)
+        Return cRes
+    End Function
+
+
+End Class
