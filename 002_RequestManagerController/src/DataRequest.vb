@@ -148,6 +148,29 @@ Public Class DataRequest
             Return psDataRequest
         End Get
     End Property
+    Public ReadOnly Property getSQL As String
+        Get
+            Return psDataRequest
+        End Get
+    End Property
+    ''' <summary>
+    ''' The source object the request reads: the folder, OData URL or Graph resource for those
+    ''' source types, the SQL text otherwise.
+    ''' </summary>
+    Public ReadOnly Property SqlObj As String
+        Get
+            Select Case DataSourceType
+                Case "file"
+                    Return psSourceFolder
+                Case "odata"
+                    Return psODataUrl
+                Case "cloudconnector"
+                    Return psGraphResource
+                Case Else
+                    Return psDataRequest
+            End Select
+        End Get
+    End Property
     Public ReadOnly Property DataParameters As DataParameters
         Get
             Return poDataParameters

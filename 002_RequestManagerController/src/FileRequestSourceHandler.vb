@@ -31,7 +31,7 @@ Public Class FileRequestSourceHandler
         Dim pattern As String = If(String.IsNullOrWhiteSpace(request.FilePattern), "*.*", request.FilePattern)
         ' A pattern holding a separator could reach outside the resolved folder, so it is
         ' rejected.
-        If pattern.IndexOfAny({Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar}) >= 0 Then Throw New Security.SecurityException("File pattern cannot contain a directory path.")
+        If pattern.IndexOfAny({Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar}) >= 0 Then Throw New System.Security.SecurityException("File pattern cannot contain a directory path.")
         If String.IsNullOrWhiteSpace(request.ArchiveFolder) Then Throw New InvalidOperationException("Archive folder is required for file sources.")
         ' Contains compares exactly, so the position must be lowercase "prefix" or "suffix".
         ' Null is rejected.
@@ -40,7 +40,7 @@ Public Class FileRequestSourceHandler
         ' StartsWith compare whole folder names. The equality check rejects values such as "."
         ' that point back at the source folder.
         Dim archivePath As String = Path.GetFullPath(Path.Combine(sourcePath, request.ArchiveFolder)).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
-        If Not archivePath.StartsWith(sourcePath, StringComparison.OrdinalIgnoreCase) OrElse archivePath.Equals(sourcePath, StringComparison.OrdinalIgnoreCase) Then Throw New Security.SecurityException("Archive folder must be below the source folder.")
+        If Not archivePath.StartsWith(sourcePath, StringComparison.OrdinalIgnoreCase) OrElse archivePath.Equals(sourcePath, StringComparison.OrdinalIgnoreCase) Then Throw New System.Security.SecurityException("Archive folder must be below the source folder.")
         Directory.CreateDirectory(archivePath)
         ' Skip unsettled files still being written by another process.
         Dim ageSeconds As Integer = OperationalSettings.GetInteger("FileSources", "MinimumFileAgeSeconds", 60, 0, 86400)
@@ -119,7 +119,7 @@ Public Class FileRequestSourceHandler
         If String.IsNullOrWhiteSpace(root) Then Throw New InvalidOperationException("FileSources/AllowedRoot must be configured by IT.")
         Dim allowedRoot As String = Path.GetFullPath(Environment.ExpandEnvironmentVariables(root)).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
         Dim resolved As String = Path.GetFullPath(Environment.ExpandEnvironmentVariables(If(value, String.Empty))).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
-        If Not resolved.StartsWith(allowedRoot, StringComparison.OrdinalIgnoreCase) Then Throw New Security.SecurityException("File source folder is outside FileSources/AllowedRoot.")
+        If Not resolved.StartsWith(allowedRoot, StringComparison.OrdinalIgnoreCase) Then Throw New System.Security.SecurityException("File source folder is outside FileSources/AllowedRoot.")
         If Not Directory.Exists(resolved) Then Throw New DirectoryNotFoundException("File source folder does not exist.")
         Return resolved
     End Function

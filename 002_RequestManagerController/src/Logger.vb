@@ -22,6 +22,16 @@ Public Class Logger
             Return _Logger
         End Get
     End Property
+    Public Shared ReadOnly Property Log As log4net.ILog
+        Get
+            Return _Logger
+        End Get
+    End Property
+    Public Shared ReadOnly Property Logger As log4net.ILog
+        Get
+            Return _Logger
+        End Get
+    End Property
     Public Shared Sub InitLogger()
         If plInit = False Then
             Dim l As log4net.ILog = log4net.LogManager.GetLogger("APP Logger")
@@ -418,7 +428,7 @@ Public Class Logger
         ' Appender is Nothing before it and after ShutdownLogging.
         Dim logs = LogEvents.Skip(Math.Max(0, LogEvents.Length - maxRows)).ToArray
         Dim result As New List(Of String)
-        For Each log In logs
+        For Each log As log4net.Core.LoggingEvent In logs
             Using writer As New StringWriter
                 Appender.Layout.Format(writer, log)
                 result.Add(writer.ToString)

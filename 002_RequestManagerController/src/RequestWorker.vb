@@ -891,11 +891,11 @@ Public Class RequestWorker
     End Function
 
     Public Function getLogContent() As String Implements IRequestWorker.getLogContent
-        Return Logging.Logger.getLogContent()
+        Return Logger.getLogContent()
     End Function
 
     Public Function getLogContent(lineCount As Integer) As List(Of String) Implements IRequestWorker.getLogContent
-        Return Logging.Logger.getLogContent(lineCount)
+        Return Logger.getLogContent(lineCount)
     End Function
 
 End Class

@@ -118,19 +118,19 @@ Public Class Startup
     ''' needed.
     ''' </summary>
     Private Shared Function IsTrustedClient(ctx As IOwinContext) As Boolean
-        Dim ipAddress As String = ""
+        Dim remoteIp As String = ""
         If ctx IsNot Nothing AndAlso ctx.Request IsNot Nothing Then
-            ipAddress = ctx.Request.RemoteIpAddress
+            remoteIp = ctx.Request.RemoteIpAddress
         Else
-            ipAddress = Nothing
+            remoteIp = Nothing
         End If
 
-        If ipAddress Is Nothing Then
-            ipAddress = ""
+        If remoteIp Is Nothing Then
+            remoteIp = ""
         End If
 
         Dim remoteAddress As IPAddress = Nothing
-        If Not IPAddress.TryParse(ipAddress, remoteAddress) Then
+        If Not IPAddress.TryParse(remoteIp, remoteAddress) Then
             Return False
         End If
 

@@ -51,8 +51,8 @@ Public NotInheritable Class MachineIdentityCalculator
         ' for the same machine.
         Dim payload = productCode.Trim().ToUpperInvariant() & "|" & version & "|" & machineValue
         Dim hash As Byte()
-        Using sha256 = SHA256.Create()
-            hash = sha256.ComputeHash(Encoding.UTF8.GetBytes(payload))
+        Using hasher = SHA256.Create()
+            hash = hasher.ComputeHash(Encoding.UTF8.GetBytes(payload))
         End Using
 
         ' SHA-256 yields 32 bytes, written as 64 lowercase hex characters.

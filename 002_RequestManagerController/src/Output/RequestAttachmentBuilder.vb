@@ -119,7 +119,7 @@ Namespace Output
                 Next
                 array.Add(obj)
             Next
-            Return Encoding.UTF8.GetBytes(array.ToString(Formatting.Indented))
+            Return Encoding.UTF8.GetBytes(array.ToString(Newtonsoft.Json.Formatting.Indented))
         End Function
 
         Private Shared Function ToText(data As DataSet) As Byte()

@@ -45,8 +45,9 @@ Public Class ExecutionRetryPolicy
                 ' to be applied.
                 lpOnFailure?.Invoke(lnAttempt, loDelay, ex)
 
-                If loDelay > TimeSpan.Zero Then
-                    Thread.Sleep(loDelay)
+                ' The wait ends early, and the run stops, when the token is cancelled.
+                If loDelay > TimeSpan.Zero AndAlso lctExecutionToken.WaitHandle.WaitOne(loDelay) Then
+                    lctExecutionToken.ThrowIfCancellationRequested()
                 End If
 
                 lnAttempt += 1

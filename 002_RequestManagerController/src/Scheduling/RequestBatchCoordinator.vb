@@ -104,7 +104,9 @@ Public Class RequestBatchCoordinator
                                      ' The delegate returns True on failure, not on success.
                                      Dim loFailed As Boolean = executeRequest(request, loBatchCts.Token)
                                      If loFailed Then
-                                         lsFailedRequestKeys.Add(If(request.RequestKey, String.Empty))
+                                         SyncLock lsFailedRequestKeys
+                                             lsFailedRequestKeys.Add(If(request.RequestKey, String.Empty))
+                                         End SyncLock
                                      End If
                                      poEventSink.OnRequestCompleted(If(request.RequestKey, String.Empty), Not loFailed)
                                  End Sub)

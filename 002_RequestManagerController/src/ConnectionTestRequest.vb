@@ -1,0 +1,4 @@
+Public Class ConnectionTestRequest
+    Public Property Provider As String
+    Public Property ConnectionString As String
+End Class
