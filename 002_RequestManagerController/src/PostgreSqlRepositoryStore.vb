@@ -1393,7 +1393,7 @@ Friend Class PostgreSqlRepositoryStore
             Using cmd = New NpgsqlCommand("SELECT COUNT(*) FROM information_schema.tables WHERE table_schema = current_schema() AND table_name = 'rqm_roles'", conn)
                 Dim exists = Convert.ToInt32(cmd.ExecuteScalar())
                 If exists = 0 Then
-                    Throw New InvalidOperationException("PostgreSQL schema is missing. Execute Database\\PostgreSQL\\CreateTables.sql before starting RequestManager.")
+                    Throw New InvalidOperationException("PostgreSQL schema is missing. Execute Database\PostgreSQL\CreateTables.sql before starting RequestManager.")
                 End If
             End Using
         End Using
