@@ -157,8 +157,8 @@ Public Class EmailResolver
             ' With throwOnError False, Type.GetType returns Nothing instead of throwing when
             ' the assembly or type can't be loaded. The probe then returns "" and the next
             ' step runs.
-            Dim directoryEntryType = Type.GetType("System.DirectoryServices.DirectoryEntry, System.DirectoryServices", False)
-            Dim directorySearcherType = Type.GetType("System.DirectoryServices.DirectorySearcher, System.DirectoryServices", False)
+            Dim directoryEntryType = Type.GetType("System.DirectoryServices.DirectoryEntry, System.DirectoryServices, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a", False)
+            Dim directorySearcherType = Type.GetType("System.DirectoryServices.DirectorySearcher, System.DirectoryServices, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a", False)
 
             If directoryEntryType Is Nothing OrElse directorySearcherType Is Nothing Then
                 Logger.Log.Debug("EmailResolver.TryResolveEmailFromActiveDirectory: System.DirectoryServices not available")
