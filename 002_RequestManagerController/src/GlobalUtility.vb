@@ -304,7 +304,7 @@ Public Class GlobalUtility
                     .From = New System.Net.Mail.MailAddress(tsFrom)
 
                     'Set to
-                    .To.Add(String.Join(",", tsTo.Split(","c, ";"c, "|"c)).Trim(","c))
+                    If Not String.IsNullOrWhiteSpace(tsTo) Then .To.Add(String.Join(",", tsTo.Split(","c, ";"c, "|"c)).Trim(","c))
 
                     'Set cc
                     If Not String.IsNullOrWhiteSpace(tsCc) Then .CC.Add(String.Join(",", tsCc.Split(","c, ";"c, "|"c)).Trim(","c))
