@@ -1,0 +1,128 @@
+' S9-S15: data requests, sharing, review, test runs, the worker, the result center and the log.
+Public Class RequestTests
+    <Fact>
+    Public Async Function S9_CreateReadUpdateListHistoryAndDelete() As Task
+        Using host = StartHost(), http = host.Client()
+            Dim created = JObject.Parse((Await Send(http, "POST", "requests/create", RequestJson("REQ_A", "First"))).Body)
+            Assert.Equal({"True", "REQ_A", "SELF_APPROVED"}, {CStr(created("success")), CStr(created("key")), CStr(created("reviewStatus"))})
+            Dim details = JObject.Parse((Await Send(http, "GET", "requests/REQ_A")).Body)
+            Assert.Equal({"First", "admin", "True", "webservice"}, {CStr(details("Title")), CStr(details("Owner")), CStr(details("CanEdit")), CStr(details("Data")("SourceType"))})
+
+            Assert.Equal(200, (Await Send(http, "POST", "requests/update/REQ_A", RequestJson("REQ_A", "Renamed"))).Status)
+            Assert.Equal({"Renamed"}, JArray.Parse((Await Send(http, "GET", "requests")).Body).Select(Function(r) CStr(r("Title"))))
+            Dim history = Await Send(http, "GET", "requests/history/REQ_A")
+            Assert.Equal(200, history.Status)
+            Assert.NotEmpty(JArray.Parse(history.Body))
+
+            Assert.Equal(200, (Await Send(http, "DELETE", "requests/delete/REQ_A")).Status)
+            Assert.Equal("[]", (Await Send(http, "GET", "requests")).Body)
+            Assert.Equal(404, (Await Send(http, "GET", "requests/REQ_A")).Status)
+            Assert.Equal(404, (Await Send(http, "GET", "requests/history/REQ_A")).Status)
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function S9_DemoModeAllowsAtMostTwoRequests() As Task
+        Using host = StartHost(), http = host.Client()
+            For Each key In {"D1", "D2"}
+                Assert.Equal(200, (Await Send(http, "POST", "requests/create", RequestJson(key))).Status)
+            Next
+            Dim third = Await Send(http, "POST", "requests/create", RequestJson("D3"))
+            Assert.Equal(500, third.Status)
+            Assert.Contains("maximum of 2 data requests", third.Body)
+            Assert.Equal(2, JArray.Parse((Await Send(http, "GET", "requests")).Body).Count)
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function S10_ShareWithGroupsAndActiveUsers() As Task
+        Using host = StartHost(Sub(h) h.WriteConfigFile("Users.xml", "<Users><User username=""admin""><Roles><Role id=""administrator"" /></Roles></User><User username=""bob""><Roles /></User><User username=""eve"" disabled=""true""><Roles /></User></Users>")),
+              http = host.Client()
+            Await Send(http, "POST", "administration/group", "{""Id"":""g1"",""Name"":""Team"",""Owner"":""admin"",""Members"":[{""Username"":""admin"",""Access"":""F""}]}")
+            Await Send(http, "POST", "requests/create", RequestJson("SHARED"))
+
+            Dim share = "{""Key"":""SHARED"",""Sharing"":{""Groups"":[{""Id"":""g1"",""Name"":""Team""}],""Users"":[{""Username"":""bob"",""Access"":""R""}]}}"
+            Assert.Equal(200, (Await Send(http, "PUT", "requests/share/SHARED", share)).Status)
+            Dim sharing = JObject.Parse((Await Send(http, "GET", "requests/SHARED")).Body)("Sharing")
+            Assert.Equal({"g1", "bob:R"}, {CStr(sharing("Groups")(0)("Id")), CStr(sharing("Users")(0)("Username")) & ":" & CStr(sharing("Users")(0)("Access"))})
+            Assert.True(CBool(JArray.Parse((Await Send(http, "GET", "requests")).Body)(0)("IsShared")))
+
+            ' Only the caller's groups, active users and known access levels.
+            Assert.Equal(400, (Await Send(http, "PUT", "requests/share/SHARED", share.Replace("g1", "g2"))).Status)
+            Assert.Equal(400, (Await Send(http, "PUT", "requests/share/SHARED", share.Replace("bob", "eve"))).Status)
+            Assert.Equal(400, (Await Send(http, "PUT", "requests/share/SHARED", share.Replace("""R""", """X"""))).Status)
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function S11_ApproveAndRejectNeedACommentAndAKnownAction() As Task
+        Using host = StartHost(), http = host.Client()
+            Await Send(http, "POST", "requests/create", RequestJson("REVIEWED"))
+            Assert.Equal((400, "{""error"":""Comment is required""}"), Await Send(http, "POST", "requests/review/REVIEWED", "{""Action"":""approve""}"))
+            Assert.Equal((400, "{""error"":""Unsupported action""}"), Await Send(http, "POST", "requests/review/REVIEWED", "{""Action"":""maybe"",""Comment"":""?""}"))
+
+            Dim approved = JObject.Parse((Await Send(http, "POST", "requests/review/REVIEWED", "{""Action"":""approve"",""Comment"":""fine"",""Language"":""en""}")).Body)
+            Assert.Equal("APPROVED", CStr(approved("reviewStatus")))
+            Assert.Equal("APPROVED", CStr(JObject.Parse((Await Send(http, "GET", "requests/REVIEWED")).Body)("ReviewStatus")))
+            Await Send(http, "POST", "requests/review/REVIEWED", "{""Action"":""Reject"",""Comment"":""no""}")
+            Assert.Equal("REJECTED", CStr(JObject.Parse((Await Send(http, "GET", "requests/REVIEWED")).Body)("ReviewStatus")))
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function S12_TestRunsTheSourceWithoutSavingOrDelivering() As Task
+        Using host = StartHost(), http = host.Client()
+            Dim preview = Await Send(http, "POST", "requests/test", RequestJson("PREVIEW"))
+            Assert.Equal(200, preview.Status)
+            Dim result = JObject.Parse(preview.Body)
+            Assert.Equal(200, CInt(result("StatusCode")))
+            Assert.Equal("demo", CStr(JObject.Parse(CStr(result("Body")))("licenseState")))
+            Assert.Equal("[]", (Await Send(http, "GET", "requests")).Body)
+            Assert.Equal("[]", (Await Send(http, "GET", "results?requestKey=PREVIEW")).Body)
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function S13_WorkerStopsStartsRunsAndItsResultsCanBeDeleted() As Task
+        Using host = StartHost(), http = host.Client()
+            Assert.Equal(200, (Await Send(http, "POST", "controller/action?mode=stop")).Status)
+            Assert.False(CBool(JObject.Parse((Await Send(http, "GET", "controller/status")).Body)("IsRunning")))
+            Assert.Equal(400, (Await Send(http, "POST", "controller/action?mode=pause")).Status)
+            Await Send(http, "POST", "requests/create", RequestJson("RUN13", force:=True))
+            Assert.True(CBool(JObject.Parse((Await Send(http, "GET", "controller/status")).Body)("IsRunning")))
+
+            Dim execution = Await WaitForExecution(http, "RUN13")
+            Assert.Equal({"True", "Version"}, {CStr(execution("Success")), CStr(execution("RequestTitle"))})
+            Assert.Equal(400, (Await Send(http, "DELETE", "requests/status", "{""ExecutionIds"":[]}")).Status)
+            Dim deleted = Await Send(http, "DELETE", "requests/status", "{""ExecutionIds"":[""" & CStr(execution("ExecutionId")) & """]}")
+            Assert.Equal("{""success"":true,""deleted"":1}", deleted.Body)
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function S14_ResultCenterListsDownloadsAndDeletesStoredResults() As Task
+        Using host = StartHost(), http = host.Client()
+            Await Send(http, "POST", "requests/create", RequestJson("RUN14", "Stored", force:=True))
+            Await WaitForExecution(http, "RUN14")
+            Dim item = JArray.Parse((Await Send(http, "GET", "results?requestKey=RUN14")).Body).Single()
+            Assert.Equal({"Stored", "json", "True"}, {CStr(item("RequestTitle")), CStr(item("Format")), CStr(item("CanDelete"))})
+
+            Dim download = Await Send(http, "GET", "results/" & CStr(item("Id")) & "/download")
+            Assert.Equal(200, download.Status)
+            Assert.Contains("licenseState", download.Body)
+            Assert.Equal((200, "{""success"":true}"), Await Send(http, "DELETE", "results/" & CStr(item("Id"))))
+            Assert.Equal(404, (Await Send(http, "GET", "results/" & CStr(item("Id")) & "/download")).Status)
+            Assert.Equal(404, (Await Send(http, "DELETE", "results/" & CStr(item("Id")))).Status)
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function S15_LogViewReturnsTheRecentLines() As Task
+        Using host = StartHost(), http = host.Client()
+            Await Send(http, "GET", "requests")
+            Dim lines = JArray.Parse((Await Send(http, "GET", "logfile/get/100")).Body).Values(Of String)().ToList()
+            Assert.InRange(lines.Count, 1, 100)
+            Assert.Contains(lines, Function(line) line.Contains("RequestRouter"))
+        End Using
+    End Function
+End Class
