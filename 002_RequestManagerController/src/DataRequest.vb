@@ -954,6 +954,7 @@ Public Class DataRequest
         psWebServiceType = If(request.Data.WebServiceType, "rest")
         psWebServiceUrl = If(request.Data.WebServiceUrl, "")
         psWebServiceMethod = If(request.Data.WebServiceMethod, "GET")
+        If psDataSourceType = "file" Then psProvider = "" : psWebServiceType = "" : psWebServiceMethod = ""
         psWebServiceSoapAction = If(request.Data.WebServiceSoapAction, "")
         psWebServiceHeaders = If(request.Data.WebServiceHeaders, "")
         psWebServiceBody = If(request.Data.WebServiceBody, "")
@@ -1378,7 +1379,7 @@ Public Class DataRequest
                     'Send mail to the distribution list
                     GlobalUtility.SendApplicationEmail(psEmailFROM, String.Empty, EmailCC, LOC_DistributionList, LOC_Title, LOC_Content_HTML)
                 ElseIf Not String.IsNullOrWhiteSpace(Email_NODATA) Then
-                    GlobalUtility.SendApplicationEmail(Email_NODATA, String.Empty, String.Empty, String.Empty, LOC_Title, NotificationLocalization.NoDataMessage())
+                    GlobalUtility.SendApplicationEmail(psEmailFROM, Email_NODATA, String.Empty, String.Empty, LOC_Title, NotificationLocalization.NoDataMessage())
                 End If
 
                 Logger.pg.Info(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " " & psTitle & " - Record Count := " & LOC_RecordCount)

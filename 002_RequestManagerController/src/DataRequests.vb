@@ -1494,6 +1494,7 @@ Public Class DataRequests : Inherits MarshalByRefObject : Implements IDisposable
 
         Return New RequestDetails With {
             .Status = toDataRequest.Status,
+            .ReviewStatus = toDataRequest.ReviewStatus,
             .Key = toDataRequest.RequestKey,
             .Title = toDataRequest.Title,
             .LastUpdate = toDataRequest.LastUpdate,
