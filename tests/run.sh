@@ -5,9 +5,11 @@ set -euo pipefail
 cd "$(dirname "$0")/.."
 export MONO_IOMAP=all
 dotnet build RequestManager.sln -nologo -v minimal
-dotnet test tests/Portal.Tests --no-build -nologo
+status=0
+dotnet test tests/Portal.Tests --no-build -nologo || status=1
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 for project in tests/*/*.vbproj; do
     name="$(basename "$project" .vbproj)"
-    mono "$runner" "$(dirname "$project")/bin/Debug/net48/$name.dll" -noshadow
+    mono "$runner" "$(dirname "$project")/bin/Debug/net48/$name.dll" -noshadow || status=1
 done
+exit $status
