@@ -1,32 +1,23 @@
 #!/usr/bin/env bash
 # SMTP host for the mail jobs (delivery, service alerts, review mail): stubs/smtp_host.py on
 # Debian's python3-aiosmtpd, 127.0.0.1:2525 (RM_SMTP_PORT), STARTTLS with a certificate for
-# localhost / 127.0.0.1 trusted by the system and by Mono's store (cert-sync), AUTH after TLS as
+# localhost / 127.0.0.1 trusted by the system and by Mono's store (made by webstub.sh), AUTH after TLS as
 # rm-mail / rm-mail-pass. Each received message is written to /var/lib/requestmanager-smtp/mail
 # (RM_SMTP_DIR) as <time>-<n>.eml with X-Envelope-From/-To lines first. Idempotent.
 set -euo pipefail
 export DEBIAN_FRONTEND=noninteractive
 HERE="$(cd "$(dirname "$0")/../.." && pwd)"
-CERTS=/etc/requestmanager-smtp
+CERTS="${RM_STUB_CERT_DIR:-/etc/requestmanager-stub}"
 MAIL="${RM_SMTP_DIR:-/var/lib/requestmanager-smtp/mail}"
 PORT="${RM_SMTP_PORT:-2525}"
 PIDFILE=/run/requestmanager-smtp.pid
-dpkg -s python3-aiosmtpd ca-certificates-mono openssl >/dev/null 2>&1 || {
+dpkg -s python3-aiosmtpd >/dev/null 2>&1 || {
     apt-get update
-    apt-get install -y python3-aiosmtpd ca-certificates ca-certificates-mono openssl
+    apt-get install -y python3-aiosmtpd
 }
-mkdir -p "$CERTS" "$MAIL"
-if [ ! -s "$CERTS/localhost.crt" ] || [ ! -s "$CERTS/localhost.key" ]; then
-    openssl req -x509 -newkey rsa:2048 -nodes -sha256 -days 3650 \
-        -keyout "$CERTS/localhost.key" -out "$CERTS/localhost.crt" -subj "/O=RequestManager SMTP host/CN=localhost" \
-        -addext "subjectAltName=DNS:localhost,IP:127.0.0.1" \
-        -addext "basicConstraints=critical,CA:TRUE" \
-        -addext "keyUsage=critical,digitalSignature,keyEncipherment,keyCertSign" \
-        -addext "extendedKeyUsage=serverAuth" >/dev/null 2>&1
-fi
-cp "$CERTS/localhost.crt" /usr/local/share/ca-certificates/requestmanager-smtp-localhost.crt
-update-ca-certificates >/dev/null 2>&1 || true
-cert-sync /etc/ssl/certs/ca-certificates.crt >/dev/null
+# The certificate for localhost is the web stand-in's, made and trusted by webstub.sh.
+bash "$HERE/.ci/hosts/webstub.sh"
+mkdir -p "$MAIL"
 if [ -s "$PIDFILE" ] && kill -0 "$(cat "$PIDFILE")" 2>/dev/null; then
     echo "smtp: already running (pid $(cat "$PIDFILE")) on 127.0.0.1:$PORT"
     exit 0
