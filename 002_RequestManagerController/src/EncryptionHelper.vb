@@ -10,9 +10,10 @@ Public Class EncryptionHelper
     Private Const CurrentCipherPrefix As String = "v2:"
     ''' <summary>
     ''' The salt comes from the machine and account names, so a value decrypts only under the same
-    ''' machine name and user name that encrypted it.
+    ''' machine name and user name that encrypted it. Rfc2898DeriveBytes needs 8 bytes: a shorter
+    ''' salt is padded with zero bytes, a longer one is used as it is.
     ''' </summary>
-    Private Shared ReadOnly entropy As Byte() = Encoding.UTF8.GetBytes(Environment.MachineName & Environment.UserName)
+    Private Shared ReadOnly entropy As Byte() = PadSalt(Encoding.UTF8.GetBytes(Environment.MachineName & Environment.UserName))
     Private Shared ReadOnly legacyEncryptionKey As String = "LEGACY_ENCRYPTION_KEY_PLACEHOLDER"
     
     ''' <summary>
@@ -88,6 +89,11 @@ Public Class EncryptionHelper
     Public Shared Sub ValidateConfiguration()
         ReadConfiguredEncryptionKey()
     End Sub
+
+    Private Shared Function PadSalt(salt As Byte()) As Byte()
+        If salt.Length < 8 Then Array.Resize(salt, 8)
+        Return salt
+    End Function
 
     Private Shared Function ReadConfiguredEncryptionKey() As String
         Dim keyFilePath = OperationalSettings.GetString("Security", "EncryptionKeyFilePath", String.Empty)

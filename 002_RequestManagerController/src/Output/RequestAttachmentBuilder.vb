@@ -21,6 +21,15 @@ Namespace Output
         End Sub
 
         ''' <summary>
+        ''' PDFsharp's core build brings no fonts: Windows fonts serve under Windows, DejaVu Sans
+        ''' (Debian's fonts-dejavu-core) elsewhere. Set once, before the first PDF is rendered.
+        ''' </summary>
+        Shared Sub New()
+            PdfSharp.Fonts.GlobalFontSettings.UseWindowsFontsUnderWindows = True
+            If PdfSharp.Fonts.GlobalFontSettings.FallbackFontResolver Is Nothing Then PdfSharp.Fonts.GlobalFontSettings.FallbackFontResolver = New DejaVuFontResolver()
+        End Sub
+
+        ''' <summary>
         ''' Returns (file bytes, file name, content type). Returns Nothing when the data set is null
         ''' or has no tables, when the format is blank, or when the format is not recognised. Format
         ''' matching ignores case and surrounding spaces.
@@ -267,6 +276,21 @@ Namespace Output
                 Return stream.ToArray()
             End Using
         End Function
+
+        Private NotInheritable Class DejaVuFontResolver
+            Implements PdfSharp.Fonts.IFontResolver
+            Private Const FontFolder As String = "/usr/share/fonts/truetype/dejavu/"
+
+            Public Function ResolveTypeface(familyName As String, bold As Boolean, italic As Boolean) As PdfSharp.Fonts.FontResolverInfo Implements PdfSharp.Fonts.IFontResolver.ResolveTypeface
+                ' Every family is drawn with DejaVu Sans in the requested weight and slant.
+                Dim faceName As String = "DejaVuSans" & If(bold OrElse italic, "-", "") & If(bold, "Bold", "") & If(italic, "Oblique", "")
+                Return If(File.Exists(FontFolder & faceName & ".ttf"), New PdfSharp.Fonts.FontResolverInfo(faceName), Nothing)
+            End Function
+
+            Public Function GetFont(faceName As String) As Byte() Implements PdfSharp.Fonts.IFontResolver.GetFont
+                Return File.ReadAllBytes(FontFolder & faceName & ".ttf")
+            End Function
+        End Class
 
     End Class
 End Namespace
