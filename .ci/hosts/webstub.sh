@@ -2,7 +2,7 @@
 # Certificate for the web stand-in (stubs/web_stub.py --https): a self-signed certificate for
 # localhost / 127.0.0.1, trusted by the system and by Mono's store (cert-sync), so the service's
 # HTTPS calls (OData source, webhooks) succeed. Idempotent. The stub itself is started by the tests
-# (or by hand, see /work/notes/web_stub.md); this script only makes and trusts the certificate.
+# (or by hand: README, "Hosts and stand-ins"); this script only makes and trusts the certificate.
 # Files: /etc/requestmanager-stub/localhost.crt and localhost.key (RM_STUB_CERT_DIR overrides).
 set -euo pipefail
 export DEBIAN_FRONTEND=noninteractive

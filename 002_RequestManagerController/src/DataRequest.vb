@@ -948,13 +948,30 @@ Public Class DataRequest
             psReviewStatus = ResolveReviewStatusForSave(psUpdatedBy)
         End If
         psDataSourceType = If(request.Data.SourceType, "database").Trim().ToLowerInvariant()
-        psProvider = If(request.Data.Provider, "sqlserver")
+        psProvider = If(request.Data.Provider, "")
+        If String.Equals(psDataSourceType, "file", StringComparison.OrdinalIgnoreCase) Then
+            psProvider = ""
+        End If
+        If String.IsNullOrWhiteSpace(psProvider) AndAlso Not String.Equals(psDataSourceType, "file", StringComparison.OrdinalIgnoreCase) Then
+            psProvider = "sqlserver"
+        End If
         psConnectionId = If(request.Data.ConnectionId, "")
         psConnectionString = request.Data.ConnectionString
-        psWebServiceType = If(request.Data.WebServiceType, "rest")
+        psWebServiceType = If(request.Data.WebServiceType, "")
+        If String.Equals(psDataSourceType, "file", StringComparison.OrdinalIgnoreCase) Then
+            psWebServiceType = ""
+        End If
+        If String.IsNullOrWhiteSpace(psWebServiceType) AndAlso Not String.Equals(psDataSourceType, "file", StringComparison.OrdinalIgnoreCase) Then
+            psWebServiceType = "rest"
+        End If
         psWebServiceUrl = If(request.Data.WebServiceUrl, "")
-        psWebServiceMethod = If(request.Data.WebServiceMethod, "GET")
-        If psDataSourceType = "file" Then psProvider = "" : psWebServiceType = "" : psWebServiceMethod = ""
+        psWebServiceMethod = If(request.Data.WebServiceMethod, "")
+        If String.Equals(psDataSourceType, "file", StringComparison.OrdinalIgnoreCase) Then
+            psWebServiceMethod = ""
+        End If
+        If String.IsNullOrWhiteSpace(psWebServiceMethod) AndAlso Not String.Equals(psDataSourceType, "file", StringComparison.OrdinalIgnoreCase) Then
+            psWebServiceMethod = "GET"
+        End If
         psWebServiceSoapAction = If(request.Data.WebServiceSoapAction, "")
         psWebServiceHeaders = If(request.Data.WebServiceHeaders, "")
         psWebServiceBody = If(request.Data.WebServiceBody, "")
@@ -2140,6 +2157,13 @@ Public Class DataRequest
             ' the approval-sensitive request definition.
             oldSnapshot.Element("Execution")?.Element("Force")?.Remove()
             newSnapshot.Element("Execution")?.Element("Force")?.Remove()
+
+            ' GET gives LastRunTime as yyyy-MM-dd HH:mm:ss while the store keeps the round-trip
+            ' form, so both are compared in the form GET gives.
+            For Each lastRun In {oldSnapshot, newSnapshot}.Select(Function(snapshot) snapshot.Element("Execution")?.Element("LastRunTime"))
+                Dim lastRunTime As DateTime
+                If lastRun IsNot Nothing AndAlso DateTime.TryParse(lastRun.Value, lastRunTime) Then lastRun.Value = lastRunTime.ToString("yyyy-MM-dd HH:mm:ss")
+            Next
 
             Return Xml.Linq.XNode.DeepEquals(oldSnapshot, newSnapshot)
         Catch ex As Exception

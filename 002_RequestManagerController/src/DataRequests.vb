@@ -388,7 +388,7 @@ Public Class DataRequests : Inherits MarshalByRefObject : Implements IDisposable
                 Dim loExecutionPlan As List(Of DataRequest) = BuildExecutionPlan()
                 Dim lsFailedRequestKey As String = poBatchCoordinator.Execute(
                     loExecutionPlan,
-                    pnMaxParallelRequests,
+                    MaxParallelRequests,
                     BATCH_TIMEOUT_MS,
                     cancellationToken,
                     Function(request As DataRequest, executionToken As CancellationToken) ExecuteRequestSafe(request, executionToken),
@@ -402,7 +402,7 @@ Public Class DataRequests : Inherits MarshalByRefObject : Implements IDisposable
                             "",
                             New Dictionary(Of String, String) From {
                                 {"BatchTimeoutMs", BATCH_TIMEOUT_MS.ToString()},
-                                {"MaxParallelRequests", pnMaxParallelRequests.ToString()},
+                                {"MaxParallelRequests", MaxParallelRequests.ToString()},
                                 {"RequestCount", poRequests.Count.ToString()}
                             })
                     End Sub)

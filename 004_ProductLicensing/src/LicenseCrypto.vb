@@ -14,8 +14,7 @@ Public NotInheritable Class LicenseCrypto
     ''' Exponent strings.
     ''' </summary>
     Public Shared Function CreateKeyPair() As Tuple(Of PrivateKeyMaterial, PublicKeyMaterial)
-        Using rsaAlgorithm = RSA.Create()
-            rsaAlgorithm.KeySize = 2048
+        Using rsaAlgorithm As New RSACryptoServiceProvider(2048)
             Dim p = rsaAlgorithm.ExportParameters(True)
 
             Dim privateMaterial As New PrivateKeyMaterial() With {

@@ -11,10 +11,29 @@ Public Class DeliveryTests
         Return "T" & Guid.NewGuid().ToString("N").Substring(0, 12)
     End Function
 
+    Private Shared Function SampleData(Optional rows As Integer = 2) As DataSet
+        Dim table As New DataTable("RESULT")
+        table.Columns.Add("NAME")
+        table.Columns.Add("AMOUNT", GetType(Integer))
+        For index = 1 To rows
+            table.Rows.Add("Item" & index, index * 10)
+        Next
+        Dim data As New DataSet("RESULT")
+        data.Tables.Add(table)
+        Return data
+    End Function
+
+    Private Shared Function Context(subject As String, Optional data As DataSet = Nothing, Optional format As String = "csv") As DeliveryContext
+        Return New DeliveryContext With {
+            .RequestKey = "R" & subject, .Data = If(data, SampleData()), .Subject = subject,
+            .HtmlBody = "<p>Body of " & subject & " &amp; more</p>", .DefaultFormat = format,
+            .MailFrom = "sender@example.test", .MailTo = "to@example.test", .MailCc = "", .MailBcc = ""}
+    End Function
+
     <Fact>
     Public Sub LegacyEmail_WithoutDefinition_SendsOneMailWithAttachment()
         Dim subject = Token()
-        Assert.True(ModularDeliveryService.Deliver(Nothing, Hosts.Context(subject)))
+        Assert.True(ModularDeliveryService.Deliver(Nothing, Context(subject)))
 
         Dim mail = Hosts.WaitForMail(subject)
         Assert.Equal({"to@example.test"}, mail.EnvelopeTo)
@@ -27,7 +46,7 @@ Public Class DeliveryTests
     Public Sub EmailDestination_UsesItsOwnAddressesAndFormat()
         Dim subject = Token()
         Dim definition = "{""destinations"":[{""type"":""email"",""format"":""json"",""mailFrom"":""own@example.test"",""mailTo"":""a@example.test"",""mailCc"":""c@example.test"",""mailBcc"":""b@example.test""}]}"
-        ModularDeliveryService.Deliver(definition, Hosts.Context(subject))
+        ModularDeliveryService.Deliver(definition, Context(subject))
 
         Dim mail = Hosts.WaitForMail(subject)
         Assert.Contains("own@example.test", mail.Header("From"))
@@ -41,16 +60,16 @@ Public Class DeliveryTests
         Dim subject = Token()
         Dim target = Path.Combine(Hosts.FolderRoot, subject, "daily", subject & ".csv")
         Dim keep = "{""destinations"":[{""type"":""folder"",""path"":""" & subject & "/daily"",""fileName"":""{title}.csv""}]}"
-        ModularDeliveryService.Deliver(keep, Hosts.Context(subject))
+        ModularDeliveryService.Deliver(keep, Context(subject))
         Assert.Contains("Item1,10", File.ReadAllText(target))
 
-        Assert.Throws(Of IOException)(Function() ModularDeliveryService.Deliver(keep, Hosts.Context(subject, Hosts.SampleData(3))))
+        Assert.Throws(Of IOException)(Function() ModularDeliveryService.Deliver(keep, Context(subject, SampleData(3))))
         Assert.DoesNotContain("Item3", File.ReadAllText(target))
-        ModularDeliveryService.Deliver(keep.Replace("""type""", """overwrite"":true,""type"""), Hosts.Context(subject, Hosts.SampleData(3)))
+        ModularDeliveryService.Deliver(keep.Replace("""type""", """overwrite"":true,""type"""), Context(subject, SampleData(3)))
         Assert.Contains("Item3,30", File.ReadAllText(target))
 
         For Each escaping In {"../elsewhere", "/tmp/elsewhere"}
-            Assert.Throws(Of SecurityException)(Function() ModularDeliveryService.Deliver("{""destinations"":[{""type"":""folder"",""path"":""" & escaping & """}]}", Hosts.Context(subject)))
+            Assert.Throws(Of SecurityException)(Function() ModularDeliveryService.Deliver("{""destinations"":[{""type"":""folder"",""path"":""" & escaping & """}]}", Context(subject)))
         Next
         Assert.Equal(1, Directory.GetFiles(Path.Combine(Hosts.FolderRoot, subject), "*", SearchOption.AllDirectories).Length)
     End Sub
@@ -61,7 +80,7 @@ Public Class DeliveryTests
             Dim subject = Token()
             Environment.SetEnvironmentVariable("RM_TEST_HOOK_URL", stub.BaseUrl & "/hook?code=secret")
             Environment.SetEnvironmentVariable("RM_TEST_HOOK_KEY", "key-" & subject)
-            ModularDeliveryService.Deliver("{""destinations"":[{""type"":""webhook"",""format"":""csv"",""urlEnvironmentVariable"":""RM_TEST_HOOK_URL"",""headers"":{""X-Api-Key"":""%RM_TEST_HOOK_KEY%"",""X-Team"":""ops""}}]}", Hosts.Context(subject))
+            ModularDeliveryService.Deliver("{""destinations"":[{""type"":""webhook"",""format"":""csv"",""urlEnvironmentVariable"":""RM_TEST_HOOK_URL"",""headers"":{""X-Api-Key"":""%RM_TEST_HOOK_KEY%"",""X-Team"":""ops""}}]}", Context(subject))
 
             Dim post = stub.Posts().Single()
             Assert.Equal("/hook", post("path").ToString())
@@ -74,7 +93,7 @@ Public Class DeliveryTests
 
             ' Only localhost is allowed; 127.0.0.1 is the same server under another name.
             For Each refused In {stub.BaseUrl.Replace("localhost", "127.0.0.1") & "/hook", stub.BaseUrl.Replace("https:", "http:") & "/hook", stub.BaseUrl & "/hook?code=1"}
-                Assert.Throws(Of SecurityException)(Function() ModularDeliveryService.Deliver("{""destinations"":[{""type"":""webhook"",""url"":""" & refused & """}]}", Hosts.Context(subject)))
+                Assert.Throws(Of SecurityException)(Function() ModularDeliveryService.Deliver("{""destinations"":[{""type"":""webhook"",""url"":""" & refused & """}]}", Context(subject)))
             Next
             Assert.Throws(Of ArgumentException)(Sub() ModularDeliveryService.ValidateDefinition("{""destinations"":[{""type"":""webhook"",""url"":""" & stub.BaseUrl & """,""headers"":{""Authorization"":""Bearer plain""}}]}"))
             Assert.Single(stub.Posts())
@@ -86,7 +105,7 @@ Public Class DeliveryTests
         Using stub As New WebStub()
             Dim subject = Token()
             Environment.SetEnvironmentVariable("RM_TEST_TEAMS_URL", stub.BaseUrl & "/teams/incoming?sig=abc")
-            ModularDeliveryService.Deliver("{""destinations"":[{""type"":""teams"",""urlEnvironmentVariable"":""RM_TEST_TEAMS_URL""}]}", Hosts.Context(subject))
+            ModularDeliveryService.Deliver("{""destinations"":[{""type"":""teams"",""urlEnvironmentVariable"":""RM_TEST_TEAMS_URL""}]}", Context(subject))
 
             Dim post = stub.Posts().Single()
             Assert.Equal("/teams/incoming", post("path").ToString())
@@ -103,23 +122,23 @@ Public Class DeliveryTests
     Public Sub Sftp_UploadsWithPasswordOrKey_AndRefusesAWrongFingerprint()
         Dim subject = Token()
         Environment.SetEnvironmentVariable("RM_TEST_SFTP_PASSWORD", "rmsftp-pass")
-        ModularDeliveryService.Deliver(SftpDefinition(subject & "/pw", """passwordEnvironmentVariable"":""RM_TEST_SFTP_PASSWORD"""), Hosts.Context(subject))
+        ModularDeliveryService.Deliver(SftpDefinition(subject & "/pw", """passwordEnvironmentVariable"":""RM_TEST_SFTP_PASSWORD"""), Context(subject))
         Assert.Contains("Item2,20", File.ReadAllText(Path.Combine(Hosts.SftpUploadRoot, "upload", subject, "pw", "R" & subject & ".csv")))
 
-        ModularDeliveryService.Deliver(SftpDefinition(subject & "/key", """privateKeyFile"":""id_rsa"""), Hosts.Context(subject))
+        ModularDeliveryService.Deliver(SftpDefinition(subject & "/key", """privateKeyFile"":""id_rsa"""), Context(subject))
         Assert.Contains("Item1,10", File.ReadAllText(Path.Combine(Hosts.SftpUploadRoot, "upload", subject, "key", "R" & subject & ".csv")))
 
         Dim wrong = String.Join(":", Enumerable.Repeat("ab", 16))
-        Assert.ThrowsAny(Of Exception)(Function() ModularDeliveryService.Deliver(SftpDefinition(subject & "/wrong", """privateKeyFile"":""id_rsa""", wrong), Hosts.Context(subject)))
+        Assert.ThrowsAny(Of Exception)(Function() ModularDeliveryService.Deliver(SftpDefinition(subject & "/wrong", """privateKeyFile"":""id_rsa""", wrong), Context(subject)))
         Assert.False(Directory.Exists(Path.Combine(Hosts.SftpUploadRoot, "upload", subject, "wrong")))
-        Assert.Throws(Of SecurityException)(Function() ModularDeliveryService.Deliver(SftpDefinition(subject, """privateKeyFile"":""id_rsa""").Replace("127.0.0.1", "localhost"), Hosts.Context(subject)))
+        Assert.Throws(Of SecurityException)(Function() ModularDeliveryService.Deliver(SftpDefinition(subject, """privateKeyFile"":""id_rsa""").Replace("127.0.0.1", "localhost"), Context(subject)))
     End Sub
 
     <Fact>
     Public Sub EmptyResult_GoesOnlyToDestinationsThatDeliverWhenEmpty()
         Dim subject = Token()
         Dim definition = "{""destinations"":[{""type"":""folder"",""path"":""" & subject & "/empty"",""deliverWhenEmpty"":true},{""type"":""folder"",""path"":""" & subject & "/skipped""}]}"
-        ModularDeliveryService.Deliver(definition, Hosts.Context(subject, Hosts.SampleData(0)))
+        ModularDeliveryService.Deliver(definition, Context(subject, SampleData(0)))
 
         Assert.Single(Directory.GetFiles(Path.Combine(Hosts.FolderRoot, subject, "empty")))
         Assert.False(Directory.Exists(Path.Combine(Hosts.FolderRoot, subject, "skipped")))
@@ -140,14 +159,14 @@ Public Class DeliveryTests
     Public Sub GraphDestinations_RefuseMissingSettingsAndFilesOver4MB()
         Dim subject = Token()
         Dim sharepoint = "{""destinations"":[{""type"":""sharepoint"",""siteId"":""s"",""driveId"":""d"",""path"":""/Reports""}]}"
-        Dim missing = Assert.Throws(Of InvalidOperationException)(Function() ModularDeliveryService.Deliver(sharepoint, Hosts.Context(subject)))
+        Dim missing = Assert.Throws(Of InvalidOperationException)(Function() ModularDeliveryService.Deliver(sharepoint, Context(subject)))
         Assert.Equal("MicrosoftGraph/TenantId must be configured by IT.", missing.Message)
 
-        Dim big = Hosts.SampleData(0)
+        Dim big = SampleData(0)
         For index = 1 To 90000
             big.Tables(0).Rows.Add(New String("x"c, 40) & index, index)
         Next
-        Dim tooLarge = Assert.Throws(Of InvalidOperationException)(Function() ModularDeliveryService.Deliver("{""destinations"":[{""type"":""onedrive"",""userId"":""u"",""path"":""/Reports""}]}", Hosts.Context(subject, big)))
+        Dim tooLarge = Assert.Throws(Of InvalidOperationException)(Function() ModularDeliveryService.Deliver("{""destinations"":[{""type"":""onedrive"",""userId"":""u"",""path"":""/Reports""}]}", Context(subject, big)))
         Assert.StartsWith("Direct Graph delivery is limited to 4 MB.", tooLarge.Message)
         Assert.Throws(Of ArgumentException)(Sub() ModularDeliveryService.ValidateDefinition("{""destinations"":[{""type"":""onedrive"",""path"":""/Reports""}]}"))
     End Sub

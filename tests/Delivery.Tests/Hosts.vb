@@ -1,51 +1,14 @@
 Imports System.Diagnostics
 Imports System.Text.RegularExpressions
 
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>
-''' The service on port 9301 with its shipped Config, mail sent to the SMTP host and the delivery
-''' settings pointing at the hosts; shared by every test of the assembly.
-''' </summary>
-Public Class ServiceFixture
-    Implements IDisposable
-    Public ReadOnly Host As New ServiceTestHost(9301)
-
-    Public Sub New()
-        If Directory.Exists(Path.GetDirectoryName(Hosts.FolderRoot)) Then Directory.Delete(Path.GetDirectoryName(Hosts.FolderRoot), True)
-        For Each setting In {
-            ({"Email", "Enabled", "true"}), ({"Email", "SmtpServer", "localhost"}), ({"Email", "PortNo", "2525"}),
-            ({"Email", "UserName", "rm-mail"}), ({"Email", "UserPassword", "rm-mail-pass"}), ({"Email", "ToAddresses", "it-alerts@example.test"}),
-            ({"Delivery", "AllowedFolderRoot", Hosts.FolderRoot}), ({"Delivery", "AllowedHttpHosts", "localhost"}),
-            ({"Delivery", "AllowedSftpHosts", "127.0.0.1"}), ({"Delivery", "SftpPrivateKeyRoot", Hosts.SftpDir}),
-            ({"FileSources", "AllowedRoot", Hosts.SourceRoot}), ({"FileSources", "MinimumFileAgeSeconds", "0"}),
-            ({"RequestWorker", "Interval", "1000"})}
-            Host.SetSetting(setting(0), setting(1), setting(2))
-        Next
-        Host.WriteConfigFile("Users.xml", "<Users>" &
-            "<User username=""admin"" email=""admin@example.test"" disabled=""false""><Roles><Role id=""administrator"" /></Roles></User>" &
-            "<User username=""carol"" email=""carol@example.test"" disabled=""false""><Roles /></User>" &
-            "<User username=""dave"" email=""dave@example.test"" disabled=""true""><Roles /></User></Users>")
-        Host.Start()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Host.Dispose()
-    End Sub
-End Class
-
-<CollectionDefinition("service")>
-Public Class ServiceCollection
-    Implements ICollectionFixture(Of ServiceFixture)
-End Class
-
-''' <summary>
-''' Reads the hosts the delivery tests run against: the SMTP host's mail folder
-''' (.ci/hosts/smtp.sh), the SFTP host's files (.ci/hosts/sftp.sh) and the HTTPS web stand-in
-''' (stubs/web_stub.py), started here on a free port.
+''' Shared by the delivery and execution tests (linked into both): the hosts they run against, the
+''' SMTP host's mail folder (.ci/hosts/smtp.sh), the SFTP host's files (.ci/hosts/sftp.sh), MariaDB
+''' (.ci/hosts/mariadb.sh) and the web stand-in (stubs/web_stub.py), started on a free port.
 ''' </summary>
 Public NotInheritable Class Hosts
     Public Shared ReadOnly MailDir As String = If(Environment.GetEnvironmentVariable("RM_SMTP_DIR"), "/var/lib/requestmanager-smtp/mail")
+    Public Shared ReadOnly CertDir As String = If(Environment.GetEnvironmentVariable("RM_STUB_CERT_DIR"), "/etc/requestmanager-stub")
     Public Const SftpDir As String = "/etc/requestmanager-sftp"
     Public Const SftpUploadRoot As String = "/srv/rm-sftp"
     Public Const FolderRoot As String = "/tmp/rm-delivery-tests/out"
@@ -90,24 +53,6 @@ Public NotInheritable Class Hosts
         Return dir
     End Function
 
-    Public Shared Function SampleData(Optional rows As Integer = 2) As DataSet
-        Dim table As New DataTable("RESULT")
-        table.Columns.Add("NAME")
-        table.Columns.Add("AMOUNT", GetType(Integer))
-        For index = 1 To rows
-            table.Rows.Add("Item" & index, index * 10)
-        Next
-        Dim data As New DataSet("RESULT")
-        data.Tables.Add(table)
-        Return data
-    End Function
-
-    Public Shared Function Context(subject As String, Optional data As DataSet = Nothing, Optional format As String = "csv") As DeliveryContext
-        Return New DeliveryContext With {
-            .RequestKey = "R" & subject, .Data = If(data, SampleData()), .Subject = subject,
-            .HtmlBody = "<p>Body of " & subject & " &amp; more</p>", .DefaultFormat = format,
-            .MailFrom = "sender@example.test", .MailTo = "to@example.test", .MailCc = "", .MailBcc = ""}
-    End Function
 End Class
 
 ''' <summary>One message stored by the SMTP host: envelope lines, headers and MIME parts.</summary>
@@ -160,26 +105,32 @@ Public Class MailMessageFile
     End Function
 End Class
 
-''' <summary>stubs/web_stub.py over HTTPS on a free loopback port, recording the POSTs.</summary>
+''' <summary>
+''' stubs/web_stub.py on a free port, over HTTPS (localhost) or HTTP (127.0.0.1), serving webRoot and
+''' recording every POST/PUT in recordDir (new empty folders when not given).
+''' </summary>
 Public Class WebStub
     Implements IDisposable
     Private ReadOnly _process As Process
     Public ReadOnly RecordDir As String
     Public ReadOnly BaseUrl As String
 
-    Public Sub New()
+    Public Sub New(Optional webRoot As String = Nothing, Optional recordDir As String = Nothing, Optional https As Boolean = True)
         Dim work = Path.Combine(Path.GetTempPath(), "rm-webstub-" & Guid.NewGuid().ToString("N"))
-        RecordDir = Path.Combine(work, "rec")
-        Directory.CreateDirectory(Path.Combine(work, "root"))
+        webRoot = If(webRoot, Path.Combine(work, "root"))
+        Me.RecordDir = If(recordDir, Path.Combine(work, "rec"))
+        Directory.CreateDirectory(webRoot)
+        Directory.CreateDirectory(work)
         Dim portFile = Path.Combine(work, "port")
-        _process = Process.Start(New ProcessStartInfo("python3",
-            $"""{Path.Combine(Hosts.RepoRoot(), "stubs", "web_stub.py")}"" --root ""{work}/root"" --record ""{RecordDir}"" --port 0 --port-file ""{portFile}"" --https --cert /etc/requestmanager-stub/localhost.crt --key /etc/requestmanager-stub/localhost.key") With {.UseShellExecute = False})
+        Dim arguments = $"""{Path.Combine(Hosts.RepoRoot(), "stubs", "web_stub.py")}"" --root ""{webRoot}"" --record ""{Me.RecordDir}"" --port 0 --port-file ""{portFile}"""
+        If https Then arguments &= $" --https --cert ""{Hosts.CertDir}/localhost.crt"" --key ""{Hosts.CertDir}/localhost.key"""
+        _process = Process.Start(New ProcessStartInfo("python3", arguments) With {.UseShellExecute = False})
         Dim deadline = DateTime.UtcNow.AddSeconds(15)
         Do Until File.Exists(portFile) AndAlso File.ReadAllText(portFile).Trim().Length > 0
             If DateTime.UtcNow > deadline OrElse _process.HasExited Then Throw New InvalidOperationException("web stub did not start")
             Thread.Sleep(100)
         Loop
-        BaseUrl = "https://localhost:" & File.ReadAllText(portFile).Trim()
+        BaseUrl = If(https, "https://localhost:", "http://127.0.0.1:") & File.ReadAllText(portFile).Trim()
     End Sub
 
     Public Function Posts() As List(Of Newtonsoft.Json.Linq.JObject)

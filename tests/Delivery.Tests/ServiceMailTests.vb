@@ -2,6 +2,44 @@ Imports System.Net.Http
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The service on port 9301 with its shipped Config, mail sent to the SMTP host and the delivery
+''' settings pointing at the hosts; shared by every test of the assembly.
+''' </summary>
+Public Class ServiceFixture
+    Implements IDisposable
+    Public ReadOnly Host As New ServiceTestHost(9301)
+
+    Public Sub New()
+        If Directory.Exists(Path.GetDirectoryName(Hosts.FolderRoot)) Then Directory.Delete(Path.GetDirectoryName(Hosts.FolderRoot), True)
+        For Each setting In {
+            ({"Email", "Enabled", "true"}), ({"Email", "SmtpServer", "localhost"}), ({"Email", "PortNo", "2525"}),
+            ({"Email", "UserName", "rm-mail"}), ({"Email", "UserPassword", "rm-mail-pass"}), ({"Email", "ToAddresses", "it-alerts@example.test"}),
+            ({"Delivery", "AllowedFolderRoot", Hosts.FolderRoot}), ({"Delivery", "AllowedHttpHosts", "localhost"}),
+            ({"Delivery", "AllowedSftpHosts", "127.0.0.1"}), ({"Delivery", "SftpPrivateKeyRoot", Hosts.SftpDir}),
+            ({"FileSources", "AllowedRoot", Hosts.SourceRoot}), ({"FileSources", "MinimumFileAgeSeconds", "0"}),
+            ({"RequestWorker", "Interval", "1000"})}
+            Host.SetSetting(setting(0), setting(1), setting(2))
+        Next
+        Host.WriteConfigFile("Users.xml", "<Users>" &
+            "<User username=""admin"" email=""admin@example.test"" disabled=""false""><Roles><Role id=""administrator"" /></Roles></User>" &
+            "<User username=""carol"" email=""carol@example.test"" disabled=""false""><Roles /></User>" &
+            "<User username=""dave"" email=""dave@example.test"" disabled=""true""><Roles /></User></Users>")
+        Host.Start()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Host.Dispose()
+    End Sub
+End Class
+
+<CollectionDefinition("service")>
+Public Class ServiceCollection
+    Implements ICollectionFixture(Of ServiceFixture)
+End Class
+
 ''' <summary>
 ''' Requests created through the service's API and run by its worker: delivery to every destination
 ''' kind (E8), the review mail (S11) and the service alert of a failing run (E10).
@@ -26,12 +64,12 @@ Public Class ServiceMailTests
                           "Simple Mail", definition, force, sharing)
     End Function
 
-    Private Shared Function NewRequest(key As String, data As Object, outputType As String, definition As String, force As Boolean, Optional sharing As Object = Nothing, Optional noData As String = "") As String
+    Private Shared Function NewRequest(key As String, data As Object, outputType As String, definition As String, force As Boolean, Optional sharing As Object = Nothing) As String
         Return JsonConvert.SerializeObject(New With {
             .Key = key, .Title = key, .ExecutionStatus = If(force, "Active", "Inactive"), .Sharing = sharing, .Data = data,
             .Execution = New With {.Force = force, .DaysOfWeek = "", .SpecificDays = "", .StartTime = "", .EndTime = "", .Interval = ""},
             .Output = New With {.Type = outputType, .MailFrom = "reports@example.test", .MailTO = "team@example.test", .MailCC = "", .MailBCC = "",
-                                .MailNoDATA = noData, .XsltFileName = "", .AttachmentFormat = "csv", .DestinationDefinition = definition}})
+                                .MailNoDATA = "", .XsltFileName = "", .AttachmentFormat = "csv", .DestinationDefinition = definition}})
     End Function
 
     Private Function Send(path As String, body As String) As JObject
@@ -128,45 +166,6 @@ Public Class ServiceMailTests
             Assert.Single(Hosts.FindMails(key))
         Finally
             Delete(key)
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub DatabaseLists_MailTheirRecipients_AllAtOnceOrEachTheirOwnRows()
-        Dim key = Token()
-        Using connection As New MySql.Data.MySqlClient.MySqlConnection(Hosts.MySqlConnectionString)
-            connection.Open()
-            For Each statement In {"CREATE TABLE IF NOT EXISTS delivery_lists (list VARCHAR(20), email VARCHAR(100), item VARCHAR(20))",
-                             "INSERT INTO delivery_lists VALUES (@list, 'ann@example.test', 'A1'), (@list, 'bob@example.test', 'B1'), (@list, 'ann@example.test', 'A2')"}
-                Using command As New MySql.Data.MySqlClient.MySqlCommand(statement, connection)
-                    command.Parameters.AddWithValue("@list", key)
-                    command.ExecuteNonQuery()
-                End Using
-            Next
-        End Using
-        Dim source = New With {.SourceType = "database", .Provider = "mysql", .ConnectionString = Hosts.MySqlConnectionString, .Parameters = New Object() {},
-                               .DataRequest = "SELECT email AS EMAIL_DIST, item FROM delivery_lists WHERE list = '" & key & "' ORDER BY email, item"}
-        Try
-            Send("requests/create", NewRequest(key & "D", source, "Distribution List", Nothing, force:=True))
-            Dim all = Hosts.WaitForMail(key & "D", 30)
-            Assert.Equal({"ann@example.test", "bob@example.test"}, all.EnvelopeTo.OrderBy(Function(a) a).ToArray())
-            Assert.Equal("", all.Header("To"))
-
-            Send("requests/create", NewRequest(key & "I", source, "Individual List", Nothing, force:=True))
-            Dim own = Hosts.WaitForMails(key & "I", 2, 30).ToDictionary(Function(m) m.EnvelopeTo.Single())
-            Assert.Contains("A2", own("ann@example.test").Raw)
-            Assert.DoesNotContain("B1", own("ann@example.test").Raw)
-            Assert.Contains("B1", own("bob@example.test").Raw)
-
-            ' Without rows the list mails its no-data address instead.
-            Delete(key & "D")
-            source.DataRequest = source.DataRequest.Replace("WHERE list = '", "WHERE list = 'none")
-            Send("requests/create", NewRequest(key & "N", source, "Distribution List", Nothing, force:=True, noData:="nodata@example.test"))
-            Assert.Equal({"nodata@example.test"}, Hosts.WaitForMail(key & "N", 30).EnvelopeTo)
-        Finally
-            Delete(key & "D")
-            Delete(key & "I")
-            Delete(key & "N")
         End Try
     End Sub
 

@@ -1,4 +1,3 @@
-Imports System.Diagnostics
 Imports MySql.Data.MySqlClient
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -20,10 +19,6 @@ Public NotInheritable Class ExecutionHost
 
     Public Const Port As Integer = 9201
     Public Const TeamsVariable As String = "RM_EXEC_TEAMS_URL"
-    Public Shared ReadOnly MySqlConnectionString As String = If(Environment.GetEnvironmentVariable("RM_TEST_MYSQL"),
-        "Server=127.0.0.1;Port=3306;Database=rm_source;Uid=rm_test;Pwd=rm_test_pw;SslMode=None")
-    Public Shared ReadOnly CertDir As String = If(Environment.GetEnvironmentVariable("RM_STUB_CERT_DIR"), "/etc/requestmanager-stub")
-    Public Shared ReadOnly MailDir As String = If(Environment.GetEnvironmentVariable("RM_SMTP_DIR"), "/var/lib/requestmanager-smtp/mail")
 
     Public ReadOnly Service As ServiceTestHost
     Public ReadOnly Work As String = Path.Combine(ServiceTestHost.BaseDirectory, "exec")
@@ -33,7 +28,7 @@ Public NotInheritable Class ExecutionHost
     Public ReadOnly RecordDir As String = Path.Combine(Work, "record")
     Public ReadOnly HttpUrl As String
     Public ReadOnly HttpsUrl As String
-    Private ReadOnly _stubs As New List(Of Process)
+    Private ReadOnly _stubs As New List(Of WebStub)
 
     Public Sub New()
         If Directory.Exists(Work) Then Directory.Delete(Work, True)
@@ -42,8 +37,10 @@ Public NotInheritable Class ExecutionHost
         For Each folder In {SourceRoot, OutRoot, WebRoot, RecordDir}
             Directory.CreateDirectory(folder)
         Next
-        HttpUrl = StartStub(False)
-        HttpsUrl = StartStub(True)
+        _stubs.Add(New WebStub(WebRoot, RecordDir & "-http", https:=False))
+        _stubs.Add(New WebStub(WebRoot, RecordDir))
+        HttpUrl = _stubs(0).BaseUrl
+        HttpsUrl = _stubs(1).BaseUrl
         Environment.SetEnvironmentVariable(TeamsVariable, HttpsUrl & "/teams")
         SeedDatabase()
         Service = New ServiceTestHost(Port)
@@ -55,30 +52,8 @@ Public NotInheritable Class ExecutionHost
         Service.Start()
     End Sub
 
-    Private Function StartStub(https As Boolean) As String
-        Dim portFile = Path.Combine(Work, If(https, "https.port", "http.port"))
-        Dim stub = Path.Combine(RepoRoot(), "stubs", "web_stub.py")
-        Dim arguments = $"""{stub}"" --root ""{WebRoot}"" --record ""{RecordDir}{If(https, "", "-http")}"" --port 0 --port-file ""{portFile}"""
-        If https Then arguments &= $" --https --cert ""{CertDir}/localhost.crt"" --key ""{CertDir}/localhost.key"""
-        _stubs.Add(Process.Start(New ProcessStartInfo("python3", arguments) With {.UseShellExecute = False}))
-        Dim deadline = DateTime.UtcNow.AddSeconds(15)
-        While Not File.Exists(portFile)
-            If DateTime.UtcNow > deadline Then Throw New TimeoutException("stubs/web_stub.py did not start")
-            Thread.Sleep(100)
-        End While
-        Return If(https, "https://localhost:", "http://127.0.0.1:") & File.ReadAllText(portFile).Trim()
-    End Function
-
-    Private Shared Function RepoRoot() As String
-        Dim folder = New DirectoryInfo(ServiceTestHost.BaseDirectory)
-        While Not File.Exists(Path.Combine(folder.FullName, "stubs", "web_stub.py"))
-            folder = folder.Parent
-        End While
-        Return folder.FullName
-    End Function
-
     Private Shared Sub SeedDatabase()
-        Using connection As New MySqlConnection(MySqlConnectionString)
+        Using connection As New MySqlConnection(Hosts.MySqlConnectionString)
             connection.Open()
             For Each statement In {"DROP TABLE IF EXISTS orders",
                                    "CREATE TABLE orders (id INT PRIMARY KEY, customer VARCHAR(50), email VARCHAR(100), amount DECIMAL(10,2))"}
@@ -112,7 +87,7 @@ Public NotInheritable Class ExecutionHost
     End Function
 
     Public Shared Function DatabaseSource(sql As String) As String
-        Return New JObject From {{"SourceType", "database"}, {"Provider", "mysql"}, {"ConnectionString", MySqlConnectionString}, {"DataRequest", sql}}.ToString()
+        Return New JObject From {{"SourceType", "database"}, {"Provider", "mysql"}, {"ConnectionString", Hosts.MySqlConnectionString}, {"DataRequest", sql}}.ToString()
     End Function
 
     ''' <summary>Sends a call to the service as the administrator; returns the status code and the body.</summary>
@@ -197,16 +172,6 @@ Public NotInheritable Class ExecutionHost
         Service.SetSetting("Email", "Enabled", enabled.ToString().ToLowerInvariant())
     End Sub
 
-    ''' <summary>The messages of the SMTP host's folder holding the text, once there are count of them (or after 15 s).</summary>
-    Public Shared Function Mails(text As String, Optional count As Integer = 1) As List(Of String)
-        Dim deadline = DateTime.UtcNow.AddSeconds(15)
-        Do
-            Dim found = Directory.GetFiles(MailDir, "*.eml").OrderBy(Function(f) f).Select(Function(f) File.ReadAllText(f)).Where(Function(mail) mail.Contains(text)).ToList()
-            If found.Count >= count OrElse DateTime.UtcNow > deadline Then Return found
-            Thread.Sleep(200)
-        Loop
-    End Function
-
     Public Sub WriteWeb(relativePath As String, content As String)
         Dim target = Path.Combine(WebRoot, relativePath)
         Directory.CreateDirectory(Path.GetDirectoryName(target))
@@ -216,10 +181,7 @@ Public NotInheritable Class ExecutionHost
     Public Sub Dispose() Implements IDisposable.Dispose
         Service.Dispose()
         For Each stub In _stubs
-            Try
-                stub.Kill()
-            Catch
-            End Try
+            stub.Dispose()
         Next
     End Sub
 End Class

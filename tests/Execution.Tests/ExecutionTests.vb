@@ -34,8 +34,11 @@ Public Class ExecutionTests
         Dim token = Guid.NewGuid().ToString("N")
         Dim distribution = ExecutionHost.NewRequest("DB_DIST", ExecutionHost.DatabaseSource(sql), "{ Type: 'Distribution List', StoreResult: false }")
         Dim individual = ExecutionHost.NewRequest("DB_INDIV", ExecutionHost.DatabaseSource(sql), "{ Type: 'Individual List', StoreResult: false }")
+        Dim noData = ExecutionHost.NewRequest("DB_NODATA", ExecutionHost.DatabaseSource(sql.Replace("ORDER BY", "WHERE id = 0 ORDER BY")),
+                                              "{ Type: 'Distribution List', StoreResult: false, MailNoDATA: 'nodata@localhost' }")
         distribution("Title") = "Dist " & token
         individual("Title") = "Indiv " & token
+        noData("Title") = "NoData " & token
         _host.UseMail(True)
         Try
             _host.Create(distribution)
@@ -45,15 +48,21 @@ Public Class ExecutionTests
                 Assert.True(CBool(run("Success")), run.ToString())
             Next
             ' One mail to the whole list (blind copies), one mail per recipient with only its rows.
-            Dim listMail = ExecutionHost.Mails("Dist " & token).Single()
-            Assert.Contains("X-Envelope-To: ann@localhost, bob@localhost, cy@localhost", listMail)
-            Dim perRecipient = ExecutionHost.Mails("Indiv " & token, 3)
+            Dim listMail = Hosts.WaitForMail("Dist " & token)
+            Assert.Equal({"ann@localhost", "bob@localhost", "cy@localhost"}, listMail.EnvelopeTo)
+            Assert.Equal("", listMail.Header("To"))
+            Dim perRecipient = Hosts.WaitForMails("Indiv " & token, 3)
             Assert.Equal(3, perRecipient.Count)
-            Dim annMail = perRecipient.Single(Function(mail) mail.Contains("X-Envelope-To: ann@localhost"))
+            Dim annMail = perRecipient.Single(Function(mail) mail.EnvelopeTo.SequenceEqual({"ann@localhost"})).Raw
             Assert.Contains("10.50", annMail)
             Assert.DoesNotContain("Bob", annMail)
+
+            ' Without rows the list mails its no-data address instead.
+            _host.Remove("DB_DIST")
+            _host.Create(noData)
+            Assert.Equal({"nodata@localhost"}, Hosts.WaitForMail("NoData " & token).EnvelopeTo)
         Finally
-            _host.Remove("DB_DIST", "DB_INDIV")
+            _host.Remove("DB_DIST", "DB_INDIV", "DB_NODATA")
             _host.UseMail(False)
         End Try
     End Sub
@@ -106,7 +115,7 @@ Public Class ExecutionTests
             Dim run = _host.WaitForRun("FILE_MOVE")
             Assert.True(CBool(run("Success")), run.ToString())
             Assert.Matches("^\d{8}_\d{6}-report\.bin$", Path.GetFileName(Directory.GetFiles(Path.Combine(folder, "sent")).Single()))
-            Assert.Contains("report.bin", ExecutionHost.Mails(title).Single())
+            Assert.Contains("report.bin", Hosts.WaitForMail(title).Raw)
         Finally
             _host.Remove("FILE_MOVE")
             _host.UseMail(False)
@@ -167,7 +176,8 @@ Public Class ExecutionTests
         _host.WriteWeb("odata/items", "{ ""value"": [ { ""Id"": 1, ""Modified"": ""2026-01-01T00:00:00Z"" }, { ""Id"": 2, ""Modified"": ""2026-01-02T00:00:00Z"" } ],
             ""@odata.nextLink"": """ & _host.HttpsUrl & "/odata/items?page=2"" }")
         _host.WriteWeb("odata/items__page=2", "{ ""value"": [ { ""Id"": 3, ""Modified"": ""2026-01-03T00:00:00Z"" } ] }")
-        Dim request = ExecutionHost.NewRequest("ODATA", "{ SourceType: 'odata', ODataUrl: '" & _host.HttpsUrl & "/odata/items', MaxPages: 5, SourceTimeoutSeconds: 30,
+        ' The source fields that OData does not use come blank, as the portal sends them.
+        Dim request = ExecutionHost.NewRequest("ODATA", "{ SourceType: 'odata', Provider: '', WebServiceType: '', WebServiceMethod: '', ODataUrl: '" & _host.HttpsUrl & "/odata/items', MaxPages: 5, SourceTimeoutSeconds: 30,
             IncrementalEnabled: true, IncrementalField: 'Modified' }")
         Try
             _host.Create(request)
@@ -305,6 +315,9 @@ Public Class ExecutionTests
         Dim web = _host.Json("POST", "requests/test", ExecutionHost.NewRequest("PREVIEW_WS", "{ SourceType: 'webservice', WebServiceUrl: '" & _host.HttpUrl & "/api/preview.json' }"))
         Assert.Equal(200, CInt(web("StatusCode")))
         Assert.Contains("P1", CStr(web("Body")))
+        ' Nothing is saved, run or stored.
+        Assert.Equal(404, _host.Send("GET", "requests/PREVIEW_DB").Status)
         Assert.Empty(_host.Runs("PREVIEW_DB"))
+        Assert.Empty(_host.Results("PREVIEW_DB"))
     End Sub
 End Class

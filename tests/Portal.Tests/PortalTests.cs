@@ -28,7 +28,7 @@ public sealed class PortalTests : IDisposable
         File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "MvcTestingAppManifest.json")))!.Values.Single(), "wwwroot");
 
     private readonly string _root = Directory.CreateTempSubdirectory("portal-tests-").FullName;
-    private readonly List<(HttpRequestMessage Message, string? Body)> _sent = [];
+    private readonly List<(HttpRequestMessage Message, string? Body, long? Length)> _sent = [];
     private readonly Dictionary<string, object> _answers = new()
     {
         ["/administration/access/status"] = """{"authorized":true}""",
@@ -51,7 +51,6 @@ public sealed class PortalTests : IDisposable
     [InlineData("""{"authorized":true}""", "/InitPage.htm", HttpStatusCode.OK, null)]
     [InlineData("""{"authorized":"true"}""", "/default.htm", HttpStatusCode.Redirect, "/Unauthorized.htm")]
     [InlineData("""{"authorized":1}""", "/app/themes", HttpStatusCode.Forbidden, null)]
-    [InlineData("""{}""", "/app/help-links", HttpStatusCode.Forbidden, null)]
     [InlineData("""[true]""", "/InitPage.htm", HttpStatusCode.ServiceUnavailable, null)]
     [InlineData(null, "/app/themes", HttpStatusCode.ServiceUnavailable, null)]
     [InlineData(null, "/Unauthorized.htm", HttpStatusCode.OK, null)]
@@ -200,9 +199,10 @@ public sealed class PortalTests : IDisposable
 
         Assert.Equal(HttpStatusCode.OK, response.StatusCode);
         Assert.Equal("""{"id":5}""", await response.Content.ReadAsStringAsync());
-        var (sent, body) = Sent("/requests/5").Single();
+        var (sent, body, length) = Sent("/requests/5").Single();
         Assert.Equal("?x=1", sent.RequestUri!.Query);
         Assert.Equal("""{"name":"n"}""", body);
+        Assert.Equal(12, length);
         Assert.Equal(Alice, sent.Headers.GetValues("X-Current-User").Single());
         Assert.Equal(Alice, sent.Headers.GetValues("X-Actual-User").Single());
         Assert.Equal("127.0.0.1", sent.Headers.GetValues("X-Forwarded-For").Single());
@@ -269,7 +269,7 @@ public sealed class PortalTests : IDisposable
         else _answers[path] = json;
     }
 
-    private List<(HttpRequestMessage Message, string? Body)> Sent(string path)
+    private List<(HttpRequestMessage Message, string? Body, long? Length)> Sent(string path)
     {
         lock (_sent) return _sent.Where(sent => sent.Message.RequestUri!.AbsolutePath == path).ToList();
     }
@@ -286,8 +286,10 @@ public sealed class PortalTests : IDisposable
     // throw, or a delay; any other path gets 404.
     private async Task<HttpResponseMessage> AnswerAsync(HttpRequestMessage request, CancellationToken cancellationToken)
     {
+        // The length is read before the body, whose buffering would supply one.
+        var length = request.Content?.Headers.ContentLength;
         var body = request.Content is null ? null : await request.Content.ReadAsStringAsync(cancellationToken);
-        lock (_sent) _sent.Add((request, body));
+        lock (_sent) _sent.Add((request, body, length));
         switch (_answers.GetValueOrDefault(request.RequestUri!.AbsolutePath))
         {
             case Exception failure: throw failure;

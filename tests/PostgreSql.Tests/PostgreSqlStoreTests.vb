@@ -211,14 +211,4 @@ Public Class PostgreSqlStoreTests
         Assert.Equal("requestKey is required", Fails(Of ArgumentException)(Sub() db.UpsertRequestSharing(" ", New SharingInfo())))
         Assert.Equal("Role data is invalid", Fails(Of ArgumentException)(Sub() db.AddRole(New RoleData())))
     End Sub
-
-    ' D2 stays behind the licence check: without a licence (demo mode) the factory refuses the
-    ' configured PostgreSQL provider.
-    <Fact>
-    Public Sub D2_FactoryRefusesPostgreSqlInDemoMode()
-        Assert.Equal("postgresql", DataProviderFactory.GetConfiguredProviderType())
-        Assert.Equal("INCOMPATIBLE_DATA_PROVIDER", DataProviderFactory.GetConfigurationErrorCode())
-        Assert.Equal("Demo mode only supports the XML data provider. Install a valid license before using SQL or PostgreSQL.",
-                     Fails(Of InvalidOperationException)(Sub() DataProviderFactory.GetProvider()))
-    End Sub
 End Class

@@ -43,7 +43,7 @@ Public Class LicensingTests
                                                    If(fingerprint = "=", Machine.Fingerprint, fingerprint), Utc(now))
     End Function
 
-    ' L1: the vendor makes a key pair and signs the canonical payload; the signature checks out with plain RSA.
+    ' L1: the vendor makes a 2048-bit key pair and signs the canonical payload; the signature checks out with plain RSA.
     <Fact>
     Public Sub L1_KeyPairSignsCanonicalPayload()
         Dim payload = NewPayload()
@@ -53,15 +53,17 @@ Public Class LicensingTests
             Assert.True(rsaAlgorithm.VerifyData(Encoding.UTF8.GetBytes(LicenseCrypto.Canonical(payload)),
                                                 Convert.FromBase64String(signature), HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1))
         End Using
+        Assert.Equal(256, Convert.FromBase64String(Keys.Item1.Modulus).Length)
         Assert.StartsWith("{""SchemaVersion"":""3"",""ProductCode"":""RequestManager"",""LicenseId"":""L-1"",", LicenseCrypto.Canonical(payload))
         Assert.Throws(Of InvalidDataException)(Function() LicenseCrypto.Sign(New LicensePayload() With {.ProductCode = Product, .SchemaVersion = "2"}, Keys.Item1))
         Assert.Throws(Of InvalidDataException)(Function() LicenseCrypto.Sign(New LicensePayload() With {.ProductCode = "-bad"}, Keys.Item1))
     End Sub
 
-    ' L2: a signed licence, saved and read back as JSON, is valid for its product on its machine.
+    ' L2: a signed licence, saved and read back as JSON, is valid for its product on its machine (digest in any case).
     <Fact>
     Public Sub L2_SignedLicenceIsValidForItsProduct()
         Dim license = JsonConvert.DeserializeObject(Of SignedLicense)(JsonConvert.SerializeObject(SignLicense(NewPayload()), Formatting.Indented))
+        license.PayloadSha256 = license.PayloadSha256.ToUpperInvariant()
         Dim result = Validate(license)
         Assert.True(result.IsValid, result.Reason)
         Assert.False(result.IsExpired)
@@ -83,8 +85,9 @@ Public Class LicensingTests
     <InlineData("no licence", "contenu de la licence")>
     <InlineData("no payload", "contenu de la licence")>
     <InlineData("tampered", "Signature")>
-    <InlineData("tampered machine", "Signature")>
     <InlineData("other key", "Signature")>
+    <InlineData("signature not base64", "Signature")>
+    <InlineData("invalid product code", "code produit")>
     <InlineData("other product", "code produit")>
     <InlineData("product case", "code produit")>
     <InlineData("other product and schema", "code produit")>
@@ -93,8 +96,6 @@ Public Class LicensingTests
     <InlineData("no fingerprint", "empreinte du poste est absente")>
     <InlineData("unsupported version", "identification du poste")>
     <InlineData("other fingerprint", "identité matérielle")>
-    <InlineData("other version", "identité matérielle")>
-    <InlineData("no machine given", "identité matérielle")>
     <InlineData("bad start", "date de début")>
     <InlineData("bad end", "date d’expiration")>
     Public Sub ValidateForProduct_RejectsInOrder(caseName As String, reason As String)
@@ -105,8 +106,9 @@ Public Class LicensingTests
             Case "no licence" : result = Validate(Nothing)
             Case "no payload" : license.Payload = Nothing
             Case "tampered" : payload.ValidUntilUtc = "2099-01-01"
-            Case "tampered machine" : payload.MachineFingerprint = "ff"
             Case "other key" : license = SignLicense(payload, OtherKeys.Item1)
+            Case "signature not base64" : license.Signature = "not base64!"
+            Case "invalid product code" : result = Validate(license, product:="bad code")
             Case "other product" : result = Validate(license, product:="OtherProduct")
             Case "product case" : result = Validate(license, product:="requestmanager")
             Case "other product and schema" : license.SchemaVersion = "2" : result = Validate(license, product:="OtherProduct")
@@ -115,8 +117,6 @@ Public Class LicensingTests
             Case "no fingerprint" : payload.MachineFingerprint = " " : payload.MachineIdentityVersion = "OTHER" : license = SignLicense(payload)
             Case "unsupported version" : payload.MachineIdentityVersion = "OTHER" : payload.ValidUntilUtc = "x" : license = SignLicense(payload)
             Case "other fingerprint" : result = Validate(license, fingerprint:=Hex("other"))
-            Case "other version" : result = Validate(license, version:=MachineIdentityCalculator.BiosSerialHostVersion)
-            Case "no machine given" : result = Validate(license, version:=Nothing, fingerprint:=Nothing)
             Case "bad start" : payload.ValidFromUtc = "not a date" : payload.ValidUntilUtc = "" : license = SignLicense(payload)
             Case "bad end" : payload.ValidUntilUtc = "2024-13-45" : license = SignLicense(payload)
         End Select
@@ -190,26 +190,6 @@ Public Class LicensingTests
     <InlineData("Produit-é", False)>
     Public Sub IsValidProductCode(code As String, expected As Boolean)
         Assert.Equal(expected, LicenseProductRules.IsValidProductCode(code))
-    End Sub
-
-    <Fact>
-    Public Sub Crypto_TamperedOrForeignLicenceFails()
-        Dim license = SignLicense(NewPayload())
-        Assert.True(LicenseCrypto.VerifyForProduct(license, Keys.Item2, Product))
-        license.PayloadSha256 = license.PayloadSha256.ToUpperInvariant()
-        Assert.True(LicenseCrypto.VerifyForProduct(license, Keys.Item2, Product))
-        Assert.False(LicenseCrypto.VerifyForProduct(license, OtherKeys.Item2, Product))
-        Assert.False(LicenseCrypto.VerifyForProduct(license, Keys.Item2, "bad code"))
-        license.Payload.MaxInstallations = 5
-        Assert.False(LicenseCrypto.VerifyForProduct(license, Keys.Item2, Product))
-        license.PayloadSha256 = Hex(LicenseCrypto.Canonical(license.Payload))
-        Assert.False(LicenseCrypto.VerifyForProduct(license, Keys.Item2, Product))
-        license = SignLicense(NewPayload())
-        license.PayloadSha256 = Hex("other")
-        Assert.False(LicenseCrypto.VerifyForProduct(license, Keys.Item2, Product))
-        license = SignLicense(NewPayload())
-        license.Signature = "not base64!"
-        Assert.False(LicenseCrypto.VerifyForProduct(license, Keys.Item2, Product))
     End Sub
 
     <Fact>

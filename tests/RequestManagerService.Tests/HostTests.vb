@@ -92,6 +92,7 @@ Public Class HostTests
         Using host = StartHost(Sub(h) h.SetSetting("DataProvider", "ProviderType", "sql")), http = host.Client()
             Dim version = JObject.Parse((Await Send(http, "GET", "administration/version/status")).Body)
             Assert.Equal("INCOMPATIBLE_DATA_PROVIDER", CStr(version("configurationErrorCode")))
+            Assert.Equal("Demo mode only supports the XML data provider. Install a valid license before using SQL or PostgreSQL.", CStr(version("configurationErrorMessage")))
             Dim requests = Await Send(http, "GET", "requests")
             Assert.Equal(503, requests.Status)
             Assert.Equal("INCOMPATIBLE_DATA_PROVIDER", CStr(JObject.Parse(requests.Body)("error")))

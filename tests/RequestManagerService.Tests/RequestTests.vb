@@ -1,4 +1,4 @@
-' S9-S15: data requests, sharing, review, test runs, the worker, the result center and the log.
+' S9-S15: data requests, sharing, review, the worker, the result center and the log (S12 test runs: Execution.Tests).
 Public Class RequestTests
     <Fact>
     Public Async Function S9_CreateReadUpdateListHistoryAndDelete() As Task
@@ -56,29 +56,26 @@ Public Class RequestTests
 
     <Fact>
     Public Async Function S11_ApproveAndRejectNeedACommentAndAKnownAction() As Task
-        Using host = StartHost(), http = host.Client()
-            Await Send(http, "POST", "requests/create", RequestJson("REVIEWED"))
+        Using host = StartHost(Sub(h) h.WriteConfigFile("Users.xml", "<Users><User username=""admin""><Roles><Role id=""administrator"" /></Roles></User><User username=""bob""><Roles /></User></Users>")),
+              http = host.Client(), bob = host.Client("bob")
+            ' bob's role may not self-approve: his request waits for the administrator.
+            Dim created = JObject.Parse((Await Send(bob, "POST", "requests/create", RequestJson("REVIEWED", force:=True))).Body)
+            Assert.Equal("WAITING FOR APPROVAL", CStr(created("reviewStatus")))
             Assert.Equal((400, "{""error"":""Comment is required""}"), Await Send(http, "POST", "requests/review/REVIEWED", "{""Action"":""approve""}"))
             Assert.Equal((400, "{""error"":""Unsupported action""}"), Await Send(http, "POST", "requests/review/REVIEWED", "{""Action"":""maybe"",""Comment"":""?""}"))
 
             Dim approved = JObject.Parse((Await Send(http, "POST", "requests/review/REVIEWED", "{""Action"":""approve"",""Comment"":""fine"",""Language"":""en""}")).Body)
             Assert.Equal("APPROVED", CStr(approved("reviewStatus")))
             Assert.Equal("APPROVED", CStr(JObject.Parse((Await Send(http, "GET", "requests/REVIEWED")).Body)("ReviewStatus")))
+
+            ' After a run, "Run now" (only Force set on what GET gives) needs no new approval.
+            Await WaitForExecution(http, "REVIEWED")
+            Dim details = JObject.Parse((Await Send(bob, "GET", "requests/REVIEWED")).Body)
+            details("Execution")("Force") = True
+            Assert.Equal("AUTO_APPROVED", CStr(JObject.Parse((Await Send(bob, "POST", "requests/update/REVIEWED", details.ToString())).Body)("reviewStatus")))
+
             Await Send(http, "POST", "requests/review/REVIEWED", "{""Action"":""Reject"",""Comment"":""no""}")
             Assert.Equal("REJECTED", CStr(JObject.Parse((Await Send(http, "GET", "requests/REVIEWED")).Body)("ReviewStatus")))
-        End Using
-    End Function
-
-    <Fact>
-    Public Async Function S12_TestRunsTheSourceWithoutSavingOrDelivering() As Task
-        Using host = StartHost(), http = host.Client()
-            Dim preview = Await Send(http, "POST", "requests/test", RequestJson("PREVIEW"))
-            Assert.Equal(200, preview.Status)
-            Dim result = JObject.Parse(preview.Body)
-            Assert.Equal(200, CInt(result("StatusCode")))
-            Assert.Equal("demo", CStr(JObject.Parse(CStr(result("Body")))("licenseState")))
-            Assert.Equal("[]", (Await Send(http, "GET", "requests")).Body)
-            Assert.Equal("[]", (Await Send(http, "GET", "results?requestKey=PREVIEW")).Body)
         End Using
     End Function
 
@@ -92,6 +89,8 @@ Public Class RequestTests
             Assert.True(CBool(JObject.Parse((Await Send(http, "GET", "controller/status")).Body)("IsRunning")))
 
             Dim execution = Await WaitForExecution(http, "RUN13")
+            ' The batch runs with the shipped DataRequests/MaxParallelRequests.
+            Assert.Contains(JArray.Parse((Await Send(http, "GET", "logfile/get/500")).Body).Values(Of String)(), Function(line) line.Contains("parallelism: 2"))
             Assert.Equal({"True", "Version"}, {CStr(execution("Success")), CStr(execution("RequestTitle"))})
             Assert.Equal(400, (Await Send(http, "DELETE", "requests/status", "{""ExecutionIds"":[]}")).Status)
             Dim deleted = Await Send(http, "DELETE", "requests/status", "{""ExecutionIds"":[""" & CStr(execution("ExecutionId")) & """]}")
