@@ -388,8 +388,8 @@ app.Map(new PathString("/api"), proxyApp =>
         if (HasRequestBody(context.Request))
         {
             requestMessage.Content = new StreamContent(context.Request.Body);
-        if (context.Request.ContentLength is long contentLength)
-            requestMessage.Content.Headers.ContentLength = contentLength;
+            if (context.Request.ContentLength is long contentLength)
+                requestMessage.Content.Headers.ContentLength = contentLength;
             if (!string.IsNullOrWhiteSpace(context.Request.ContentType))
                 requestMessage.Content.Headers.ContentType = MediaTypeHeaderValue.Parse(context.Request.ContentType);
         }
