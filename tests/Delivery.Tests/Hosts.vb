@@ -52,7 +52,6 @@ Public NotInheritable Class Hosts
         Loop
         Return dir
     End Function
-
 End Class
 
 ''' <summary>One message stored by the SMTP host: envelope lines, headers and MIME parts.</summary>
