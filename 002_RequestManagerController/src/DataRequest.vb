@@ -2158,11 +2158,12 @@ Public Class DataRequest
             oldSnapshot.Element("Execution")?.Element("Force")?.Remove()
             newSnapshot.Element("Execution")?.Element("Force")?.Remove()
 
-            ' GET gives LastRunTime as yyyy-MM-dd HH:mm:ss while the store keeps the round-trip
-            ' form, so both are compared in the form GET gives.
+            ' GET gives LastRunTime as LastExecution reads it (2000-01-01 before the first run) in the
+            ' form yyyy-MM-dd HH:mm:ss, while the store keeps the round-trip form or nothing, so both
+            ' are compared in the form GET gives.
             For Each lastRun In {oldSnapshot, newSnapshot}.Select(Function(snapshot) snapshot.Element("Execution")?.Element("LastRunTime"))
-                Dim lastRunTime As DateTime
-                If lastRun IsNot Nothing AndAlso DateTime.TryParse(lastRun.Value, lastRunTime) Then lastRun.Value = lastRunTime.ToString("yyyy-MM-dd HH:mm:ss")
+                Dim lastRunTime As DateTime = LastExecution
+                If lastRun IsNot Nothing AndAlso (lastRun.Value = psLastExecution OrElse DateTime.TryParse(lastRun.Value, lastRunTime)) Then lastRun.Value = lastRunTime.ToString("yyyy-MM-dd HH:mm:ss")
             Next
 
             Return Xml.Linq.XNode.DeepEquals(oldSnapshot, newSnapshot)

@@ -68,11 +68,17 @@ Public Class RequestTests
             Assert.Equal("APPROVED", CStr(approved("reviewStatus")))
             Assert.Equal("APPROVED", CStr(JObject.Parse((Await Send(http, "GET", "requests/REVIEWED")).Body)("ReviewStatus")))
 
-            ' After a run, "Run now" (only Force set on what GET gives) needs no new approval.
+            ' "Run now" (only Force set on what GET gives) needs no new approval, after a run
+            ' and on an Inactive request that has never run.
             Await WaitForExecution(http, "REVIEWED")
-            Dim details = JObject.Parse((Await Send(bob, "GET", "requests/REVIEWED")).Body)
-            details("Execution")("Force") = True
-            Assert.Equal("AUTO_APPROVED", CStr(JObject.Parse((Await Send(bob, "POST", "requests/update/REVIEWED", details.ToString())).Body)("reviewStatus")))
+            Dim neverRun = JObject.Parse(RequestJson("NEVERRUN"))
+            neverRun("ExecutionStatus") = "Inactive"
+            Await Send(http, "POST", "requests/create", neverRun.ToString())
+            For Each key In {"REVIEWED", "NEVERRUN"}
+                Dim details = JObject.Parse((Await Send(bob, "GET", "requests/" & key)).Body)
+                details("Execution")("Force") = True
+                Assert.Equal("AUTO_APPROVED", CStr(JObject.Parse((Await Send(bob, "POST", "requests/update/" & key, details.ToString())).Body)("reviewStatus")))
+            Next
 
             Await Send(http, "POST", "requests/review/REVIEWED", "{""Action"":""Reject"",""Comment"":""no""}")
             Assert.Equal("REJECTED", CStr(JObject.Parse((Await Send(http, "GET", "requests/REVIEWED")).Body)("ReviewStatus")))
