@@ -379,10 +379,11 @@ app.Map(new PathString("/api"), proxyApp =>
         var client = clientFactory.CreateClient("RequestManagerController");
 
         // Map("/api") moves "/api" into PathBase, so Path holds only the remainder. Trimming the
-        // leading slash makes it relative to the controller base address. For example,
-        // "/api/requests/5" becomes "requests/5".
+        // leading slash and prefixing "./" keeps it relative to the controller base address, even
+        // when the remainder reads like an absolute address. For example, "/api/requests/5"
+        // becomes "./requests/5".
         var relativePath = context.Request.Path.Value?.TrimStart('/') ?? string.Empty;
-        var targetUri = relativePath + context.Request.QueryString;
+        var targetUri = "./" + relativePath + context.Request.QueryString;
         using var requestMessage = new HttpRequestMessage(new HttpMethod(context.Request.Method), targetUri);
 
         if (HasRequestBody(context.Request))

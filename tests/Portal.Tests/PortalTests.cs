@@ -217,6 +217,15 @@ public sealed class PortalTests : IDisposable
         Assert.Equal(Convert.ToBase64String(signature), sent.Headers.GetValues("X-RM-Proxy-Signature").Single());
     }
 
+    [Fact]
+    public async Task P6_ProxyKeepsAPathThatReadsLikeAnAddressUnderTheControllerBaseAddress()
+    {
+        await Portal().GetAsync("/api/http://example.org/requests");
+
+        var sent = Sent("/http://example.org/requests").Single().Message;
+        Assert.Equal("controller.test", sent.RequestUri!.Host);
+    }
+
     [Theory]
     [InlineData(false, HttpStatusCode.BadGateway, "errors.controller_unavailable")]
     [InlineData(true, HttpStatusCode.GatewayTimeout, "errors.controller_timed_out")]
