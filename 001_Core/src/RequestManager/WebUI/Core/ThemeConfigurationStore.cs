@@ -141,7 +141,7 @@ public sealed class ThemeConfigurationStore
                 throw new ArgumentException($"Invalid hexadecimal color for {color.Key}.", nameof(colors));
             }
 
-            validatedColors[color.Key] = value.ToLowerInvariant();
+            validatedColors[color.Key.ToLowerInvariant()] = value.ToLowerInvariant();
         }
 
         await _fileLock.WaitAsync(cancellationToken);
@@ -149,7 +149,7 @@ public sealed class ThemeConfigurationStore
         {
             var themes = await ReadUnsafeAsync(cancellationToken);
             // Replaces the theme's whole colour set; it does not merge with earlier overrides.
-            themes[themeName] = validatedColors;
+            themes[themeName.ToLowerInvariant()] = validatedColors;
             await WriteUnsafeAsync(themes, cancellationToken);
             return Copy(themes);
         }
