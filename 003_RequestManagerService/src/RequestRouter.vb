@@ -396,6 +396,14 @@ Public Class RequestRouter
         LogDebug("HandleConnectionTest")
 
         ctx.Response.ContentType = "application/json"
+        Dim currentUser As String = GetCurrentUserFromRequest(ctx)
+        Dim users As List(Of UserData) = AdministrationManager.GetUsers()
+        Dim roles As List(Of RoleData) = AdministrationManager.GetRoles()
+        If Not _accessEvaluator.HasMenuAccess(currentUser, "Requests", True, users, roles) AndAlso Not _accessEvaluator.HasMenuAccess(currentUser, "AdminConnections", True, users, roles) Then
+            ctx.Response.StatusCode = 403
+            Await ctx.Response.WriteAsync(JsonConvert.SerializeObject(New With {.error = "Access denied"}))
+            Exit Function
+        End If
         Dim json As String = ""
         Dim statusCode As Integer = 200
         Try
@@ -997,7 +1005,7 @@ Public Class RequestRouter
                 Await HandleGetRequestsStatus(ctx, worker)
             Case lowerPath = "/requests/status" AndAlso method = "DELETE"
                 Await HandleDeleteRequestsStatus(ctx, worker)
-            Case lowerPath.StartsWith("/requests/update") OrElse lowerPath.StartsWith("/requests/create") OrElse lowerPath.StartsWith("/requests/delete")
+            Case (lowerPath.StartsWith("/requests/update") OrElse lowerPath.StartsWith("/requests/create") OrElse lowerPath.StartsWith("/requests/delete")) AndAlso method <> "GET"
                 Await HandleRequestModification(ctx, originalPath, lowerPath, method, worker)
             Case lowerPath.StartsWith("/requests/share/") AndAlso method = "PUT"
                 Await HandleSharingUpdate(ctx, originalPath, lowerPath, worker)
@@ -1029,6 +1037,12 @@ Public Class RequestRouter
         LogDebug("HandleControllerAction")
 
         ctx.Response.ContentType = "application/json"
+        Dim currentUser As String = GetCurrentUserFromRequest(ctx)
+        If Not _accessEvaluator.HasMenuAccess(currentUser, "Controller", True, AdministrationManager.GetUsers(), AdministrationManager.GetRoles()) Then
+            ctx.Response.StatusCode = 403
+            Await ctx.Response.WriteAsync(JsonConvert.SerializeObject(New With {.error = "Access denied"}))
+            Exit Function
+        End If
         Dim json As String = ""
         Dim statusCode As Integer = 200
         Try

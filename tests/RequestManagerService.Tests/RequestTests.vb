@@ -14,6 +14,8 @@ Public Class RequestTests
             Assert.Equal(200, history.Status)
             Assert.NotEmpty(JArray.Parse(history.Body))
 
+            ' A GET deletes nothing.
+            Assert.Equal(404, (Await Send(http, "GET", "requests/delete/REQ_A")).Status)
             Assert.Equal(200, (Await Send(http, "DELETE", "requests/delete/REQ_A")).Status)
             Assert.Equal("[]", (Await Send(http, "GET", "requests")).Body)
             Assert.Equal(404, (Await Send(http, "GET", "requests/REQ_A")).Status)
