@@ -103,6 +103,8 @@ Public Class ServiceHost
             End If
         Catch ex As Exception
             WriteHostEvent("CONTROLLER FAILED: " & ex.ToString(), EventLogEntryType.Error)
+            _http?.Dispose()
+            _http = Nothing
             ' The exception is rethrown after logging, so the service fails to start instead of
             ' running half set up.
             Throw
@@ -110,6 +112,10 @@ Public Class ServiceHost
     End Sub
 
     Protected Overrides Sub OnStop()
+        ' The HTTP host is disposed first, so no request reaches the worker while it is disposed.
+        _http?.Dispose()
+        _http = Nothing
+
         ' A disposable worker is only disposed, not also stopped. Stop is called only for workers
         ' that are not IDisposable.
         Dim disposableWorker As IDisposable = TryCast(_worker, IDisposable)
@@ -119,9 +125,6 @@ Public Class ServiceHost
             _worker?.Stop()
         End If
         _worker = Nothing
-
-        _http?.Dispose()
-        _http = Nothing
 
         ' The worker is cleared from Startup only after the HTTP host is disposed and nothing is
         ' listening.
