@@ -29,6 +29,7 @@ Public Class SchedulingTests
     <InlineData("active", "APPROVED", "", "db", "11:00", "", "", "", "", "", False)>
     <InlineData("active", "APPROVED", "", "db", "", "09", "", "", "", "", False)>
     <InlineData("active", "APPROVED", "", "db", "08:00", "10", "", "", "", "", True)>
+    <InlineData("active", "APPROVED", "", "db", "08:00", "24", "", "", "", "", True)>
     <InlineData("active", "APPROVED", "", "db", "", "", "Monday, Friday", "", "", "", False)>
     <InlineData("active", "APPROVED", "", "db", "", "", "monday, tuesday", "", "", "", True)>
     <InlineData("active", "APPROVED", "", "db", "", "", "Tuesday", "05", "", "", False)>

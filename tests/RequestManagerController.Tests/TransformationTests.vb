@@ -46,10 +46,10 @@ Public Class TransformationTests
         Dim table = DataTransformationEngine.Apply(Sales(), "{
             groupBy: ['Region'],
             aggregates: [{ function: 'count', name: 'N' }, { function: 'sum', column: 'Amount', name: 'Total' }, { function: 'avg', column: 'Amount' },
-                         { function: 'min', column: 'Amount', name: 'Low' }, { function: 'max', column: 'Amount', name: 'High' }],
+                         { function: 'min', column: 'Amount', name: 'Low' }, { function: 'max', column: 'Amount', name: 'High' }, { name: 'Rows' }],
             sort: [{ column: 'Region' }] }", False, "").Tables(0)
         Assert.Equal({"avg_Amount"}, table.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName).Where(Function(n) n.StartsWith("avg")))
-        Assert.Equal({"|1|20|20|20|20", "North|2|110.5|55.25|10.5|100", "South|1|9|9|9|9"}, Rows(table))
+        Assert.Equal({"|1|20|20|20|20|1", "North|2|110.5|55.25|10.5|100|2", "South|1|9|9|9|9|1"}, Rows(table))
 
         Dim masked = DataTransformationEngine.Apply(Sales(), "{ filters: [{ column: 'Id', operator: 'eq', value: '1' }],
             masks: [{ column: 'Region', type: 'hash' }, { column: 'Card' }, { column: 'Email', type: 'redact', replacement: '#' }, { column: 'Day', type: 'remove' }] }", False, Nothing).Tables(0)

@@ -41,19 +41,19 @@ Namespace Scheduling
         End Function
 
         Private Shared Function IsInsideExecutionWindow(ByVal startHour As String, ByVal endHour As String, ByVal hour As Integer) As Boolean
-            Return (String.IsNullOrWhiteSpace(startHour) OrElse hour >= ParseHour(startHour)) AndAlso (String.IsNullOrWhiteSpace(endHour) OrElse hour <= ParseHour(endHour))
+            Return (String.IsNullOrWhiteSpace(startHour) OrElse hour >= ParseHour(startHour)) AndAlso (String.IsNullOrWhiteSpace(endHour) OrElse hour <= ParseHour(endHour, 23))
         End Function
 
         Private Shared Function ContainsListValue(ByVal values As String, ByVal expected As String) As Boolean
             Return values.Split(","c).Select(Function(value) value.Trim()).Any(Function(value) String.Equals(value, expected, StringComparison.OrdinalIgnoreCase))
         End Function
 
-        Private Shared Function ParseHour(ByVal value As String) As Integer
+        Private Shared Function ParseHour(ByVal value As String, Optional ByVal fallback As Integer = 0) As Integer
             If String.IsNullOrWhiteSpace(value) Then Return 0
             Dim hour As Integer
-            ' "08:30" parses as 8. Unparseable or out-of-range values become 0, which opens the
-            ' window from midnight.
-            Return If(Integer.TryParse(value.Split(":"c)(0), hour) AndAlso hour >= 0 AndAlso hour <= 23, hour, 0)
+            ' "08:30" parses as 8. Unparseable or out-of-range values become the fallback, which
+            ' opens the window: from midnight for a start, to 23:59 for an end.
+            Return If(Integer.TryParse(value.Split(":"c)(0), hour) AndAlso hour >= 0 AndAlso hour <= 23, hour, fallback)
         End Function
     End Class
 End Namespace

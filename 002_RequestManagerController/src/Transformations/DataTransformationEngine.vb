@@ -284,11 +284,13 @@ Public NotInheritable Class DataTransformationEngine
             grouped.Columns.Add(name, table.Columns(name).DataType)
         Next
         For Each rule In Safe(rules)
-            If Not String.Equals(rule.[Function], "count", StringComparison.OrdinalIgnoreCase) AndAlso
+            ' A missing function is a count, as in validation and Aggregate.
+            Dim functionName = If(rule.[Function], "count").Trim()
+            If Not String.Equals(functionName, "count", StringComparison.OrdinalIgnoreCase) AndAlso
                Not table.Columns.Contains(rule.Column) Then
                 Throw New ArgumentException("Aggregate column not found: " & rule.Column)
             End If
-            grouped.Columns.Add(If(String.IsNullOrWhiteSpace(rule.Name), rule.[Function] & "_" & rule.Column, rule.Name), GetAggregateType(rule.[Function]))
+            grouped.Columns.Add(If(String.IsNullOrWhiteSpace(rule.Name), functionName & "_" & rule.Column, rule.Name), GetAggregateType(functionName))
         Next
         ' Rows are grouped by the invariant string form of all group columns joined with ChrW(31).
         ' For Region "North" and Year 2024 the key is "North" & ChrW(31) & "2024". Nulls become
