@@ -704,6 +704,11 @@ Public Class DataRequest
                 End If
             End If
 
+            ' The parameters are substituted before the query runs, so their values are checked too.
+            If request.Data.Parameters IsNot Nothing AndAlso request.Data.Parameters.TrueForAll(Function(p) Not String.IsNullOrWhiteSpace(p.Name) AndAlso p.Value IsNot Nothing) Then
+                sqlQuery = New DataParameters(request.Data.Parameters).ChargeDataParameters(sqlQuery)
+            End If
+
             If Not String.IsNullOrWhiteSpace(sqlQuery) Then
                 Dim forbiddenWords = AdministrationManager.GetForbiddenSqlWords()
                 For Each word In forbiddenWords
@@ -943,7 +948,8 @@ Public Class DataRequest
             psOwner = If(request.Owner, psUpdatedBy)
         End If
         If ApprovalExemptUpdate Then
-            psReviewStatus = "AUTO_APPROVED"
+            ' An unchanged definition keeps a rejection or a MODIFIED flag.
+            If Not {"REJECTED", "MODIFIED"}.Contains(If(psReviewStatus, "").Trim().ToUpperInvariant()) Then psReviewStatus = "AUTO_APPROVED"
         Else
             psReviewStatus = ResolveReviewStatusForSave(psUpdatedBy)
         End If
@@ -1343,7 +1349,7 @@ Public Class DataRequest
                         LOC_RecordCount = LOC_RecordCount + 1
 
                         ' Make a list of distribution from Data 
-                        Dim emailDist As String = LOC_DataRow("EMAIL_DIST").TrimEnd
+                        Dim emailDist As String = LOC_DataRow("EMAIL_DIST").ToString.TrimEnd
                         If Not String.IsNullOrWhiteSpace(emailDist) _
                                     AndAlso Not LOC_DistributionList.Contains(";" & emailDist & ";") Then
                             LOC_DistributionList &= emailDist & ";"
@@ -1530,7 +1536,7 @@ Public Class DataRequest
 
                     If LOC_IsRecipientChanged Then
                         LOC_ListXmlData = "<RESULT>"
-                        LOC_CurrentRecipient = LOC_DataRow("EMAIL_DIST").TrimEnd
+                        LOC_CurrentRecipient = LOC_DataRow("EMAIL_DIST").ToString.TrimEnd
 
                         LOC_IsRecipientChanged = False
 

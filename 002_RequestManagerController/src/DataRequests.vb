@@ -747,12 +747,13 @@ Public Class DataRequests : Inherits MarshalByRefObject : Implements IDisposable
 
         Try
 
-            For Each request In poRequests.Values
+            For Each request In Requests.Values
                 ' Status is matched trimmed and ignoring case; a null status counts as not Active.
                 If String.Equals(If(request.Status, String.Empty).Trim(), "Active", StringComparison.OrdinalIgnoreCase) AndAlso
                    RequestRequiresDatabaseConnection(request) Then
                     Dim lsKey As String = GetDatabaseConnectionKey(request)
                     If Not poConnections.ContainsKey(lsKey) Then
+                        Dim loConn As DbConnection = Nothing
                         Try
                             Try
                                 Logger.Log.Debug($"{Me.GetType().Name}: Opening database connection. RequestKey=[{request.RequestKey}] ConnectionId=[{request.ConnectionId}] Provider=[{If(request.Provider, "sqlserver")}]")
@@ -761,13 +762,14 @@ Public Class DataRequests : Inherits MarshalByRefObject : Implements IDisposable
                             ' The provider defaults to sqlserver, matching
                             ' GetDatabaseConnectionKey. The 3 s connect timeout limits how long
                             ' one unreachable server can delay the start of the batch.
-                            Dim loConn As DbConnection = DbProviderHelper.CreateConnection(If(request.Provider, "sqlserver"), request.ConnectionString)
+                            loConn = DbProviderHelper.CreateConnection(If(request.Provider, "sqlserver"), request.ConnectionString)
                             ' Set a short connection timeout (3 seconds)
                             DbProviderHelper.SetConnectionTimeout(loConn, If(request.Provider, "sqlserver"), 3)
                             loConn.Open()
                             poConnections(lsKey) = loConn
                             poConnectionLocks(lsKey) = New Object()
                         Catch ex As Exception
+                            loConn?.Dispose()
                             Logger.Log.Error($"{Me.GetType().Name}: Failed to open connection for key [{lsKey}]", ex)
                             ' A failed key is not added to poConnections, so each further Active
                             ' request with the same key tries to open it again and records its own

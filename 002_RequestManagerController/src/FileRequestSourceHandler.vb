@@ -214,6 +214,9 @@ Public Class FileRequestSourceHandler
                     ' Blank headers use the sheet column number, so a range starting at column
                     ' C gives "Column3".
                     If String.IsNullOrWhiteSpace(columnName) Then columnName = "Column" & cell.Address.ColumnNumber
+                    ' A repeated header takes its column number, as in ReadDelimited: a second "ID" in
+                    ' column E becomes "ID_5".
+                    If table.Columns.Contains(columnName) Then columnName &= "_" & cell.Address.ColumnNumber
                     table.Columns.Add(columnName)
                 Next
                 ' RowsUsed skips empty rows. Cell indexes are relative to the used range.

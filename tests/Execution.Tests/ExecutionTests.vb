@@ -32,7 +32,9 @@ Public Class ExecutionTests
     Public Sub E1_DistributionAndIndividualListsMailTheirRecipients()
         Dim sql = "SELECT email AS EMAIL_DIST, customer, amount FROM orders ORDER BY email"
         Dim token = Guid.NewGuid().ToString("N")
-        Dim distribution = ExecutionHost.NewRequest("DB_DIST", ExecutionHost.DatabaseSource(sql), "{ Type: 'Distribution List', StoreResult: false }")
+        ' The list leaves out a row without an address.
+        Dim distribution = ExecutionHost.NewRequest("DB_DIST", ExecutionHost.DatabaseSource(sql.Replace(" ORDER BY email", " UNION ALL SELECT NULL, 'Dee', 1 ORDER BY 1")),
+                                                    "{ Type: 'Distribution List', StoreResult: false }")
         Dim individual = ExecutionHost.NewRequest("DB_INDIV", ExecutionHost.DatabaseSource(sql), "{ Type: 'Individual List', StoreResult: false }")
         Dim noData = ExecutionHost.NewRequest("DB_NODATA", ExecutionHost.DatabaseSource(sql.Replace("ORDER BY", "WHERE id = 0 ORDER BY")),
                                               "{ Type: 'Distribution List', StoreResult: false, MailNoDATA: 'nodata@localhost' }")
@@ -79,6 +81,8 @@ Public Class ExecutionTests
             Dim sheet = workbook.AddWorksheet("data")
             sheet.Cell(1, 1).Value = "Id" : sheet.Cell(1, 2).Value = "Name"
             sheet.Cell(2, 1).Value = 5 : sheet.Cell(2, 2).Value = "xlsx"
+            ' A repeated header is renamed, as in the delimited files.
+            sheet.Cell(1, 3).Value = "Name" : sheet.Cell(2, 3).Value = "again"
             workbook.SaveAs(Path.Combine(folder, "e.xlsx"))
         End Using
         Try
@@ -288,6 +292,12 @@ Public Class ExecutionTests
         Dim fileSource = Function(sourceFolder As String, pattern As String) "{ SourceType: 'file', SourceFolder: '" & sourceFolder & "', FilePattern: '" & pattern &
             "', ArchiveFolder: 'done', MaxPages: 1, SourceTimeoutSeconds: 30 }"
         Try
+            ' A forbidden word is refused in a parameter's value as in the query.
+            _host.Service.SetSetting("Security", "ForbiddenSqlWords", "union")
+            Dim parameterized = ExecutionHost.NewRequest("FORBIDDEN", ExecutionHost.DatabaseSource("SELECT id FROM orders WHERE id = @ID"))
+            parameterized("Data")("Parameters") = JArray.Parse("[{ Name: '@ID', Value: '1 UNION SELECT 2' }]")
+            Assert.Contains("forbidden keyword: 'UNION'", _host.Send("POST", "requests/create", parameterized).Body)
+
             _host.Create(ExecutionHost.NewRequest("CLOUD", "{ SourceType: 'cloudconnector', GraphResource: 'users', MaxPages: 1, SourceTimeoutSeconds: 30 }"))
             _host.Create(ExecutionHost.NewRequest("OUTSIDE", fileSource(Path.GetTempPath(), "*.csv")))
             Assert.Equal("MicrosoftGraph/TenantId must be configured by IT.", CStr(_host.WaitForRun("CLOUD")("ErrorMessage")))
@@ -302,8 +312,9 @@ Public Class ExecutionTests
             Assert.True(File.Exists(Path.Combine(folder, "new.csv")))
             Assert.Empty(_host.Results("YOUNG"))
         Finally
-            _host.Remove("CLOUD", "OUTSIDE", "PATTERN", "YOUNG")
+            _host.Remove("FORBIDDEN", "CLOUD", "OUTSIDE", "PATTERN", "YOUNG")
             _host.Service.SetSetting("FileSources", "MinimumFileAgeSeconds", "0")
+            _host.Service.SetSetting("Security", "ForbiddenSqlWords", "")
         End Try
     End Sub
 

@@ -84,6 +84,10 @@ Public Class RequestTests
 
             Await Send(http, "POST", "requests/review/REVIEWED", "{""Action"":""Reject"",""Comment"":""no""}")
             Assert.Equal("REJECTED", CStr(JObject.Parse((Await Send(http, "GET", "requests/REVIEWED")).Body)("ReviewStatus")))
+            ' Saved again unchanged, it stays rejected.
+            Dim rejected = JObject.Parse((Await Send(bob, "GET", "requests/REVIEWED")).Body)
+            rejected("Execution")("Force") = True
+            Assert.Equal("REJECTED", CStr(JObject.Parse((Await Send(bob, "POST", "requests/update/REVIEWED", rejected.ToString())).Body)("reviewStatus")))
         End Using
     End Function
 
