@@ -141,8 +141,10 @@ Public Class FileRequestSourceHandler
                 ' "row" table.
                 If xml.Tables.Count = 0 Then xml.Tables.Add(New DataTable("row")) Else xml.Tables(0).TableName = "row"
                 Return xml
-            Case "xlsx", "xls"
+            Case "xlsx"
                 Return ReadWorkbook(filePath)
+            Case "xls"
+                Return ReadLegacyWorkbook(filePath)
             Case Else
                 Throw New NotSupportedException("File source format '" & format & "' is not supported.")
         End Select
@@ -227,6 +229,34 @@ Public Class FileRequestSourceHandler
                     Next
                     table.Rows.Add(row)
                 Next
+            End If
+        End Using
+        Dim result As New DataSet("RESULT")
+        result.Tables.Add(table)
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' ClosedXML opens only Open XML packages, so the binary .xls format is read with
+    ''' ExcelDataReader, with the header and row rules of ReadWorkbook.
+    ''' </summary>
+    Private Shared Function ReadLegacyWorkbook(path As String) As DataSet
+        Dim table As New DataTable("row")
+        Using stream = File.OpenRead(path), reader = ExcelDataReader.ExcelReaderFactory.CreateBinaryReader(stream)
+            If reader.Read() Then
+                For index As Integer = 0 To reader.FieldCount - 1
+                    Dim columnName As String = Convert.ToString(reader.GetValue(index))
+                    If String.IsNullOrWhiteSpace(columnName) Then columnName = "Column" & (index + 1)
+                    If table.Columns.Contains(columnName) Then columnName &= "_" & (index + 1)
+                    table.Columns.Add(columnName)
+                Next
+                While reader.Read()
+                    Dim row = table.NewRow()
+                    For index As Integer = 0 To table.Columns.Count - 1
+                        row(index) = Convert.ToString(reader.GetValue(index))
+                    Next
+                    If row.ItemArray.Any(Function(value) Not String.IsNullOrEmpty(CStr(value))) Then table.Rows.Add(row)
+                End While
             End If
         End Using
         Dim result As New DataSet("RESULT")

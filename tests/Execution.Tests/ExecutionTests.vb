@@ -85,6 +85,8 @@ Public Class ExecutionTests
             sheet.Cell(1, 3).Value = "Name" : sheet.Cell(2, 3).Value = "again"
             workbook.SaveAs(Path.Combine(folder, "e.xlsx"))
         End Using
+        ' f.xls is in the binary format: Id 6, Name "xls".
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "f.xls"), Path.Combine(folder, "f.xls"))
         Try
             _host.Create(ExecutionHost.NewRequest("FILE_MIX", "{ SourceType: 'file', SourceFolder: '" & folder & "', FilePattern: '*.*', ArchiveFolder: 'done',
                 ArchiveTimestampPosition: 'suffix', MaxPages: 1, SourceTimeoutSeconds: 30 }"))
@@ -92,10 +94,10 @@ Public Class ExecutionTests
             Assert.True(CBool(run("Success")), run.ToString())
 
             Dim rows = JArray.Parse(_host.Download(_host.Results("FILE_MIX").Single()))
-            Assert.Equal({"1:csv, quoted", "2:tab", "3:json", "4:xml", "5:xlsx"}, rows.Select(Function(row) CStr(row("Id")) & ":" & CStr(row("Name"))).OrderBy(Function(text) text))
+            Assert.Equal({"1:csv, quoted", "2:tab", "3:json", "4:xml", "5:xlsx", "6:xls"}, rows.Select(Function(row) CStr(row("Id")) & ":" & CStr(row("Name"))).OrderBy(Function(text) text))
             Assert.Empty(Directory.GetFiles(folder))
             Dim archived = Directory.GetFiles(Path.Combine(folder, "done")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToList()
-            Assert.Equal(5, archived.Count)
+            Assert.Equal(6, archived.Count)
             Assert.Matches("^a-\d{8}_\d{6}\.csv$", archived(0))
             ' The request was stored with the hash its reloaded definition gives: it stays approved.
             Assert.Equal("SELF_APPROVED", CStr(_host.Json("GET", "requests/FILE_MIX")("ReviewStatus")))
