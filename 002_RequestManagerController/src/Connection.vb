@@ -20,7 +20,7 @@ Public Class Connection
     ''' ErrorMessage, so callers must check the result.
     ''' </summary>
     Public Shared Function TestConnection(ByVal connectionString As String, ByVal provider As String) As ConnectionTestResult
-        Logger.pg.Warn(": TestConnection " & connectionString & " - " & provider)
+        Logger.pg.Warn(": TestConnection " & provider)
         Dim cRes As New ConnectionTestResult
         Try
             ' A missing provider counts as sqlserver and matching ignores case. For "file" the

@@ -75,6 +75,8 @@ Public Class AdministrationTests
             Dim result = JObject.Parse(failed.Body)
             Assert.False(CBool(result("success")))
             Assert.False(String.IsNullOrWhiteSpace(CStr(result("error"))))
+            ' The log names the provider, not the connection string and its password.
+            Assert.DoesNotContain("Pwd=none", (Await Send(http, "GET", "logfile/get/all")).Body)
             Assert.Equal(400, (Await Send(http, "POST", "connections/test", "{""Provider"":""MySql""}")).Status)
         End Using
     End Function
