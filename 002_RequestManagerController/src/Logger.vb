@@ -50,7 +50,7 @@ Public Class Logger
             l.Info("=== Logger class created ===")
             plInit = True
             ''' Create Custom Appender to log memory content
-            Appender = New MemoryAppender()
+            Appender = New BoundedMemoryAppender()
             Appender.Layout = BuildReadablePatternLayout()
             Appender.ActivateOptions()
             ''' Add appender to Root Logger
@@ -118,9 +118,9 @@ Public Class Logger
             Try
                 If String.IsNullOrWhiteSpace(candidate) Then Continue For
                 If File.Exists(candidate) Then
-                    ' The first existing candidate wins, and ConfigureAndWatch reloads it when the
-                    ' file changes. An exception on one candidate moves on to the next.
-                    XmlConfigurator.ConfigureAndWatch(New FileInfo(candidate))
+                    ' The first existing candidate wins, and it is read once: a reload would replace
+                    ' the appenders set up below. An exception on one candidate moves on to the next.
+                    XmlConfigurator.Configure(New FileInfo(candidate))
                     Try
                         appLog.Info("Logger: configured from " & candidate)
                     Catch
@@ -384,9 +384,6 @@ Public Class Logger
             For Each item As IAppender In repository.Root.Appenders
                 If TypeOf item Is FileAppender Then
                     Dim _appender As FileAppender = DirectCast(item, FileAppender)
-                    ' Reading this property reactivates the first file appender found, so its file
-                    ' is reopened on every read.
-                    _appender.ActivateOptions()
                     Return _appender.File
                 End If
             Next
@@ -469,6 +466,23 @@ Public Class Logger
             ' Clearing these lets a later InitLogger build everything again.
             Appender = Nothing
             plInit = False
+        End SyncLock
+    End Sub
+End Class
+
+''' <summary>
+''' Keeps only the newest MaxEvents events, so the memory log does not grow for the life of the
+''' service.
+''' </summary>
+Public Class BoundedMemoryAppender
+    Inherits MemoryAppender
+
+    Private Const MaxEvents As Integer = 1000
+
+    Protected Overrides Sub Append(loggingEvent As log4net.Core.LoggingEvent)
+        MyBase.Append(loggingEvent)
+        SyncLock m_eventsList.SyncRoot
+            If m_eventsList.Count > MaxEvents Then m_eventsList.RemoveRange(0, m_eventsList.Count - MaxEvents)
         End SyncLock
     End Sub
 End Class

@@ -57,7 +57,8 @@ Public Class SecretsAndLoggingTests
         Logger.Log.Debug(hidden)
         Logger.Logger.Warn(second)
 
-        ' The file appender writes where Logging/LogFilePath says; the content follows its name.
+        ' The file appender writes where Logging/LogFilePath says; the content follows its name. Reading
+        ' it keeps the lines, though Logging/AppendToFile is false in the test settings.
         Dim content = Logger.getLogContent()
         Assert.Matches("^.*Logs.RM\.txt\r\n\r\n", content)
         Assert.Contains(first, content)
@@ -69,5 +70,30 @@ Public Class SecretsAndLoggingTests
         Assert.Contains("WARN", last)
         Assert.Contains(second, last)
         Assert.Empty(Logger.getLogContent(0))
+        ' It keeps the newest 1000 lines, not every line since the start.
+        For i = 1 To 1000
+            Logger.Log.Info("D5-filler")
+        Next
+        Assert.Equal(1000, Logger.Appender.GetEvents().Length)
+    End Sub
+
+    <Fact>
+    Public Sub D5_LogStaysInMemoryAndFileAfterLog4netConfigChanges()
+        Dim config = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Logging", "log4net.config")
+        Directory.CreateDirectory(Path.GetDirectoryName(config))
+        File.WriteAllText(config, "<configuration><log4net><root><level value=""WARN"" /></root></log4net></configuration>")
+        Try
+            Logger.ShutdownLogging()
+            Logger.InitLogger()
+            File.WriteAllText(config, "<configuration><log4net><root><level value=""INFO"" /></root></log4net></configuration>")
+            ' Time for a watcher of the file to react.
+            Threading.Thread.Sleep(2000)
+            Dim line = "D5-after-update-" & Guid.NewGuid().ToString("N")
+            Logger.Log.Warn(line)
+            Assert.Contains(line, Assert.Single(Logger.getLogContent(1)))
+            Assert.Contains(line, Logger.getLogContent())
+        Finally
+            File.Delete(config)
+        End Try
     End Sub
 End Class
