@@ -153,6 +153,9 @@ Public Class EmailResolver
             Return String.Empty
         End If
 
+        Dim rootDseEntry As Object = Nothing
+        Dim searchRoot As Object = Nothing
+        Dim searcher As Object = Nothing
         Try
             ' With throwOnError False, Type.GetType returns Nothing instead of throwing when
             ' the assembly or type can't be loaded. The probe then returns "" and the next
@@ -186,7 +189,7 @@ Public Class EmailResolver
                 ' With no configured path, the search root is built from RootDSE's
                 ' defaultNamingContext. A missing or empty value returns "". Bind errors are
                 ' caught below.
-                Dim rootDseEntry = Activator.CreateInstance(directoryEntryType, New Object() {"LDAP://RootDSE"})
+                rootDseEntry = Activator.CreateInstance(directoryEntryType, New Object() {"LDAP://RootDSE"})
                 Dim rootDseProps = rootDseEntry.GetType().GetProperty("Properties", BindingFlags.Public Or BindingFlags.Instance).GetValue(rootDseEntry)
                 Dim rootDseProp = rootDseProps.GetType().InvokeMember("Item", BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.GetProperty, Nothing, rootDseProps, New Object() {"defaultNamingContext"})
                 If rootDseProp Is Nothing Then
@@ -200,8 +203,8 @@ Public Class EmailResolver
             End If
 
             Dim adSearchTimeoutSeconds = GetActiveDirectorySearchTimeoutSeconds()
-            Dim searchRoot = Activator.CreateInstance(directoryEntryType, New Object() {searchRootPath})
-            Dim searcher = Activator.CreateInstance(directorySearcherType, New Object() {searchRoot})
+            searchRoot = Activator.CreateInstance(directoryEntryType, New Object() {searchRootPath})
+            searcher = Activator.CreateInstance(directorySearcherType, New Object() {searchRoot})
             directorySearcherType.GetProperty("PageSize").SetValue(searcher, 100)
             Dim adTimeout = TimeSpan.FromSeconds(adSearchTimeoutSeconds)
             Dim clientTimeoutProp = directorySearcherType.GetProperty("ClientTimeout")
@@ -264,6 +267,14 @@ Public Class EmailResolver
             ' Failures are logged at Debug, not Warn, because the caller goes on to the local
             ' machine probe.
             Logger.Log.Debug("EmailResolver.TryResolveEmailFromActiveDirectory: lookup failed for [" & username & "] - " & ex.Message)
+        Finally
+            ' The searcher does not dispose its search root, so each object is disposed here.
+            Try
+                For Each created In {searcher, searchRoot, rootDseEntry}
+                    If created IsNot Nothing Then DirectCast(created, IDisposable).Dispose()
+                Next
+            Catch
+            End Try
         End Try
 
         Return String.Empty
@@ -356,8 +367,9 @@ Public Class EmailResolver
             Return String.Empty
         End If
 
+        Dim currentIdentity As WindowsIdentity = Nothing
         Try
-            Dim currentIdentity = WindowsIdentity.GetCurrent()
+            currentIdentity = WindowsIdentity.GetCurrent()
             If currentIdentity Is Nothing OrElse String.IsNullOrWhiteSpace(currentIdentity.Name) Then
                 Return String.Empty
             End If
@@ -396,6 +408,8 @@ Public Class EmailResolver
             Next
         Catch ex As Exception
             Logger.Log.Debug("EmailResolver.TryResolveEmailFromCurrentWindowsIdentity: failed for [" & username & "] - " & ex.Message)
+        Finally
+            If currentIdentity IsNot Nothing Then currentIdentity.Dispose()
         End Try
 
         Return String.Empty

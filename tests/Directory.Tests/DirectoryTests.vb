@@ -21,6 +21,11 @@ Public Class DirectoryTests
         Return Await http.PostAsync("administration/user", New StringContent(New JObject From {{"Username", username}, {"Email", "ignored@example.test"}}.ToString()))
     End Function
 
+    Private Shared Function OpenDirectoryConnections() As Integer
+        ' Established connections to slapd's port 389 (0185 in hex), counted on the client side.
+        Return File.ReadAllLines("/proc/net/tcp").Select(Function(line) line.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)).Count(Function(f) f(2).EndsWith(":0185") AndAlso f(3) = "01")
+    End Function
+
     <Fact>
     Public Async Function LocalMachine_SearchesLocalAccountsAndAddsOne() As Task
         Using host = StartHost("LocalMachine"), http = host.Client()
@@ -46,7 +51,10 @@ Public Class DirectoryTests
         Using host = StartHost("ActiveDirectory"), http = host.Client()
             ' A mail's addresses from the directory: bob's mail, dave's principal name (he has no mail).
             ' Asked first, as in a service that has not searched yet (this test runs first in the class).
+            Dim connections = OpenDirectoryConnections()
             Assert.Equal({"bob@requestmanager.test", "dave@requestmanager.test"}, EmailResolver.ResolveRecipientEmailAddresses({"bob", "dave"}).OrderBy(Function(m) m))
+            ' The lookups leave no directory connection open.
+            Assert.Equal(connections, OpenDirectoryConnections())
 
             ' sAMAccountName and userPrincipalName match by prefix, displayName anywhere; carol is disabled.
             Dim found = JArray.Parse(Await http.GetStringAsync("administration/directory/users?q=ar"))
