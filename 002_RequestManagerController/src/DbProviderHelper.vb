@@ -112,7 +112,8 @@ Public NotInheritable Class DbProviderHelper
                     Catch
                         nData = 0
                     End Try
-                    If (nData > 0) Then
+                    ' The Data entries belong to the exception, so they follow the last error only.
+                    If (nData > 0 AndAlso i = nMessage - 1) Then
                         sb &= "DATA: "
                         ' Entries are written as a quoted key followed directly by the value, with
                         ' no separator: key "a" with value 1 gives 'a'1.
