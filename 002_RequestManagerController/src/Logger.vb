@@ -384,6 +384,9 @@ Public Class Logger
             For Each item As IAppender In repository.Root.Appenders
                 If TypeOf item Is FileAppender Then
                     Dim _appender As FileAppender = DirectCast(item, FileAppender)
+                    ' Reading this property reactivates the first file appender found when it appends,
+                    ' so its file is reopened on every read. Without appending, reopening would empty it.
+                    If _appender.AppendToFile Then _appender.ActivateOptions()
                     Return _appender.File
                 End If
             Next
