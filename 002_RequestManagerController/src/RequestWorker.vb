@@ -425,6 +425,18 @@ Public Class RequestWorker
                     _lastExecutionDurationMilliseconds = CLng((_lastExecutionCompletedAtUtc.Value - _currentExecutionStartedAtUtc.Value).TotalMilliseconds)
                 End If
                 _currentExecutionStartedAtUtc = Nothing
+                ' An edit made during the cycle rebuilds the instance only now that the cycle
+                ' is done with it. If the rebuild throws, the current instance stays in place.
+                If _rebuildAfterCycle Then
+                    _rebuildAfterCycle = False
+                    Try
+                        Dim previousRequests = _cachedDataRequests
+                        _cachedDataRequests = New DataRequests()
+                        previousRequests?.Dispose()
+                    Catch ex As Exception
+                        Logger.pg.[Error](Me.[GetType]().Name & ": Failed to rebuild DataRequests after the execution cycle", ex)
+                    End Try
+                End If
             End SyncLock
         End Try
     End Sub
@@ -498,11 +510,15 @@ Public Class RequestWorker
     Public Function GetRequestList() As List(Of RequestListItem) Implements IRequestWorker.GetRequestList
         Try
             ' Use the cached DataRequests instance for consistency
-            If _cachedDataRequests Is Nothing Then
+            Dim currentRequests As DataRequests
+            SyncLock _lock
+                currentRequests = _cachedDataRequests
+            End SyncLock
+            If currentRequests Is Nothing Then
                 Return New List(Of RequestListItem)()
             End If
 
-            Dim resultList As List(Of RequestListItem) = _cachedDataRequests.GetRequestListInfo()
+            Dim resultList As List(Of RequestListItem) = currentRequests.GetRequestListInfo()
 
             Return resultList
         Catch ex As Exception
@@ -526,11 +542,15 @@ Public Class RequestWorker
     Public Function GetRequestDetails(requestKey As String) As RequestDetails Implements IRequestWorker.GetRequestDetails
         Try
             ' Use the cached DataRequests instance for consistency
-            If _cachedDataRequests Is Nothing Then
+            Dim currentRequests As DataRequests
+            SyncLock _lock
+                currentRequests = _cachedDataRequests
+            End SyncLock
+            If currentRequests Is Nothing Then
                 Throw New InvalidOperationException("DataRequests not initialized")
             End If
 
-            Dim result As RequestDetails = _cachedDataRequests.GetRequestDetailsInfo(requestKey)
+            Dim result As RequestDetails = currentRequests.GetRequestDetailsInfo(requestKey)
             Return result
         Catch ex As Exception
             Logger.pg.[Error](Me.[GetType]().Name & ": GetRequestDetails failed for key [" & requestKey & "]", ex)
@@ -621,6 +641,11 @@ Public Class RequestWorker
 #End Region
 
     Private _cachedDataRequests As DataRequests
+    ''' <summary>
+    ''' Set under _lock by an edit made while a cycle runs; the cycle then rebuilds the instance
+    ''' when it ends.
+    ''' </summary>
+    Private _rebuildAfterCycle As Boolean
 
     ''' <summary>
     ''' Only the two history keys in the DataRequests section reconfigure the cleanup timer. The
@@ -735,8 +760,9 @@ Public Class RequestWorker
         Return defaultValue
     End Function
     ''' <summary>
-    ''' After a successful write, the cached instance is disposed and rebuilt so that later
-    ''' cycles and reads load the stored changes. If the write throws, the old instance stays in
+    ''' After a successful write, the cached instance is rebuilt so that later cycles and reads
+    ''' load the stored changes, and the old one is then disposed; while a cycle runs, the cycle
+    ''' does this when it ends. If the write or the rebuild throws, the old instance stays in
     ''' place.
     ''' </summary>
     Public Sub UpdateRequest(request As RequestDetails) Implements IRequestWorker.UpdateRequest
@@ -750,8 +776,13 @@ Public Class RequestWorker
                     Throw New InvalidOperationException("DataRequests not initialized")
                 End If
                 _cachedDataRequests.UpdateRequest(request)
-                _cachedDataRequests?.Dispose()
-                _cachedDataRequests = New DataRequests()
+                If _isBusy Then
+                    _rebuildAfterCycle = True
+                Else
+                    Dim previousRequests = _cachedDataRequests
+                    _cachedDataRequests = New DataRequests()
+                    previousRequests.Dispose()
+                End If
             Catch ex As Exception
                 Logger.pg.[Error](Me.[GetType]().Name & ": UpdateRequest failed for key [" & request.Key & "] - " & ex.Message, ex)
                 Throw ex
@@ -775,8 +806,13 @@ Public Class RequestWorker
 
                 ' The same rebuild-after-write rule applies as in UpdateRequest.
                 _cachedDataRequests.UpdateRequestReviewStatus(requestKey, reviewStatus, approver, comment)
-                _cachedDataRequests?.Dispose()
-                _cachedDataRequests = New DataRequests()
+                If _isBusy Then
+                    _rebuildAfterCycle = True
+                Else
+                    Dim previousRequests = _cachedDataRequests
+                    _cachedDataRequests = New DataRequests()
+                    previousRequests.Dispose()
+                End If
             Catch ex As Exception
                 Logger.pg.[Error](Me.[GetType]().Name & ": UpdateRequestReviewStatus failed for key [" &
                               requestKey & "] - " & ex.Message, ex)
@@ -802,8 +838,13 @@ Public Class RequestWorker
                 End If
 
                 _cachedDataRequests.UpdateSharing(requestKey, sharing)
-                _cachedDataRequests?.Dispose()
-                _cachedDataRequests = New DataRequests()
+                If _isBusy Then
+                    _rebuildAfterCycle = True
+                Else
+                    Dim previousRequests = _cachedDataRequests
+                    _cachedDataRequests = New DataRequests()
+                    previousRequests.Dispose()
+                End If
             Catch ex As Exception
                 Logger.pg.[Error](Me.[GetType]().Name & ": UpdateSharing failed for key [" & requestKey & "] - " & ex.Message, ex)
                 Throw
@@ -822,8 +863,13 @@ Public Class RequestWorker
                 End If
 
                 _cachedDataRequests.AddRequest(request)
-                _cachedDataRequests?.Dispose()
-                _cachedDataRequests = New DataRequests()
+                If _isBusy Then
+                    _rebuildAfterCycle = True
+                Else
+                    Dim previousRequests = _cachedDataRequests
+                    _cachedDataRequests = New DataRequests()
+                    previousRequests.Dispose()
+                End If
             Catch ex As Exception
                 Logger.pg.[Error](Me.[GetType]().Name & ": AddRequest failed for key [" & request.Key & "] - " & ex.Message, ex)
                 Throw ex
@@ -843,8 +889,13 @@ Public Class RequestWorker
                 End If
 
                 _cachedDataRequests.DeleteRequest(requestKey, deletedBy)
-                _cachedDataRequests?.Dispose()
-                _cachedDataRequests = New DataRequests()
+                If _isBusy Then
+                    _rebuildAfterCycle = True
+                Else
+                    Dim previousRequests = _cachedDataRequests
+                    _cachedDataRequests = New DataRequests()
+                    previousRequests.Dispose()
+                End If
             Catch ex As Exception
                 Logger.pg.[Error](Me.[GetType]().Name & ": DeleteRequest failed for key [" & requestKey & "] - " & ex.Message, ex)
                 Throw ex

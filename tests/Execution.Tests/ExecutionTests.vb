@@ -1,6 +1,6 @@
 Imports ClosedXML.Excel
 
-' E1–E7, E9, E10, S12: requests made through /requests/create, run by the service's worker on its
+' E1–E7, E9, E10, S9, S12: requests made through /requests/create, run by the service's worker on its
 ' schedule (Force, or a due window) against MariaDB, the web stand-in and local folders.
 <Collection("execution")>
 Public Class ExecutionTests
@@ -25,6 +25,28 @@ Public Class ExecutionTests
             Assert.Empty(_host.Results("DB_MAIL"))
         Finally
             _host.Remove("DB_MAIL")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub E1_S9_RequestAddedWhileACycleRunsLetsItsRunFinish()
+        Try
+            _host.Create(ExecutionHost.NewRequest("DB_SLOW", ExecutionHost.DatabaseSource("SELECT SLEEP(6) AS pause")))
+            ' The same cycle still running a second later is the slow one.
+            Dim started As String = Nothing
+            Dim deadline = DateTime.UtcNow.AddSeconds(30)
+            Do
+                Dim current = _host.Json("GET", "controller/status")("CurrentExecutionStartedAtUtc").ToString()
+                If current <> "" AndAlso current = started Then Exit Do
+                started = current
+                Assert.True(DateTime.UtcNow < deadline, "no cycle ran DB_SLOW")
+                Thread.Sleep(1000)
+            Loop
+            _host.Create(ExecutionHost.NewRequest("DB_ADDED", ExecutionHost.DatabaseSource("SELECT id FROM orders")))
+            Dim run = _host.WaitForRun("DB_SLOW", seconds:=20)
+            Assert.True(CBool(run("Success")), run.ToString())
+        Finally
+            _host.Remove("DB_SLOW", "DB_ADDED")
         End Try
     End Sub
 
