@@ -207,26 +207,32 @@ Public Class Settings
             Throw New ArgumentException("Invalid key format. Expected Section-Key or Section/Key")
         End If
 
-        Dim oXML As XmlDocument = XmlFileHelper.LoadXmlDocument(configFilePath)
-        Dim sXPath As String = "//Settings/Section[@name='" & EscapeXmlAttribute(sectionName) & "']/Setting[@key='" & EscapeXmlAttribute(settingKey) & "']"
-        Dim oNode As XmlNode = oXML.SelectSingleNode(sXPath)
-        ' Only existing settings are updated; a missing section or setting is never created.
-        If oNode Is Nothing Then
-            Throw New Exception($"Setting not found: {sectionName}/{settingKey}")
-        End If
+        ' The write lock is held from load to reload, so a concurrent change is not lost.
+        configLock.EnterWriteLock()
+        Try
+            Dim oXML As XmlDocument = XmlFileHelper.LoadXmlDocument(configFilePath)
+            Dim sXPath As String = "//Settings/Section[@name=" & XPathLiteral(sectionName) & "]/Setting[@key=" & XPathLiteral(settingKey) & "]"
+            Dim oNode As XmlNode = oXML.SelectSingleNode(sXPath)
+            ' Only existing settings are updated; a missing section or setting is never created.
+            If oNode Is Nothing Then
+                Throw New Exception($"Setting not found: {sectionName}/{settingKey}")
+            End If
 
-        Dim oAttr As XmlAttribute = oNode.Attributes("value")
-        If oAttr Is Nothing Then
-            oAttr = oXML.CreateAttribute("value")
-            oNode.Attributes.Append(oAttr)
-        End If
-        ' Nothing is stored as an empty value.
-        oAttr.Value = If(tsValue Is Nothing, "", tsValue)
+            Dim oAttr As XmlAttribute = oNode.Attributes("value")
+            If oAttr Is Nothing Then
+                oAttr = oXML.CreateAttribute("value")
+                oNode.Attributes.Append(oAttr)
+            End If
+            ' Nothing is stored as an empty value.
+            oAttr.Value = If(tsValue Is Nothing, "", tsValue)
 
-        XmlFileHelper.SaveXmlDocumentAtomic(oXML, configFilePath)
-        ' Reloads explicitly rather than relying on the write-time check, so the new value is
-        ' visible on the next lookup.
-        ReloadConfig()
+            XmlFileHelper.SaveXmlDocumentAtomic(oXML, configFilePath)
+            ' Reloads explicitly rather than relying on the write-time check, so the new value is
+            ' visible on the next lookup.
+            ReloadConfig()
+        Finally
+            configLock.ExitWriteLock()
+        End Try
     End Sub
 
     ''' <summary>
@@ -243,12 +249,13 @@ Public Class Settings
             plLoaded = False
             poConfig.Clear()
             Logger.pg.Info("Config: Clearing cache and reloading configuration")
+
+            ' Reinitialize the config before the lock is released, so no lookup sees the empty
+            ' cache
+            InitConfig()
         Finally
             configLock.ExitWriteLock()
         End Try
-
-        ' Reinitialize the config
-        InitConfig()
     End Sub
 
     ''' <summary>
@@ -418,9 +425,13 @@ Public Class Settings
         End If
     End Sub
 
-    Private Shared Function EscapeXmlAttribute(ByVal value As String) As String
-        If String.IsNullOrEmpty(value) Then Return ""
-        Return value.Replace("&", "&amp;").Replace("'", "&apos;").Replace("""", "&quot;").Replace("<", "&lt;").Replace(">", "&gt;")
+    ''' <summary>
+    ''' XPath decodes no entities, so the value is quoted as is; one holding an apostrophe is
+    ''' joined with concat.
+    ''' </summary>
+    Private Shared Function XPathLiteral(ByVal value As String) As String
+        If Not value.Contains("'") Then Return "'" & value & "'"
+        Return "concat('" & value.Replace("'", "',""'"",'") & "')"
     End Function
 
 End Class
