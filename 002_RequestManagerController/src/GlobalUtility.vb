@@ -16,6 +16,9 @@ Public Class GlobalUtility
             ' resolution the same folder is returned for the rest of the process.
             If psXmlConfigDir = String.Empty Then
                 Dim lsConfiguredPath As String = String.Empty
+                ' The folder is completed in a local and published last, so another thread
+                ' never sees it without its trailing backslash.
+                Dim lsConfigDir As String
 
                 ' Any failure reading app settings is treated as having no configured path.
                 Try
@@ -32,26 +35,27 @@ Public Class GlobalUtility
                     ' The XmlConfig folder under the base directory is used only if it already
                     ' holds Settings.xml. Otherwise the wider search runs.
                     If IO.File.Exists(IO.Path.Combine(lsDefaultConfigDir, "Settings.xml")) Then
-                        psXmlConfigDir = lsDefaultConfigDir
+                        lsConfigDir = lsDefaultConfigDir
                     Else
-                        psXmlConfigDir = ResolveConfigDirectory(String.Empty)
+                        lsConfigDir = ResolveConfigDirectory(String.Empty)
                     End If
                 Else
                     ' A configured path still goes through the search. If it lacks Settings.xml,
                     ' another candidate that has one takes its place.
-                    psXmlConfigDir = ResolveConfigDirectory(lsConfiguredPath)
+                    lsConfigDir = ResolveConfigDirectory(lsConfiguredPath)
                 End If
 
                 ' The trailing backslash lets callers append a file name directly.
-                If Not psXmlConfigDir.EndsWith("\") Then
-                    psXmlConfigDir = psXmlConfigDir & "\"
+                If Not lsConfigDir.EndsWith("\") Then
+                    lsConfigDir = lsConfigDir & "\"
                 End If
 
                 ' The returned folder is created if missing, so callers can write into it. This
                 ' covers the case where no candidate held Settings.xml.
-                If Not IO.Directory.Exists(psXmlConfigDir) Then
-                    IO.Directory.CreateDirectory(psXmlConfigDir)
+                If Not IO.Directory.Exists(lsConfigDir) Then
+                    IO.Directory.CreateDirectory(lsConfigDir)
                 End If
+                psXmlConfigDir = lsConfigDir
 
             End If
 
