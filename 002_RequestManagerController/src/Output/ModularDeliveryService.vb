@@ -149,7 +149,7 @@ Namespace Output
 
             Select Case destination.Type.Trim().ToLowerInvariant()
                 ' Teams posts only text, so its format is never checked.
-                Case "teams", "email"
+                Case "teams"
                 Case Else
                     Dim requestedFormat = (If(destination.Format, String.Empty)).Trim()
                     If Not String.IsNullOrWhiteSpace(requestedFormat) AndAlso
