@@ -760,6 +760,19 @@ Public Class RequestWorker
         Return defaultValue
     End Function
     ''' <summary>
+    ''' Called under _lock after a successful write. While a cycle runs, the cycle rebuilds the
+    ''' instance when it ends; otherwise the new instance is built before the old one is disposed.
+    ''' </summary>
+    Private Sub RebuildAfterWrite()
+        If _isBusy Then
+            _rebuildAfterCycle = True
+        Else
+            Dim previousRequests = _cachedDataRequests
+            _cachedDataRequests = New DataRequests()
+            previousRequests.Dispose()
+        End If
+    End Sub
+    ''' <summary>
     ''' After a successful write, the cached instance is rebuilt so that later cycles and reads
     ''' load the stored changes, and the old one is then disposed; while a cycle runs, the cycle
     ''' does this when it ends. If the write or the rebuild throws, the old instance stays in
@@ -776,13 +789,7 @@ Public Class RequestWorker
                     Throw New InvalidOperationException("DataRequests not initialized")
                 End If
                 _cachedDataRequests.UpdateRequest(request)
-                If _isBusy Then
-                    _rebuildAfterCycle = True
-                Else
-                    Dim previousRequests = _cachedDataRequests
-                    _cachedDataRequests = New DataRequests()
-                    previousRequests.Dispose()
-                End If
+                RebuildAfterWrite()
             Catch ex As Exception
                 Logger.pg.[Error](Me.[GetType]().Name & ": UpdateRequest failed for key [" & request.Key & "] - " & ex.Message, ex)
                 Throw ex
@@ -806,13 +813,7 @@ Public Class RequestWorker
 
                 ' The same rebuild-after-write rule applies as in UpdateRequest.
                 _cachedDataRequests.UpdateRequestReviewStatus(requestKey, reviewStatus, approver, comment)
-                If _isBusy Then
-                    _rebuildAfterCycle = True
-                Else
-                    Dim previousRequests = _cachedDataRequests
-                    _cachedDataRequests = New DataRequests()
-                    previousRequests.Dispose()
-                End If
+                RebuildAfterWrite()
             Catch ex As Exception
                 Logger.pg.[Error](Me.[GetType]().Name & ": UpdateRequestReviewStatus failed for key [" &
                               requestKey & "] - " & ex.Message, ex)
@@ -838,13 +839,7 @@ Public Class RequestWorker
                 End If
 
                 _cachedDataRequests.UpdateSharing(requestKey, sharing)
-                If _isBusy Then
-                    _rebuildAfterCycle = True
-                Else
-                    Dim previousRequests = _cachedDataRequests
-                    _cachedDataRequests = New DataRequests()
-                    previousRequests.Dispose()
-                End If
+                RebuildAfterWrite()
             Catch ex As Exception
                 Logger.pg.[Error](Me.[GetType]().Name & ": UpdateSharing failed for key [" & requestKey & "] - " & ex.Message, ex)
                 Throw
@@ -863,13 +858,7 @@ Public Class RequestWorker
                 End If
 
                 _cachedDataRequests.AddRequest(request)
-                If _isBusy Then
-                    _rebuildAfterCycle = True
-                Else
-                    Dim previousRequests = _cachedDataRequests
-                    _cachedDataRequests = New DataRequests()
-                    previousRequests.Dispose()
-                End If
+                RebuildAfterWrite()
             Catch ex As Exception
                 Logger.pg.[Error](Me.[GetType]().Name & ": AddRequest failed for key [" & request.Key & "] - " & ex.Message, ex)
                 Throw ex
@@ -889,13 +878,7 @@ Public Class RequestWorker
                 End If
 
                 _cachedDataRequests.DeleteRequest(requestKey, deletedBy)
-                If _isBusy Then
-                    _rebuildAfterCycle = True
-                Else
-                    Dim previousRequests = _cachedDataRequests
-                    _cachedDataRequests = New DataRequests()
-                    previousRequests.Dispose()
-                End If
+                RebuildAfterWrite()
             Catch ex As Exception
                 Logger.pg.[Error](Me.[GetType]().Name & ": DeleteRequest failed for key [" & requestKey & "] - " & ex.Message, ex)
                 Throw ex
