@@ -90,6 +90,10 @@ Public Class AdministrationTests
             Assert.Equal({"t.html"}, JArray.Parse((Await Send(http, "GET", "administration/files?type=html-template")).Body).Select(Function(f) CStr(f("Name"))))
             Assert.Equal((200, """" & content & """"), Await Send(http, "GET", "administration/files/html-template:t.html"))
 
+            ' Any event handler attribute is active content.
+            Dim active = Convert.ToBase64String(Encoding.UTF8.GetBytes("<img src=""x.png"" onclick =""go()"">"))
+            Assert.Equal(400, (Await Send(http, "POST", "administration/files", upload.Replace(content, active).Replace("t.html", "a.html"))).Status)
+
             ' A file used by a request can be neither replaced nor deleted.
             Dim definition = JObject.Parse(RequestJson("USES_FILE"))
             definition("Output")("HtmlTemplateFile") = "html-template:t.html"

@@ -75,7 +75,8 @@ Namespace Administration
 
             Dim windowsReserved As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
                 "con", "prn", "aux", "nul",
-                "com1", "com2", "com3", "com4", "lpt1", "lpt2", "lpt3"
+                "com1", "com2", "com3", "com4", "com5", "com6", "com7", "com8", "com9",
+                "lpt1", "lpt2", "lpt3", "lpt4", "lpt5", "lpt6", "lpt7", "lpt8", "lpt9"
             }
 
             ' Only the last extension is removed, so "CON.txt" is rejected. Comparison ignores
@@ -122,6 +123,11 @@ Namespace Administration
                     Throw New ArgumentException("Managed templates cannot contain active content ('" & marker & "').")
                 End If
             Next
+            ' Any event handler attribute (on...=) inside a tag, with or without spaces before "=".
+            Dim handler = System.Text.RegularExpressions.Regex.Match(text, "<[^>]*[\s/""'](on[a-z]+)\s*=", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            If handler.Success Then
+                Throw New ArgumentException("Managed templates cannot contain active content ('" & handler.Groups(1).Value & "=').")
+            End If
         End Sub
     End Class
 End Namespace
