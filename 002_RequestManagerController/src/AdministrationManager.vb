@@ -1204,6 +1204,10 @@ Public Class AdministrationManager
         leftWithoutDomain = leftWithoutDomain.Split("@"c).FirstOrDefault()
         rightWithoutDomain = rightWithoutDomain.Split("@"c).FirstOrDefault()
 
+        ' Short names match only when at most one side names a domain or mail suffix; two
+        ' different qualified names are different accounts.
+        If leftWithoutDomain <> left AndAlso rightWithoutDomain <> right Then Return False
+
         Return Not String.IsNullOrWhiteSpace(leftWithoutDomain) AndAlso String.Equals(leftWithoutDomain, rightWithoutDomain, StringComparison.OrdinalIgnoreCase)
     End Function
 

@@ -94,6 +94,14 @@ Public Class AdministrationTests
             Dim active = Convert.ToBase64String(Encoding.UTF8.GetBytes("<img src=""x.png"" onclick =""go()"">"))
             Assert.Equal(400, (Await Send(http, "POST", "administration/files", upload.Replace(content, active).Replace("t.html", "a.html"))).Status)
 
+            ' A user of another domain with the same short name is not the owner.
+            Using ann = host.Client("CORP\ann"), otherAnn = host.Client("OTHER\ann")
+                Assert.Equal(200, (Await Send(ann, "POST", "administration/files", upload.Replace("t.html", "ann.html"))).Status)
+                Assert.Equal("[]", (Await Send(otherAnn, "GET", "administration/files")).Body)
+                Assert.Equal(403, (Await Send(otherAnn, "DELETE", "administration/files/html-template:ann.html")).Status)
+                Assert.Equal(200, (Await Send(ann, "DELETE", "administration/files/html-template:ann.html")).Status)
+            End Using
+
             ' A file used by a request can be neither replaced nor deleted.
             Dim definition = JObject.Parse(RequestJson("USES_FILE"))
             definition("Output")("HtmlTemplateFile") = "html-template:t.html"
