@@ -636,8 +636,8 @@ Public Class AdministrationManager
     End Sub
 
     ''' <summary>
-    ''' Returns 0 for a blank id, a missing payload or any error. An id rejected by
-    ''' EscapeXmlAttribute also gives 0.
+    ''' Returns 0 for a blank id or a missing payload. Any error, an id rejected by
+    ''' EscapeXmlAttribute included, is logged and rethrown.
     ''' </summary>
     Private Shared Function CountRequestsUsingConnection(ByVal connectionId As String) As Integer
         Try
@@ -659,14 +659,14 @@ Public Class AdministrationManager
             Return nodes.Count
         Catch ex As Exception
             Logger.Log.Error($"AdministrationManager.CountRequestsUsingConnection: {ex.Message}")
-            Return 0
+            Throw
         End Try
     End Function
 
     ''' <summary>
-    ''' Errors are logged here and never rethrown, so DeleteConnection goes on to delete the
-    ''' connection even if this copy failed. A failure on one request is logged and skipped, and
-    ''' the whole document is saved once after the loop.
+    ''' A failure to load or save the payload is logged and rethrown, so DeleteConnection keeps
+    ''' the connection. A failure on one request is logged and skipped, and the whole document is
+    ''' saved once after the loop.
     ''' </summary>
     Private Shared Sub SaveConnectionDetailsToRequests(ByVal connectionId As String, ByVal connection As ConnectionData)
         Try
@@ -727,6 +727,7 @@ Public Class AdministrationManager
             End If
         Catch ex As Exception
             Logger.Log.Error($"AdministrationManager.SaveConnectionDetailsToRequests: {ex.Message}")
+            Throw
         End Try
     End Sub
 
@@ -895,7 +896,7 @@ Public Class AdministrationManager
             .Key = fileKey,
             .Name = fileName,
             .Type = fileType,
-            .Owner = currentUsername,
+            .Owner = If(metadata IsNot Nothing, metadata.Owner, currentUsername),
             .UpdatedOn = DateTime.UtcNow.ToString("o"),
             .UpdatedBy = currentUsername,
             .CanManage = True,
