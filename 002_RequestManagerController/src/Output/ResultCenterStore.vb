@@ -117,6 +117,8 @@ Namespace Output
 
         Public Function Delete(id As String) As Boolean
             ValidateId(id)
+            ' Stored ids are lower-case, as Guid "N" writes them.
+            id = id.ToLowerInvariant()
             SyncLock _syncRoot
                 Dim document = LoadIndex()
                 ' The index entry is removed and saved before the file is deleted. A failed save
