@@ -807,7 +807,13 @@ Friend Class SqlRepositoryStore
                     ' The whole table is replaced: every stored request is deleted and the
                     ' rows are rebuilt from rawXml in one transaction. Invalid XML, or two
                     ' requests with the same Key (a primary key violation), rolls back the
-                    ' delete too. Blank rawXml leaves the table empty.
+                    ' delete too. Blank rawXml leaves the table empty. The sharing rows go with
+                    ' the delete (ON DELETE CASCADE), so they are kept aside first and put back
+                    ' for every request saved again.
+                    Using cmdKeep As New SqlCommand("SELECT RequestKey, GroupId, GroupName INTO #KeptSharingGroups FROM Rqm_RequestSharingGroups; SELECT RequestKey, Username, Access INTO #KeptSharingUsers FROM Rqm_RequestSharingUsers", conn, tx)
+                        cmdKeep.ExecuteNonQuery()
+                    End Using
+
                     Using cmdDelete As New SqlCommand("DELETE FROM Rqm_DataRequests", conn, tx)
                         cmdDelete.ExecuteNonQuery()
                     End Using
@@ -856,6 +862,11 @@ Friend Class SqlRepositoryStore
                                     requestCmd.ExecuteNonQuery()
                                 End Using
 
+                                Using restoreCmd As New SqlCommand("INSERT INTO Rqm_RequestSharingGroups(RequestKey, GroupId, GroupName) SELECT RequestKey, GroupId, GroupName FROM #KeptSharingGroups WHERE RequestKey=@RequestKey; INSERT INTO Rqm_RequestSharingUsers(RequestKey, Username, Access) SELECT RequestKey, Username, Access FROM #KeptSharingUsers WHERE RequestKey=@RequestKey", conn, tx)
+                                    restoreCmd.Parameters.AddWithValue("@RequestKey", key)
+                                    restoreCmd.ExecuteNonQuery()
+                                End Using
+
                                 ' Log how many sharing rows are stored for this request.
                                 Dim sharingGroupsCount As Integer = 0
                                 Dim sharingUsersCount As Integer = 0
@@ -874,6 +885,10 @@ Friend Class SqlRepositoryStore
                             Next
                         End If
                     End If
+
+                    Using cmdDrop As New SqlCommand("DROP TABLE #KeptSharingGroups; DROP TABLE #KeptSharingUsers", conn, tx)
+                        cmdDrop.ExecuteNonQuery()
+                    End Using
 
                     tx.Commit()
                 Catch
