@@ -171,19 +171,25 @@ Public Class XmlFileHelper
     
     ' Load-modify-save operation with locking
     Public Shared Sub ModifyXmlDocument(filePath As String, modifyAction As Action(Of XmlDocument))
-        ' The load releases its read lock before the save takes the write lock, so the two steps
-        ' are not one locked unit. If modifyAction throws, nothing is saved.
+        ' The upgradeable lock is held from the load to the save, so only one load-modify-save
+        ' runs on a file at a time. If modifyAction throws, nothing is saved.
         If modifyAction Is Nothing Then
             Throw New ArgumentNullException("modifyAction")
         End If
         
-        ' Load the document
-        Dim xmlDoc As XmlDocument = LoadXmlDocument(filePath)
-        
-        ' Modify the document
-        modifyAction(xmlDoc)
-        
-        ' Save atomically
-        SaveXmlDocumentAtomic(xmlDoc, filePath)
+        Dim fileLock As ReaderWriterLockSlim = GetLockForFile(filePath)
+        fileLock.EnterUpgradeableReadLock()
+        Try
+            ' Load the document
+            Dim xmlDoc As XmlDocument = LoadXmlDocument(filePath)
+            
+            ' Modify the document
+            modifyAction(xmlDoc)
+            
+            ' Save atomically
+            SaveXmlDocumentAtomic(xmlDoc, filePath)
+        Finally
+            fileLock.ExitUpgradeableReadLock()
+        End Try
     End Sub
 End Class

@@ -113,6 +113,18 @@ Public Class XmlStoreTests
     End Sub
 
     <Fact>
+    Public Sub D1_ParallelEditsOfOneFileAreAllKept()
+        Dim target = Path.Combine(folder, "Items.xml")
+        File.WriteAllText(target, "<Items />")
+        Dim addItem = Sub(name As String) XmlFileHelper.ModifyXmlDocument(target, Sub(doc)
+                                                                                      Thread.Sleep(300)
+                                                                                      doc.DocumentElement.AppendChild(doc.CreateElement(name))
+                                                                                  End Sub)
+        Task.WaitAll(Task.Run(Sub() addItem("a")), Task.Run(Sub() addItem("b")))
+        Assert.Equal({"a", "b"}, XDocument.Load(target).Root.Elements().Select(Function(e) e.Name.LocalName).OrderBy(Function(n) n))
+    End Sub
+
+    <Fact>
     Public Sub D1_StoreRefusesDuplicatesAndUnknownIds()
         ' Reads of users and roles need their files; groups, connections and files read as empty.
         Assert.Throws(Of FileNotFoundException)(Function() store.GetUsers())
