@@ -76,6 +76,13 @@ Public Class XmlStoreTests
         store.DeleteFileMetadata("lookup", "codes.csv")
         store.DeleteFileMetadata("lookup", "unknown.csv")
         Assert.Equal("carol", store.GetFileMetadata().Single().Owner)
+
+        ' A name with an apostrophe is found again like any other.
+        store.UpsertFileMetadata(New FileData With {.Type = "lookup", .Name = "o'neil.csv", .Owner = "alice"})
+        store.UpsertFileMetadata(New FileData With {.Type = "lookup", .Name = "o'neil.csv", .Owner = "alice", .UpdatedBy = "bob"})
+        Assert.Equal("bob", store.GetFileMetadata().Single(Function(f) f.Type = "lookup").UpdatedBy)
+        store.DeleteFileMetadata("lookup", "o'neil.csv")
+        Assert.Equal("carol", store.GetFileMetadata().Single().Owner)
     End Sub
 
     <Fact>
@@ -132,11 +139,16 @@ Public Class XmlStoreTests
         store.AddRole(New RoleData With {.Id = "r1", .Name = "Readers"})
         store.AddUser(New UserData("alice", Nothing))
         store.AddGroup(New GroupData With {.Id = "g1", .Name = "Team", .Visibility = "public"})
+        store.AddRole(New RoleData With {.Id = "r2", .Name = "R&D"})
+        store.AddUser(New UserData("o'brien", Nothing))
         store.AddConnection(New ConnectionData With {.Id = "c1", .Name = "Sales"})
 
         Assert.Equal("Role already exists", Assert.ThrowsAny(Of Exception)(Sub() store.AddRole(New RoleData With {.Name = "Readers"})).Message)
         Assert.Equal("User already exists", Assert.ThrowsAny(Of Exception)(Sub() store.AddUser(New UserData("alice", Nothing))).Message)
         Assert.Throws(Of ArgumentException)(Sub() store.AddGroup(New GroupData With {.Name = "team"}))
+        ' Names with XML special characters are found.
+        Assert.Equal("Role already exists", Assert.ThrowsAny(Of Exception)(Sub() store.AddRole(New RoleData With {.Name = "R&D"})).Message)
+        Assert.Equal("User already exists", Assert.ThrowsAny(Of Exception)(Sub() store.AddUser(New UserData("o'brien", Nothing))).Message)
         Assert.Throws(Of ArgumentException)(Sub() store.AddGroup(New GroupData With {.Name = "Other", .Members = New List(Of GroupMember) From {New GroupMember("bob", "R"), New GroupMember("BOB", "W")}}))
         Assert.Throws(Of ArgumentException)(Sub() store.AddRole(New RoleData()))
         Assert.Throws(Of ArgumentException)(Sub() store.UpsertFileMetadata(New FileData With {.Name = "a.csv"}))

@@ -93,7 +93,7 @@ Namespace DataProviders.Xml
             ' A missing file is created empty and saved before the lookup. Updating an unknown id
             ' therefore still leaves an empty Connections.xml behind before throwing.
             Dim xmlDoc As XmlDocument = LoadOrCreate(ConnectionDocumentName, EmptyDocument)
-            Dim connNode As XmlNode = xmlDoc.SelectSingleNode("//Connections/Connection[@id='" & EscapeXPathValue(connectionData.Id) & "']")
+            Dim connNode As XmlNode = xmlDoc.SelectSingleNode("//Connections/Connection[@id=" & EscapeXPathValue(connectionData.Id) & "]")
 
             If connNode Is Nothing Then
                 Throw New Exception("Connection not found")
@@ -115,7 +115,7 @@ Namespace DataProviders.Xml
             End If
 
             Dim xmlDoc As XmlDocument = LoadOrCreate(ConnectionDocumentName, EmptyDocument)
-            Dim connNode As XmlNode = xmlDoc.SelectSingleNode("//Connections/Connection[@id='" & EscapeXPathValue(id) & "']")
+            Dim connNode As XmlNode = xmlDoc.SelectSingleNode("//Connections/Connection[@id=" & EscapeXPathValue(id) & "]")
 
             ' Unlike file metadata, deleting an unknown connection throws instead of doing
             ' nothing.

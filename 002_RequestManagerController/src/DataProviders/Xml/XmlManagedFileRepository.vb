@@ -67,7 +67,7 @@ Namespace DataProviders.Xml
             ' Matches on both Type and Name, exactly and case-sensitively. A hit is updated in
             ' place and a miss appends a new File element, so each pair appears once as long as
             ' writes go through this method.
-            Dim fileNode As XmlNode = xmlDoc.SelectSingleNode("//Files/File[Type='" & EscapeXPathValue(fileData.Type) & "' and Name='" & EscapeXPathValue(fileData.Name) & "']")
+            Dim fileNode As XmlNode = xmlDoc.SelectSingleNode("//Files/File[Type=" & EscapeXPathValue(fileData.Type) & " and Name=" & EscapeXPathValue(fileData.Name) & "]")
 
             If fileNode Is Nothing Then
                 fileNode = xmlDoc.CreateElement("File")
@@ -89,7 +89,7 @@ Namespace DataProviders.Xml
             End If
 
             Dim xmlDoc As XmlDocument = LoadOrCreate(MetadataDocumentName, EmptyDocument)
-            Dim fileNode As XmlNode = xmlDoc.SelectSingleNode("//Files/File[Type='" & EscapeXPathValue(fileType) & "' and Name='" & EscapeXPathValue(fileName) & "']")
+            Dim fileNode As XmlNode = xmlDoc.SelectSingleNode("//Files/File[Type=" & EscapeXPathValue(fileType) & " and Name=" & EscapeXPathValue(fileName) & "]")
 
             ' Deleting a record that does not exist does nothing and does not rewrite the file.
             ' LoadOrCreate may already have created an empty one, though.

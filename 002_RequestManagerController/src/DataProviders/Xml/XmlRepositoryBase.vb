@@ -67,11 +67,14 @@ Namespace DataProviders.Xml
         End Sub
 
         ''' <summary>
-        ''' Null becomes an empty string before the value is placed inside a single-quoted XPath
-        ''' literal.
+        ''' Null becomes an empty string. The value comes back as a whole XPath string literal,
+        ''' quotes included; one with both quote kinds is built with concat().
         ''' </summary>
         Protected Shared Function EscapeXPathValue(value As String) As String
-            Return If(value, String.Empty).Replace("'", "&apos;")
+            Dim text As String = If(value, String.Empty)
+            If Not text.Contains("'") Then Return "'" & text & "'"
+            If Not text.Contains("""") Then Return """" & text & """"
+            Return "concat('" & text.Replace("'", "', ""'"", '") & "')"
         End Function
     End Class
 End Namespace
