@@ -408,8 +408,7 @@ Friend Class XmlRepositoryStore
     ' Group methods
     Public Function GetGroups() As List(Of GroupData) Implements IIdentityRepository.GetGroups
         ' An empty username makes GetGroupsForUser return only groups whose visibility is
-        ' "public". Private groups are not included, which also affects the name checks in
-        ' AddGroup and UpdateGroup.
+        ' "public". Private groups are not included.
         Return GetGroupsForUser("")
     End Function
 
@@ -476,7 +475,7 @@ Friend Class XmlRepositoryStore
         End If
 
         ' Check if a group with the same name already exists
-        If GetGroups().Any(Function(g) String.Equals(g.Name, groupData.Name, StringComparison.OrdinalIgnoreCase)) Then
+        If GroupNameExists(groupData.Name, Nothing) Then
             Throw New ArgumentException($"A group with the name '{groupData.Name}' already exists")
         End If
 
@@ -517,7 +516,7 @@ Friend Class XmlRepositoryStore
         End If
 
         ' Check if group name already exists
-        If GetGroups().Any(Function(g) String.Equals(g.Name, groupData.Name, StringComparison.OrdinalIgnoreCase) AndAlso Not g.Id.Equals(groupId)) Then
+        If GroupNameExists(groupData.Name, groupId) Then
             Throw New ArgumentException($"A group with the name '{groupData.Name}' already exists")
         End If
 
@@ -555,6 +554,19 @@ Friend Class XmlRepositoryStore
         End If
         SaveXml("Groups.xml", doc)
     End Sub
+
+    ''' <summary>
+    ''' Names are compared without regard to case, over every stored group whatever its
+    ''' visibility. The group with the id exceptGroupId is skipped.
+    ''' </summary>
+    Private Function GroupNameExists(name As String, exceptGroupId As String) As Boolean
+        If Not File.Exists(GetPath("Groups.xml")) Then Return False
+        For Each groupNode As XmlNode In LoadRequiredXml("Groups.xml").SelectNodes("//Groups/Group")
+            If String.Equals(groupNode.Attributes("name")?.Value, name, StringComparison.OrdinalIgnoreCase) AndAlso
+               Not String.Equals(groupNode.Attributes("id")?.Value, exceptGroupId) Then Return True
+        Next
+        Return False
+    End Function
 
     Public Sub DeleteGroup(groupId As String) Implements IIdentityRepository.DeleteGroup
         If String.IsNullOrWhiteSpace(groupId) Then

@@ -139,6 +139,7 @@ Public Class XmlStoreTests
         store.AddRole(New RoleData With {.Id = "r1", .Name = "Readers"})
         store.AddUser(New UserData("alice", Nothing))
         store.AddGroup(New GroupData With {.Id = "g1", .Name = "Team", .Visibility = "public"})
+        store.AddGroup(New GroupData With {.Id = "g2", .Name = "Board", .Owner = "alice", .Visibility = "private"})
         store.AddRole(New RoleData With {.Id = "r2", .Name = "R&D"})
         store.AddUser(New UserData("o'brien", Nothing))
         store.AddConnection(New ConnectionData With {.Id = "c1", .Name = "Sales"})
@@ -146,7 +147,9 @@ Public Class XmlStoreTests
         Assert.Equal("Role already exists", Assert.ThrowsAny(Of Exception)(Sub() store.AddRole(New RoleData With {.Name = "Readers"})).Message)
         Assert.Equal("User already exists", Assert.ThrowsAny(Of Exception)(Sub() store.AddUser(New UserData("alice", Nothing))).Message)
         Assert.Throws(Of ArgumentException)(Sub() store.AddGroup(New GroupData With {.Name = "team"}))
-        ' Names with XML special characters are found.
+        ' Private groups count too, and names with XML special characters are found.
+        Assert.Throws(Of ArgumentException)(Sub() store.AddGroup(New GroupData With {.Name = "board"}))
+        Assert.Throws(Of ArgumentException)(Sub() store.UpdateGroup("g1", New GroupData With {.Name = "Board"}))
         Assert.Equal("Role already exists", Assert.ThrowsAny(Of Exception)(Sub() store.AddRole(New RoleData With {.Name = "R&D"})).Message)
         Assert.Equal("User already exists", Assert.ThrowsAny(Of Exception)(Sub() store.AddUser(New UserData("o'brien", Nothing))).Message)
         Assert.Throws(Of ArgumentException)(Sub() store.AddGroup(New GroupData With {.Name = "Other", .Members = New List(Of GroupMember) From {New GroupMember("bob", "R"), New GroupMember("BOB", "W")}}))
