@@ -286,7 +286,8 @@ Public NotInheritable Class RequestAccessEvaluator
 
     ''' <summary>
     ''' Case-insensitive username comparison that strips Windows domain
-    ''' prefixes (DOMAIN\user) and email domain suffixes (user@example.com).
+    ''' prefixes (DOMAIN\user) and email domain suffixes (user@example.com)
+    ''' when at most one of the two names carries one.
     ''' </summary>
     Public Function UsernamesMatch(left As String, right As String) As Boolean
         ' Null becomes an empty string, and an empty name never matches, so a blank user
@@ -304,6 +305,8 @@ Public NotInheritable Class RequestAccessEvaluator
 
         Dim leftPlain As String = leftName.Split("@"c).FirstOrDefault()
         Dim rightPlain As String = rightName.Split("@"c).FirstOrDefault()
+        ' Two different qualified names are different accounts, whatever their short names.
+        If leftPlain <> normalizedLeft AndAlso rightPlain <> normalizedRight Then Return False
         Return Not String.IsNullOrWhiteSpace(leftPlain) AndAlso String.Equals(leftPlain, rightPlain, StringComparison.OrdinalIgnoreCase)
     End Function
 

@@ -43,7 +43,7 @@ Public Class RuleTests
         details.Sharing.Groups = New List(Of SharedGroup) From {New SharedGroup With {.Id = "G1"}}
         Dim groups = New List(Of GroupData) From {New GroupData With {.Id = "g1", .Members = New List(Of GroupMember) From {New GroupMember("dave", "R")}}}
 
-        Dim seen = {"alice", "bob", "carol", "dave", "erin"}.Where(Function(user) evaluator.CanSeeRequest(details, user, evaluator.GetUserGroupIds(user, groups)))
+        Dim seen = {"alice", "OTHER\alice", "bob", "carol", "dave", "erin"}.Where(Function(user) evaluator.CanSeeRequest(details, user, evaluator.GetUserGroupIds(user, groups)))
         Assert.Equal({"alice", "carol", "dave"}, seen)
         ' The last editor stands in for a missing owner only.
         details.Owner = ""
