@@ -2111,8 +2111,12 @@ Public Class DataRequest
 
         Dim users As List(Of UserData) = AdministrationManager.GetUsers()
         Dim roles As List(Of RoleData) = AdministrationManager.GetRoles()
+        ' The short names match only when at most one of the two names is qualified: two
+        ' different qualified names are different accounts.
         Dim user As UserData = users.FirstOrDefault(
-            Function(u) NormalizeUsername(u.Username) = normalizedUsername AndAlso Not u.Disabled)
+            Function(u) NormalizeUsername(u.Username) = normalizedUsername AndAlso Not u.Disabled AndAlso
+                (String.Equals(If(u.Username, "").Trim(), username.Trim(), StringComparison.OrdinalIgnoreCase) OrElse
+                 If(u.Username, "").Trim() = normalizedUsername OrElse username.Trim() = normalizedUsername))
 
         If user Is Nothing OrElse user.Roles Is Nothing OrElse user.Roles.Count = 0 Then
             Return False

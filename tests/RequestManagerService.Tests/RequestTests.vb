@@ -58,11 +58,15 @@ Public Class RequestTests
 
     <Fact>
     Public Async Function S11_ApproveAndRejectNeedACommentAndAKnownAction() As Task
-        Using host = StartHost(Sub(h) h.WriteConfigFile("Users.xml", "<Users><User username=""admin""><Roles><Role id=""administrator"" /></Roles></User><User username=""bob""><Roles /></User></Users>")),
-              http = host.Client(), bob = host.Client("bob")
-            ' bob's role may not self-approve: his request waits for the administrator.
+        Using host = StartHost(Sub(h) h.WriteConfigFile("Users.xml", "<Users><User username=""admin""><Roles><Role id=""administrator"" /></Roles></User><User username=""bob""><Roles /></User>" &
+                                   "<User username=""CORP\ann""><Roles><Role id=""administrator"" /></Roles></User><User username=""OTHER\ann""><Roles /></User></Users>")),
+              http = host.Client(), bob = host.Client("bob"), otherAnn = host.Client("OTHER\ann")
+            ' bob's role may not self-approve: his request waits for the administrator. So does
+            ' OTHER\ann's, whose short name is that of an administrator of another domain.
             Dim created = JObject.Parse((Await Send(bob, "POST", "requests/create", RequestJson("REVIEWED", force:=True))).Body)
             Assert.Equal("WAITING FOR APPROVAL", CStr(created("reviewStatus")))
+            Assert.Equal("WAITING FOR APPROVAL", CStr(JObject.Parse((Await Send(otherAnn, "POST", "requests/create", RequestJson("ANN"))).Body)("reviewStatus")))
+            Await Send(http, "POST", "requests/delete/ANN")
             Assert.Equal((400, "{""error"":""Comment is required""}"), Await Send(http, "POST", "requests/review/REVIEWED", "{""Action"":""approve""}"))
             Assert.Equal((400, "{""error"":""Unsupported action""}"), Await Send(http, "POST", "requests/review/REVIEWED", "{""Action"":""maybe"",""Comment"":""?""}"))
 
