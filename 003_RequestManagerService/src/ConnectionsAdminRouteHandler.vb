@@ -59,11 +59,11 @@ Public NotInheritable Class ConnectionsAdminRouteHandler
         ' needed for the id.
         Dim path = originalPath.ToLowerInvariant()
 
-        Dim connectionsUserEmail As String
+        Dim currentUser As String
         ' The user is resolved first, so a request without one gets 401 before the demo-mode
         ' and permission checks.
         Try
-            connectionsUserEmail = GetCurrentUserFromRequest(ctx)
+            currentUser = GetCurrentUserFromRequest(ctx)
         Catch ex As ArgumentException
             ctx.Response.StatusCode = 401
             Return JsonConvert.SerializeObject(New With {.[error] = "Current user is required"})
@@ -80,7 +80,7 @@ Public NotInheritable Class ConnectionsAdminRouteHandler
         ' request users list connections without connection-admin rights.
         Dim connectionAccessPermission = If(String.Equals(path, "/administration/connections/catalog", StringComparison.Ordinal), "Requests", "AdminConnections")
 
-        If Not AccessEvaluator.HasMenuAccess(connectionsUserEmail, connectionAccessPermission, connectionsRequiresWrite, AdministrationManager.GetUsers(), AdministrationManager.GetRoles()) Then
+        If Not AccessEvaluator.HasMenuAccess(currentUser, connectionAccessPermission, connectionsRequiresWrite, AdministrationManager.GetUsers(), AdministrationManager.GetRoles()) Then
             ctx.Response.StatusCode = 403
             Return JsonConvert.SerializeObject(New With {.[error] = "Access denied"})
         End If

@@ -356,10 +356,10 @@ Public Class RequestRouter
                     .Where(Function(item) item IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(item.Key)) _
                     .Select(Function(item) item.Key),
                 StringComparer.OrdinalIgnoreCase)
-            Dim visibleRows As List(Of Dictionary(Of String, Object)) = JsonConvert.DeserializeObject(Of List(Of Dictionary(Of String, Object)))(worker.GetLastExecutionResultsInfo())
+            Dim lastExecuted As List(Of Dictionary(Of String, Object)) = JsonConvert.DeserializeObject(Of List(Of Dictionary(Of String, Object)))(worker.GetLastExecutionResultsInfo())
             Dim visibleExecutionIds As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
-            For Each row As Dictionary(Of String, Object) In If(visibleRows, New List(Of Dictionary(Of String, Object))())
+            For Each row As Dictionary(Of String, Object) In If(lastExecuted, New List(Of Dictionary(Of String, Object))())
                 If row Is Nothing Then Continue For
                 Dim executionId As String = If(row.ContainsKey("ExecutionId"), Convert.ToString(row("ExecutionId")), String.Empty)
                 Dim requestKey As String = If(row.ContainsKey("RequestKey"), Convert.ToString(row("RequestKey")), String.Empty)
@@ -424,12 +424,12 @@ Public Class RequestRouter
                     statusCode = 400
                     json = JsonConvert.SerializeObject(New With {.success = False, .error = "Invalid JSON payload"})
                 Else
-                    Dim settingControl As ConnectionTestResult = worker.TestConnection(testRequest)
-                    If settingControl.IsSuccess Then
+                    Dim testResult As ConnectionTestResult = worker.TestConnection(testRequest)
+                    If testResult.IsSuccess Then
                         json = JsonConvert.SerializeObject(New With {.message = "success", .success = True})
                     Else
                         statusCode = 400
-                        json = JsonConvert.SerializeObject(New With {.error = settingControl.ErrorMessage, .success = False})
+                        json = JsonConvert.SerializeObject(New With {.error = testResult.ErrorMessage, .success = False})
                     End If
                 End If
             End If
