@@ -55,8 +55,7 @@ Public NotInheritable Class FilesAdminRouteHandler
     End Function
 
     Public Overrides Async Function Handle(ByVal ctx As IOwinContext) As Task(Of String)
-        Dim path = ctx.Request.Path
-        Dim pathString As String = path.Value
+        Dim pathString As String = ctx.Request.Path.Value
 
         If ctx.Request.Method <> "GET" Then
             Dim currentUser As String

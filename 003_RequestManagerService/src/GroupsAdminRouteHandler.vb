@@ -25,8 +25,7 @@ Public NotInheritable Class GroupsAdminRouteHandler
     End Function
 
     Public Overrides Async Function Handle(ByVal ctx As IOwinContext) As Task(Of String)
-        Dim path = ctx.Request.Path
-        Dim pathString As String = path.Value
+        Dim pathString As String = ctx.Request.Path.Value
         Dim normalizedPath As String = pathString.ToLowerInvariant()
         Dim currentUser As String
 

@@ -139,8 +139,7 @@ Public NotInheritable Class IdentityAdminRouteHandler
     End Function
 
     Public Overrides Async Function Handle(ctx As IOwinContext) As Task(Of String)
-        Dim rawPath As Microsoft.Owin.PathString = ctx.Request.Path
-        Dim path As String = rawPath.Value
+        Dim path As String = ctx.Request.Path.Value
         ' The lower-cased path drives the access checks and the dispatch. The original-case path
         ' is still passed to the delete handlers, so IDs and usernames taken from the URL keep
         ' their casing.

@@ -920,12 +920,9 @@ Public Class RequestRouter
         LogDebug("Route", method & " " & lowerPath)
         Logger.Logger.Info("RequestRouter: " & method & " " & lowerPath)
 
-        Dim isMenusEndpoint As Boolean = (lowerPath = "/administration/menus") AndAlso (method = "GET")
         Dim isVersionStatusRequest As Boolean = (lowerPath = "/administration/version/status") AndAlso (method = "GET")
         Dim isAccessStatusRequest As Boolean = (lowerPath = "/administration/access/status") AndAlso (method = "GET")
         Dim isLicenseActivationRequest As Boolean = (lowerPath = "/administration/license") AndAlso (method = "POST")
-        Dim isSettingsRequest As Boolean = (lowerPath = "/administration/settings") AndAlso (method = "GET")
-        Dim isSettingUpdateRequest As Boolean = lowerPath.StartsWith("/administration/setting/") AndAlso (method = "PUT")
         Dim hasLicense As Boolean = Administration.LicenseAdministrationService.IsConfigured()
 
         If hasLicense AndAlso Not PortalRequestAuthenticator.IsValid(ctx) Then
