@@ -149,7 +149,7 @@ Public NotInheritable Class RequestAccessEvaluator
     ''' </summary>
     Public Function CanSeeRequest(details As Controller.RequestDetails,
                                   currentUser As String,
-                                  userGroupIds As Global.System.Collections.Generic.ISet(Of String)) As Boolean
+                                  userGroupIds As ISet(Of String)) As Boolean
         If details Is Nothing Then Return False
         ' UpdatedBy stands in for the owner only when Owner is blank. When both are set,
         ' UpdatedBy gives no visibility.
@@ -268,7 +268,7 @@ Public NotInheritable Class RequestAccessEvaluator
     ''' is a member.  Used to resolve group-based share access for non-admin
     ''' users without loading per-request data.
     ''' </summary>
-    Public Function GetUserGroupIds(currentUser As String, groups As IEnumerable(Of Controller.GroupData)) As Global.System.Collections.Generic.HashSet(Of String)
+    Public Function GetUserGroupIds(currentUser As String, groups As IEnumerable(Of Controller.GroupData)) As HashSet(Of String)
         ' The set ignores case, so the Contains call in CanSeeRequest ignores the case of
         ' group Ids.
         Dim result As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
