@@ -22,7 +22,7 @@ Public Class DataRequest
     Private psHashKey As String = String.Empty
     Private psTitle As String = String.Empty
     Private psType As String = String.Empty
-    Private psXLSTFileName As String = String.Empty
+    Private psXsltFileName As String = String.Empty
     Private psXsltContent As String = String.Empty
     Private plForce As Boolean = False
     Private psLastUpdate As String = String.Empty
@@ -283,9 +283,9 @@ Public Class DataRequest
             Return plAddRowNum
         End Get
     End Property
-    Public ReadOnly Property XLSTFileName As String
+    Public ReadOnly Property XsltFileName As String
         Get
-            Return psXLSTFileName
+            Return psXsltFileName
         End Get
     End Property
     Public ReadOnly Property XsltContent As String
@@ -863,9 +863,9 @@ Public Class DataRequest
 
         ' Charge other output definitions
         psType = getNodeValue(LOC_xmlnode, "Output/Type", "").TrimEnd()
-        psXLSTFileName = getNodeValue(LOC_xmlnode, "Output/XsltFileName", "").TrimEnd()
-        If String.IsNullOrWhiteSpace(psXLSTFileName) Then
-            psXLSTFileName = getNodeValue(LOC_xmlnode, "Output/Xslt", "").TrimEnd()
+        psXsltFileName = getNodeValue(LOC_xmlnode, "Output/XsltFileName", "").TrimEnd()
+        If String.IsNullOrWhiteSpace(psXsltFileName) Then
+            psXsltFileName = getNodeValue(LOC_xmlnode, "Output/Xslt", "").TrimEnd()
         End If
         psXsltContent = getNodeValue(LOC_xmlnode, "Output/XsltContent", "")
         Boolean.TryParse(getNodeValue(LOC_xmlnode, "Output/ConvertJsonToXml", ""), plConvertJsonToXml)
@@ -1027,7 +1027,7 @@ Public Class DataRequest
         plForce = request.Execution.Force
         psLastExecution = request.Execution.LastRunTime
         psType = request.Output.Type.TrimEnd()
-        psXLSTFileName = request.Output.XsltFileName.TrimEnd()
+        psXsltFileName = request.Output.XsltFileName.TrimEnd()
         psXsltContent = If(request.Output.XsltContent, "")
         plConvertJsonToXml = request.Output.ConvertJsonToXml
         psHTML_Top = request.Output.HTML_Top
@@ -1138,7 +1138,7 @@ Public Class DataRequest
             LOC_Intro = If(HTML_Top, String.Empty)
 
             If LOC_RecordCount > 0 Then
-                If Not String.IsNullOrWhiteSpace(Me.XLSTFileName) OrElse Not String.IsNullOrWhiteSpace(Me.XsltContent) Then
+                If Not String.IsNullOrWhiteSpace(Me.XsltFileName) OrElse Not String.IsNullOrWhiteSpace(Me.XsltContent) Then
                     ' Parse Xml Source with Xslt : result insert in intro
                     LOC_Intro = parseXmlResultByXslt(LOC_Data.GetXml, LOC_Intro, "Empty")
                 Else
@@ -1213,19 +1213,19 @@ Public Class DataRequest
         End If
 
         ' Charge the Xslt file
-        Dim LOC_ResolvedXsltFile As String = AdministrationManager.ResolveManagedFilePath(XLSTFileName, "xslt")
+        Dim LOC_ResolvedXsltFile As String = AdministrationManager.ResolveManagedFilePath(XsltFileName, "xslt")
         Dim LOC_HasXsltContent As Boolean = Not String.IsNullOrWhiteSpace(XsltContent)
         If Not LOC_HasXsltContent Then
-            LOC_ResolvedXsltFile = AdministrationManager.ResolveManagedFilePath(XLSTFileName, "xslt")
+            LOC_ResolvedXsltFile = AdministrationManager.ResolveManagedFilePath(XsltFileName, "xslt")
             If Not IO.File.Exists(LOC_ResolvedXsltFile) Then
-                Throw New IO.FileNotFoundException("XSLT file doesn't exist.", XLSTFileName)
+                Throw New IO.FileNotFoundException("XSLT file doesn't exist.", XsltFileName)
             End If
         End If
         If Logger.pg.IsDebugEnabled Then
             If LOC_HasXsltContent Then
                 Logger.pg.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Using inline XsltContent")
             Else
-                Logger.pg.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Using XSLT file [" & XLSTFileName & "]")
+                Logger.pg.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Using XSLT file [" & XsltFileName & "]")
             End If
         End If
         Try
@@ -1331,7 +1331,7 @@ Public Class DataRequest
                 LOC_Intro = If(HTML_Top, String.Empty)
 
                 ' On cree une data table pour stocker les donnees
-                If String.IsNullOrWhiteSpace(Me.XLSTFileName) AndAlso String.IsNullOrWhiteSpace(Me.XsltContent) Then
+                If String.IsNullOrWhiteSpace(Me.XsltFileName) AndAlso String.IsNullOrWhiteSpace(Me.XsltContent) Then
                     With toCommand
                         .CommandType = CommandType.Text
                         .Parameters.Clear()
@@ -1458,7 +1458,7 @@ Public Class DataRequest
 
                 LOC_Data = ApplyTransformations(LOC_Data)
 
-                If String.IsNullOrWhiteSpace(Me.XLSTFileName) AndAlso String.IsNullOrWhiteSpace(Me.XsltContent) Then
+                If String.IsNullOrWhiteSpace(Me.XsltFileName) AndAlso String.IsNullOrWhiteSpace(Me.XsltContent) Then
                     Dim resultTable As DataTable = LOC_Data.Tables(0)
                     Dim groupedRows = resultTable.AsEnumerable().GroupBy(
                     Function(row) If(row.IsNull("EMAIL_DIST"), String.Empty, row("EMAIL_DIST").ToString().Trim()),
@@ -1521,7 +1521,7 @@ Public Class DataRequest
                             LOC_ListXmlData &= "</RESULT>"
                             LOC_HTML &= "</TABLE><BR/>"
 
-                            If Not String.IsNullOrWhiteSpace(Me.XLSTFileName) OrElse Not String.IsNullOrWhiteSpace(Me.XsltContent) Then
+                            If Not String.IsNullOrWhiteSpace(Me.XsltFileName) OrElse Not String.IsNullOrWhiteSpace(Me.XsltContent) Then
                                 ' Parse Xml Source with Xslt : result insert in LOC_HTML
                                 LOC_HTML = parseXmlResultByXslt(LOC_ListXmlData, LOC_Intro, "Empty", LOC_CurrentRecipient)
                             End If
@@ -1572,7 +1572,7 @@ Public Class DataRequest
 
                 If LOC_RecordCount > 0 AndAlso Not String.IsNullOrWhiteSpace(LOC_CurrentRecipient) Then
 
-                    If Not String.IsNullOrWhiteSpace(Me.XLSTFileName) OrElse Not String.IsNullOrWhiteSpace(Me.XsltContent) Then
+                    If Not String.IsNullOrWhiteSpace(Me.XsltFileName) OrElse Not String.IsNullOrWhiteSpace(Me.XsltContent) Then
                         ' Parse Xml Source with Xslt : result insert in LOC_HTML
                         LOC_HTML = parseXmlResultByXslt(LOC_ListXmlData, LOC_Intro, "Empty", LOC_CurrentRecipient)
                     End If
@@ -1628,10 +1628,10 @@ Public Class DataRequest
             Dim LOC_RawBody As String = webServiceResponse.Body
             Dim LOC_SourceXml As String = String.Empty
             Dim xsltWasApplied As Boolean = False
-            Dim xsltConfigured As Boolean = (Not String.IsNullOrWhiteSpace(XLSTFileName) OrElse Not String.IsNullOrWhiteSpace(XsltContent))
+            Dim xsltConfigured As Boolean = (Not String.IsNullOrWhiteSpace(XsltFileName) OrElse Not String.IsNullOrWhiteSpace(XsltContent))
 
             If Logger.pg.IsDebugEnabled Then
-                Logger.pg.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Applying XSLT configured=" & xsltConfigured.ToString() & " XsltFileName=[" & XLSTFileName & "] InlineXsltLength=" & (If(XsltContent, String.Empty)).Length.ToString())
+                Logger.pg.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Applying XSLT configured=" & xsltConfigured.ToString() & " XsltFileName=[" & XsltFileName & "] InlineXsltLength=" & (If(XsltContent, String.Empty)).Length.ToString())
             End If
 
             ' Convert JSON response to XML if requested
@@ -2005,7 +2005,7 @@ Public Class DataRequest
         Dim body = If(HTML_Top, String.Empty)
 
         If recordCount > 0 AndAlso data.Tables.Count > 0 Then
-            If Not String.IsNullOrWhiteSpace(XLSTFileName) OrElse Not String.IsNullOrWhiteSpace(XsltContent) Then
+            If Not String.IsNullOrWhiteSpace(XsltFileName) OrElse Not String.IsNullOrWhiteSpace(XsltContent) Then
                 Dim xmlData As String = data.GetXml()
                 body = parseXmlResultByXslt(xmlData, body)
             Else
@@ -2454,7 +2454,7 @@ Public Class DataRequest
 
         lRequestDetails.Output = New OutputInfo()
         lRequestDetails.Output.Type = psType
-        lRequestDetails.Output.XsltFileName = psXLSTFileName
+        lRequestDetails.Output.XsltFileName = psXsltFileName
         lRequestDetails.Output.XsltContent = psXsltContent
         lRequestDetails.Output.ConvertJsonToXml = plConvertJsonToXml
         lRequestDetails.Output.HTML_Top = psHTML_Top

@@ -1544,7 +1544,7 @@ Public Class DataRequests : Inherits MarshalByRefObject : Implements IDisposable
             },
             .Output = New OutputInfo With {
                 .Type = toDataRequest.Type,
-                .XsltFileName = toDataRequest.XLSTFileName,
+                .XsltFileName = toDataRequest.XsltFileName,
                 .XsltContent = toDataRequest.XsltContent,
                 .ConvertJsonToXml = toDataRequest.ConvertJsonToXml,
                 .HTML_Top = toDataRequest.HTML_Top,
