@@ -1032,8 +1032,8 @@ Public Class DataRequest
         plConvertJsonToXml = request.Output.ConvertJsonToXml
         psHTML_Top = request.Output.HTML_Top
         psHTML_Bottom = request.Output.HTML_Bottom
-        plAddRecordCount = Boolean.Parse(CStr(request.Output.AddRecordCount))
-        plAddRowNum = Boolean.Parse(CStr(request.Output.AddRowNumber))
+        plAddRecordCount = request.Output.AddRecordCount
+        plAddRowNum = request.Output.AddRowNumber
         psAttachmentFormat = If(request.Output.AttachmentFormat, "")
         psHtmlTemplateFile = If(request.Output.HtmlTemplateFile, "")
         psEmailTemplateFile = If(request.Output.EmailTemplateFile, "")

@@ -667,7 +667,7 @@ Public Class DataRequests : Inherits MarshalByRefObject : Implements IDisposable
             ' Removed from memory before the provider delete, so if the delete throws, the request
             ' is gone here but may still be stored.
             poRequests.Remove(requestKey)
-            CType(dataProvider, IRequestDefinitionRepository).DeleteDataRequest(requestKey, deletedBy)
+            dataProvider.DeleteDataRequest(requestKey, deletedBy)
         End SyncLock
     End Sub
 
