@@ -750,10 +750,8 @@ Public Class DataRequest
     ''' </summary>
     Public Sub New(ByRef toXmlData As XmlNode)
         Dim LOC_xmlnode As Xml.XmlNode
-        Dim LOC_xmlnode_Request As Xml.XmlNode
 
-        LOC_xmlnode_Request = toXmlData
-        LOC_xmlnode = LOC_xmlnode_Request
+        LOC_xmlnode = toXmlData
 
         psKey = getNodeValue(LOC_xmlnode, "Key", "")
         psStatus = getNodeValue(LOC_xmlnode, "ExecutionStatus", "")
@@ -856,8 +854,8 @@ Public Class DataRequest
         End If
 
         ' Charge definition of Parameters
-        If Not IsNothing(LOC_xmlnode_Request.SelectSingleNode("Data/Parameters")) Then
-            psDataRequest = ChargeDataParameters(LOC_xmlnode_Request.SelectSingleNode("Data"))
+        If Not IsNothing(LOC_xmlnode.SelectSingleNode("Data/Parameters")) Then
+            psDataRequest = ChargeDataParameters(LOC_xmlnode.SelectSingleNode("Data"))
         End If
 
 

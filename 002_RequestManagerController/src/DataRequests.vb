@@ -72,13 +72,9 @@ Public Class DataRequests : Inherits MarshalByRefObject : Implements IDisposable
     Public ReadOnly Property Requests As Dictionary(Of String, DataRequest)
         Get
 
-            Dim loResultsCopy As Dictionary(Of String, DataRequest)
-
             SyncLock poRequests
 
-                loResultsCopy = New Dictionary(Of String, DataRequest)(poRequests)
-
-                Return loResultsCopy
+                Return New Dictionary(Of String, DataRequest)(poRequests)
 
             End SyncLock
 

@@ -518,9 +518,7 @@ Public Class RequestWorker
                 Return New List(Of RequestListItem)()
             End If
 
-            Dim resultList As List(Of RequestListItem) = currentRequests.GetRequestListInfo()
-
-            Return resultList
+            Return currentRequests.GetRequestListInfo()
         Catch ex As Exception
             Logger.pg.[Error](Me.[GetType]().Name & ": GetRequestList failed", ex)
             Return New List(Of RequestListItem)()
@@ -550,8 +548,7 @@ Public Class RequestWorker
                 Throw New InvalidOperationException("DataRequests not initialized")
             End If
 
-            Dim result As RequestDetails = currentRequests.GetRequestDetailsInfo(requestKey)
-            Return result
+            Return currentRequests.GetRequestDetailsInfo(requestKey)
         Catch ex As Exception
             Logger.pg.[Error](Me.[GetType]().Name & ": GetRequestDetails failed for key [" & requestKey & "]", ex)
             Throw
