@@ -1202,7 +1202,7 @@ Public Class DataRequest
                                           ByVal tsMsgTop As String, _
                                           Optional ByRef tsSetDistributionList As String = "Empty", _
                                           Optional tsGetDistributionList As String = "Empty") As String
-        Dim _setDistributionList = tsSetDistributionList <> "Empty"
+        Dim setDistributionList = tsSetDistributionList <> "Empty"
         Dim LOC_RecordDistributionList As String = ";"
         Dim LOC_result As String = tsXmlSource
 
@@ -1233,7 +1233,7 @@ Public Class DataRequest
             End If
 
             ' Load the XML source
-            Dim LOC_RESULT_XmlNode As XmlDocument
+            Dim LOC_SourceDocument As XmlDocument
             Dim LOC_xnList As XmlNodeList
             Dim LOC_xn As XmlNode
 
@@ -1242,16 +1242,16 @@ Public Class DataRequest
             LOC_XmlReaderSettings.XmlResolver = Nothing
             LOC_XmlReaderSettings.MaxCharactersInDocument = OperationalSettings.GetLong("DataRequests", "MaximumXmlDocumentCharacters", 10485760L, 1024L, 10485760L)
 
-            LOC_RESULT_XmlNode = New XmlDocument()
-            LOC_RESULT_XmlNode.XmlResolver = Nothing
+            LOC_SourceDocument = New XmlDocument()
+            LOC_SourceDocument.XmlResolver = Nothing
             Using dataReader = Xml.XmlReader.Create(New IO.StringReader(LOC_result), LOC_XmlReaderSettings)
-                LOC_RESULT_XmlNode.Load(dataReader)
+                LOC_SourceDocument.Load(dataReader)
             End Using
 
-            If _setDistributionList = True Then
+            If setDistributionList = True Then
 
                 ' Get List of distribution from Data
-                LOC_xnList = LOC_RESULT_XmlNode.SelectNodes("RESULT/row/EMAIL_DIST")
+                LOC_xnList = LOC_SourceDocument.SelectNodes("RESULT/row/EMAIL_DIST")
                 For Each LOC_xn In LOC_xnList
                     If Not String.IsNullOrWhiteSpace(LOC_xn.InnerText.Trim) _
                             AndAlso Not LOC_RecordDistributionList.Contains(";" & LOC_xn.InnerText.Trim & ";") Then
@@ -1296,7 +1296,7 @@ Public Class DataRequest
             ' Add global parameters
             LOC_QueryArgs.AddParam("MSG_REQUETE", String.Empty, tsMsgTop)
 
-            LOC_Transform.Transform(LOC_RESULT_XmlNode, LOC_QueryArgs, LOC_XslRS)
+            LOC_Transform.Transform(LOC_SourceDocument, LOC_QueryArgs, LOC_XslRS)
             LOC_XslRS.Flush()
             LOC_result = LOC_XslRS.ToString()
             LOC_XslRS.Dispose()
@@ -2259,9 +2259,9 @@ Public Class DataRequest
         End If
 
         Dim parts As New List(Of String)()
-        For Each de As DataParameter In poDataParameters.Items.Values
-            If de IsNot Nothing Then
-                parts.Add((de.ParameterName & "=" & de.ReplaceBy).Trim())
+        For Each parameter As DataParameter In poDataParameters.Items.Values
+            If parameter IsNot Nothing Then
+                parts.Add((parameter.ParameterName & "=" & parameter.ReplaceBy).Trim())
             End If
         Next
 
@@ -2431,11 +2431,11 @@ Public Class DataRequest
         lRequestDetails.Data.TransformationDefinition = psTransformationDefinition
         lRequestDetails.Data.Parameters = New List(Of RequestParameter)()
         If poDataParameters IsNot Nothing AndAlso poDataParameters.Items IsNot Nothing Then
-            For Each de In poDataParameters.Items.Values
-                If de IsNot Nothing Then
+            For Each parameter In poDataParameters.Items.Values
+                If parameter IsNot Nothing Then
                     lRequestDetails.Data.Parameters.Add(New RequestParameter() With {
-                        .Name = de.ParameterName,
-                        .Value = de.ReplaceBy
+                        .Name = parameter.ParameterName,
+                        .Value = parameter.ReplaceBy
                     })
                 End If
             Next

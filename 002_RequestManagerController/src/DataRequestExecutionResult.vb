@@ -30,14 +30,14 @@ Public Class DataRequestExecutionResult
         RequestKey = item.Element("Key")?.Value
 
         ' load start time if specified in xml and parse to datetime
-        Dim start As String = item.Element("StartTime")?.Value
+        Dim startValue As String = item.Element("StartTime")?.Value
         ' An empty element, as getXmlResult writes for an unset time, leaves the value Nothing.
         ' Non-date text makes CDate throw.
-        If Not String.IsNullOrEmpty(start) Then m_StartTime = CDate(start)
+        If Not String.IsNullOrEmpty(startValue) Then m_StartTime = CDate(startValue)
 
         ' load end time if specified in xml and parse to datetime
-        Dim v_end As String = item.Element("EndTime")?.Value
-        If Not String.IsNullOrEmpty(v_end) Then m_EndTime = CDate(v_end)
+        Dim endValue As String = item.Element("EndTime")?.Value
+        If Not String.IsNullOrEmpty(endValue) Then m_EndTime = CDate(endValue)
 
         ' load last checked if specified in xml and parse to datetime
         Dim lastCheckedValue As String = item.Element("LastChecked")?.Value

@@ -29,7 +29,7 @@ Public Class RequestWorker
     Private _lastFaultException As Exception = Nothing
     Private ReadOnly _interval As Integer
     Private ReadOnly _errorInterval As Integer
-    Private pdLastExecutionTime As DateTime?
+    Private _lastExecutionTime As DateTime?
     Private _lastExecutionResults As New List(Of DataRequestExecutionResult)
     Private ReadOnly _startedAtUtc As DateTime = DateTime.UtcNow
     Private _currentExecutionStartedAtUtc As DateTime?
@@ -165,7 +165,7 @@ Public Class RequestWorker
                 .IsBusy = _isBusy,
                 .IsFaulted = _isFaulted,
                 .LastFaultException = _lastFaultException,
-                .LastExecutionTime = pdLastExecutionTime,
+                .LastExecutionTime = _lastExecutionTime,
                 .HealthStatus = GetHealthStatus(),
                 .StartedAtUtc = _startedAtUtc,
                 .CurrentExecutionStartedAtUtc = _currentExecutionStartedAtUtc,
@@ -238,8 +238,8 @@ Public Class RequestWorker
             ' runs and "on" skips. An exception anywhere in this block is swallowed and
             ' execution continues.
             If Not String.IsNullOrWhiteSpace(configValue) Then
-                Dim v = configValue.ToString().Trim().ToLower()
-                Dim isEnabled As Boolean = (v = "true" OrElse v = "1" OrElse v = "yes" OrElse v = "y")
+                Dim normalizedValue = configValue.ToString().Trim().ToLower()
+                Dim isEnabled As Boolean = (normalizedValue = "true" OrElse normalizedValue = "1" OrElse normalizedValue = "yes" OrElse normalizedValue = "y")
                 If Not isEnabled Then
                     Try
                         Logger.pg.Info(Me.[GetType]().Name & ": ExecuteRequest is disabled by configuration. Skipping execution.")
@@ -419,7 +419,7 @@ Public Class RequestWorker
             SyncLock _lock
                 _isBusy = False
                 ' This field holds local time, while every other timestamp here is UTC.
-                pdLastExecutionTime = DateTime.Now
+                _lastExecutionTime = DateTime.Now
                 _lastExecutionCompletedAtUtc = DateTime.UtcNow
                 If _currentExecutionStartedAtUtc.HasValue Then
                     _lastExecutionDurationMilliseconds = CLng((_lastExecutionCompletedAtUtc.Value - _currentExecutionStartedAtUtc.Value).TotalMilliseconds)

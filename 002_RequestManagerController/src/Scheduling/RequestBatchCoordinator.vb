@@ -102,13 +102,13 @@ Public Class RequestBatchCoordinator
 
                                      poEventSink.OnRequestStarted(If(request.RequestKey, String.Empty))
                                      ' The delegate returns True on failure, not on success.
-                                     Dim loFailed As Boolean = executeRequest(request, loBatchCts.Token)
-                                     If loFailed Then
+                                     Dim lbFailed As Boolean = executeRequest(request, loBatchCts.Token)
+                                     If lbFailed Then
                                          SyncLock lsFailedRequestKeys
                                              lsFailedRequestKeys.Add(If(request.RequestKey, String.Empty))
                                          End SyncLock
                                      End If
-                                     poEventSink.OnRequestCompleted(If(request.RequestKey, String.Empty), Not loFailed)
+                                     poEventSink.OnRequestCompleted(If(request.RequestKey, String.Empty), Not lbFailed)
                                  End Sub)
             Catch ex As OperationCanceledException When loBatchCts.IsCancellationRequested AndAlso Not cancellationToken.IsCancellationRequested
             End Try
