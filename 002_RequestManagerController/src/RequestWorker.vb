@@ -238,7 +238,7 @@ Public Class RequestWorker
             ' runs and "on" skips. An exception anywhere in this block is swallowed and
             ' execution continues.
             If Not String.IsNullOrWhiteSpace(configValue) Then
-                Dim normalizedValue = configValue.ToString().Trim().ToLower()
+                Dim normalizedValue = configValue.Trim().ToLower()
                 Dim isEnabled As Boolean = (normalizedValue = "true" OrElse normalizedValue = "1" OrElse normalizedValue = "yes" OrElse normalizedValue = "y")
                 If Not isEnabled Then
                     Try
