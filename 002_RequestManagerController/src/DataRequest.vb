@@ -482,11 +482,11 @@ Public Class DataRequest
     End Property
     Private Function ParseHour(ts As String) As Integer
         If String.IsNullOrWhiteSpace(ts) Then Return 0
-        Dim t = ts.Trim()
-        Dim h As Integer
-        If Integer.TryParse(t, h) Then Return h
-        Dim parts = t.Split(":"c)
-        If parts.Length > 0 AndAlso Integer.TryParse(parts(0), h) Then Return h
+        Dim trimmed = ts.Trim()
+        Dim hour As Integer
+        If Integer.TryParse(trimmed, hour) Then Return hour
+        Dim parts = trimmed.Split(":"c)
+        If parts.Length > 0 AndAlso Integer.TryParse(parts(0), hour) Then Return hour
         Return 0
     End Function
 
