@@ -464,13 +464,13 @@ static async Task<bool> HasAdminSettingsAsync(IHttpClientFactory clientFactory, 
 
 // Returns null on a non-success status, a network error or a client timeout. Malformed JSON
 // throws. The caller must dispose the document.
-static async Task<System.Text.Json.JsonDocument?> GetAdminJsonAsync(IHttpClientFactory clientFactory, string path, string actualUserName, CancellationToken cancellationToken)
+static async Task<System.Text.Json.JsonDocument?> GetAdminJsonAsync(IHttpClientFactory clientFactory, string path, string userName, CancellationToken cancellationToken)
 {
     var client = clientFactory.CreateClient("RequestManagerController");
     using var request = new HttpRequestMessage(HttpMethod.Get, path.TrimStart('/'));
-    request.Headers.TryAddWithoutValidation("X-Current-User", actualUserName);
-    request.Headers.TryAddWithoutValidation("X-Actual-User", actualUserName);
-    SignProxyRequest(request, actualUserName, actualUserName);
+    request.Headers.TryAddWithoutValidation("X-Current-User", userName);
+    request.Headers.TryAddWithoutValidation("X-Actual-User", userName);
+    SignProxyRequest(request, userName, userName);
     try
     {
         using var response = await client.SendAsync(request, cancellationToken);
