@@ -21,7 +21,7 @@ Public Class Connection
     ''' </summary>
     Public Shared Function TestConnection(ByVal connectionString As String, ByVal provider As String) As ConnectionTestResult
         Logger.pg.Warn(": TestConnection " & provider)
-        Dim cRes As New ConnectionTestResult
+        Dim result As New ConnectionTestResult
         Try
             ' A missing provider counts as sqlserver and matching ignores case. For "file" the
             ' connection string is a path, and only its existence is checked.
@@ -38,14 +38,14 @@ Public Class Connection
                         conn.Open()
                     End Using
             End Select
-            cRes.IsSuccess = True
-            cRes.ErrorMessage = "success"
+            result.IsSuccess = True
+            result.ErrorMessage = "success"
         Catch ex As Exception
-            cRes.IsSuccess = False
-            cRes.ErrorMessage = ex.Message
+            result.IsSuccess = False
+            result.ErrorMessage = ex.Message
         End Try
-        Logger.pg.Warn(": TestConnection result.IsSuccess " & cRes.IsSuccess)
-        Return cRes
+        Logger.pg.Warn(": TestConnection result.IsSuccess " & result.IsSuccess)
+        Return result
     End Function
 
 
