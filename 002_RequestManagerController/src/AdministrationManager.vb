@@ -840,9 +840,8 @@ Public Class AdministrationManager
         End If
 
         Dim contentBytes() As Byte
-        Dim base64Input As String = upload.ContentBase64
         ' Invalid base64 throws FormatException here, before anything is written.
-        contentBytes = Convert.FromBase64String(base64Input)
+        contentBytes = Convert.FromBase64String(upload.ContentBase64)
         Administration.ManagedFilePolicy.ValidateContent(contentBytes, fileType)
 
         Dim fileKey As String = BuildFileKey(fileType, fileName)
@@ -1018,7 +1017,6 @@ Public Class AdministrationManager
 
         ' Second attempt: the reference is treated as a bare file name under the expected
         ' type's folder.
-        Dim expectedKey As String = BuildFileKey(normalizedType, referenceValue)
         Dim scopedPath As String = Path.Combine(GetFilesDirectory(), BuildFilePath(normalizedType, referenceValue))
         If File.Exists(scopedPath) Then
             Return scopedPath
