@@ -206,7 +206,7 @@ Public Class AdministrationManager
     ''' <summary>
     ''' The file is loaded from disk on each call. A missing file, section, key or value
     ''' attribute, or any exception, returns defaultValue. Exceptions are logged first,
-    ''' including values rejected by EscapeXmlAttribute.
+    ''' including values rejected by ValidateXPathValue.
     ''' </summary>
     Public Shared Function GetSettingValue(ByVal sectionName As String, ByVal key As String, Optional ByVal defaultValue As String = "") As String
         Try
@@ -216,7 +216,7 @@ Public Class AdministrationManager
 
             Dim xmlDoc As New XmlDocument()
             xmlDoc.Load(settingsFilePath)
-            Dim xpath As String = "//Settings/Section[@name='" & EscapeXmlAttribute(sectionName) & "']/Setting[@key='" & EscapeXmlAttribute(key) & "']"
+            Dim xpath As String = "//Settings/Section[@name='" & ValidateXPathValue(sectionName) & "']/Setting[@key='" & ValidateXPathValue(key) & "']"
             Dim settingNode As XmlNode = xmlDoc.SelectSingleNode(xpath)
             If settingNode Is Nothing Then
                 Return defaultValue
@@ -350,7 +350,7 @@ Public Class AdministrationManager
         Try
             XmlFileHelper.ModifyXmlDocument(settingsFilePath,
                                       Sub(xmlDoc)
-                                          Dim xpath As String = "//Settings/Section[@name='" & EscapeXmlAttribute(sectionName) & "']/Setting[@key='" & EscapeXmlAttribute(key) & "']"
+                                          Dim xpath As String = "//Settings/Section[@name='" & ValidateXPathValue(sectionName) & "']/Setting[@key='" & ValidateXPathValue(key) & "']"
                                           Dim settingNode As XmlNode = xmlDoc.SelectSingleNode(xpath)
 
                                           If settingNode Is Nothing Then
@@ -637,7 +637,7 @@ Public Class AdministrationManager
 
     ''' <summary>
     ''' Returns 0 for a blank id or a missing payload. Any error, an id rejected by
-    ''' EscapeXmlAttribute included, is logged and rethrown.
+    ''' ValidateXPathValue included, is logged and rethrown.
     ''' </summary>
     Private Shared Function CountRequestsUsingConnection(ByVal connectionId As String) As Integer
         Try
@@ -652,7 +652,7 @@ Public Class AdministrationManager
             Dim doc As New XmlDocument()
             doc.LoadXml(requestsXml)
 
-            Dim xpathQuery As String = $"//Request[Data/ConnectionId='{EscapeXmlAttribute(connectionId)}']"
+            Dim xpathQuery As String = $"//Request[Data/ConnectionId='{ValidateXPathValue(connectionId)}']"
             Dim nodes = doc.SelectNodes(xpathQuery)
             If nodes Is Nothing Then Return 0
 
@@ -681,7 +681,7 @@ Public Class AdministrationManager
             doc.LoadXml(requestsXml)
 
             ' Find all requests using this connection
-            Dim xpathQuery As String = $"//Request[Data/ConnectionId='{EscapeXmlAttribute(connectionId)}']"
+            Dim xpathQuery As String = $"//Request[Data/ConnectionId='{ValidateXPathValue(connectionId)}']"
             Dim requestNodes = doc.SelectNodes(xpathQuery)
 
             If requestNodes IsNot Nothing Then
@@ -1224,7 +1224,7 @@ Public Class AdministrationManager
     ''' it can be placed inside a single-quoted XPath literal. Null or empty input is returned
     ''' as is.
     ''' </summary>
-    Private Shared Function EscapeXmlAttribute(ByVal value As String) As String
+    Private Shared Function ValidateXPathValue(ByVal value As String) As String
         If String.IsNullOrEmpty(value) Then Return value
 
         ' XPath injection protection: Only allow alphanumeric and common safe characters
