@@ -123,7 +123,7 @@ Friend Class XmlRepositoryStore
         Dim doc = LoadOrCreateXml("Roles.xml", "<?xml version=""1.0"" encoding=""utf-8""?><Admin><Menus></Menus><Roles></Roles></Admin>")
 
         ' Check Name uniqueness
-        If doc.SelectSingleNode($"//Admin/Roles/Role[@name={EscapeXmlAttribute(roleData.Name)}]") IsNot Nothing Then
+        If doc.SelectSingleNode($"//Admin/Roles/Role[@name={EscapeXPathValue(roleData.Name)}]") IsNot Nothing Then
             ' XPath equality is case-sensitive, so "Admin" and "admin" count as different roles.
             Throw New Exception("Role already exists")
         End If
@@ -163,7 +163,7 @@ Friend Class XmlRepositoryStore
         ' Create default XML if necessary
         Dim doc = LoadOrCreateXml("Roles.xml", "<?xml version=""1.0"" encoding=""utf-8""?><Admin><Menus></Menus><Roles></Roles></Admin>")
 
-        Dim roleNode = doc.SelectSingleNode($"//Admin/Roles/Role[@id={EscapeXmlAttribute(roleId)}]")
+        Dim roleNode = doc.SelectSingleNode($"//Admin/Roles/Role[@id={EscapeXPathValue(roleId)}]")
         If roleNode Is Nothing Then Throw New Exception("Role not found")
         ' The existing name attribute is required here, while the flag attributes are created if
         ' missing.
@@ -204,7 +204,7 @@ Friend Class XmlRepositoryStore
         ' Create default XML if necessary
         Dim doc = LoadOrCreateXml("Roles.xml", "<?xml version=""1.0"" encoding=""utf-8""?><Admin><Menus></Menus><Roles></Roles></Admin>")
 
-        Dim roleNode = doc.SelectSingleNode($"//Admin/Roles/Role[@id={EscapeXmlAttribute(roleId)}]")
+        Dim roleNode = doc.SelectSingleNode($"//Admin/Roles/Role[@id={EscapeXPathValue(roleId)}]")
         If roleNode Is Nothing Then Throw New Exception("Role not found")
         If roleNode.ParentNode Is Nothing Then Throw New Exception("Role node has no parent")
         ' Users.xml is not touched. Users keep Role entries with this id, and GetUserPermissions
@@ -258,7 +258,7 @@ Friend Class XmlRepositoryStore
 
         ' The username must match exactly in case here, while group membership removal ignores
         ' case.
-        If doc.SelectSingleNode($"//Users/User[@username={EscapeXmlAttribute(userData.Username)}]") IsNot Nothing Then
+        If doc.SelectSingleNode($"//Users/User[@username={EscapeXPathValue(userData.Username)}]") IsNot Nothing Then
             Throw New Exception("User already exists")
         End If
         Dim usersNode = doc.SelectSingleNode("//Users")
@@ -294,7 +294,7 @@ Friend Class XmlRepositoryStore
         Dim doc = LoadOrCreateXml("Users.xml", "<?xml version=""1.0"" encoding=""utf-8""?><Users></Users>")
 
         ' The username is only a lookup key. The username attribute itself is never rewritten.
-        Dim userNode = doc.SelectSingleNode($"//Users/User[@username={EscapeXmlAttribute(username)}]")
+        Dim userNode = doc.SelectSingleNode($"//Users/User[@username={EscapeXPathValue(username)}]")
         If userNode Is Nothing Then Throw New InvalidOperationException("User not found")
         If userNode.Attributes Is Nothing Then Throw New InvalidOperationException("User node has no attributes")
 
@@ -330,7 +330,7 @@ Friend Class XmlRepositoryStore
         ' Create default XML if necessary
         Dim doc = LoadOrCreateXml("Users.xml", "<?xml version=""1.0"" encoding=""utf-8""?><Users></Users>")
 
-        Dim userNode = doc.SelectSingleNode($"//Users/User[@username={EscapeXmlAttribute(username)}]")
+        Dim userNode = doc.SelectSingleNode($"//Users/User[@username={EscapeXPathValue(username)}]")
         If userNode Is Nothing Then Throw New Exception("User not found")
         If userNode.ParentNode Is Nothing Then Throw New Exception("User node has no parent")
         ' Groups.xml is saved before Users.xml. If the user save fails, the group memberships are
@@ -378,7 +378,7 @@ Friend Class XmlRepositoryStore
         Dim rolesDoc = LoadRequiredXml("Roles.xml")
 
         Dim userRoleIds As New List(Of String)()
-        Dim userNode = usersDoc.SelectSingleNode($"//Users/User[@username={EscapeXmlAttribute(username)}]")
+        Dim userNode = usersDoc.SelectSingleNode($"//Users/User[@username={EscapeXPathValue(username)}]")
         If userNode Is Nothing Then Return permissions
         Dim disabled = String.Equals(userNode.Attributes("disabled")?.Value, "true", StringComparison.OrdinalIgnoreCase)
         ' An unknown or disabled user gets an empty map, which means no menu access.
@@ -395,7 +395,7 @@ Friend Class XmlRepositoryStore
         ' PermissionAccessEvaluator.Merge. Menu keys are compared case-insensitively.
         For Each roleId In userRoleIds
             ' A role id that no longer exists in Roles.xml contributes nothing.
-            For Each permNode As XmlNode In rolesDoc.SelectNodes($"//Admin/Roles/Role[@id={EscapeXmlAttribute(roleId)}]/Permissions/Permission")
+            For Each permNode As XmlNode In rolesDoc.SelectNodes($"//Admin/Roles/Role[@id={EscapeXPathValue(roleId)}]/Permissions/Permission")
                 Dim menu = permNode.Attributes("menu")?.Value
                 Dim access = permNode.Attributes("access")?.Value
                 PermissionAccessEvaluator.Merge(permissions, menu, access)
@@ -525,7 +525,7 @@ Friend Class XmlRepositoryStore
         ' Create default XML if necessary
         Dim doc = LoadOrCreateXml("Groups.xml", "<?xml version=""1.0"" encoding=""utf-8""?><Groups></Groups>")
 
-        Dim groupNode = doc.SelectSingleNode($"//Groups/Group[@id={EscapeXmlAttribute(groupId)}]")
+        Dim groupNode = doc.SelectSingleNode($"//Groups/Group[@id={EscapeXPathValue(groupId)}]")
         If groupNode Is Nothing Then Throw New Exception($"Group with ID {groupId} not found")
         If groupNode.Attributes Is Nothing Then Throw New Exception("Group node has no attributes")
         ' The name attribute must already exist on the node. The other attributes are created if
@@ -576,7 +576,7 @@ Friend Class XmlRepositoryStore
         ' Create default XML if necessary
         Dim doc = LoadOrCreateXml("Groups.xml", "<?xml version=""1.0"" encoding=""utf-8""?><Groups></Groups>")
 
-        Dim groupNode = doc.SelectSingleNode($"//Groups/Group[@id={EscapeXmlAttribute(groupId)}]")
+        Dim groupNode = doc.SelectSingleNode($"//Groups/Group[@id={EscapeXPathValue(groupId)}]")
         If groupNode Is Nothing Then Throw New Exception($"Group with ID {groupId} not found")
         If groupNode.ParentNode Is Nothing Then Throw New Exception("Group node has no parent")
         groupNode.ParentNode.RemoveChild(groupNode)
@@ -654,7 +654,7 @@ Friend Class XmlRepositoryStore
 
         ' At most one request per Key is expected. If several share a Key, only the first match is
         ' replaced or deleted.
-        Dim existing = doc.SelectSingleNode($"/Requests/Request[Key={EscapeXmlAttribute(requestKey)}]")
+        Dim existing = doc.SelectSingleNode($"/Requests/Request[Key={EscapeXPathValue(requestKey)}]")
         Dim importedRequestNode = doc.ImportNode(incomingRequestNode, True)
 
         Dim previousRequestXml As String = String.Empty
@@ -734,7 +734,7 @@ Friend Class XmlRepositoryStore
 
         Dim doc = LoadOrCreateXml("DataRequests.xml", "<?xml version=""1.0"" encoding=""utf-8""?><Requests></Requests>")
 
-        Dim requestNode = doc.SelectSingleNode($"/Requests/Request[Key={EscapeXmlAttribute(requestKey)}]")
+        Dim requestNode = doc.SelectSingleNode($"/Requests/Request[Key={EscapeXPathValue(requestKey)}]")
         ' A missing key is a silent no-op. Sharing is not removed and no history entry is written.
         If requestNode IsNot Nothing Then
             Dim previousRequestXml As String = requestNode.OuterXml
@@ -901,7 +901,7 @@ Friend Class XmlRepositoryStore
 
         ' The old entry is removed and a new one is appended at the end, so sharing is replaced
         ' and not merged.
-        Dim existing As XmlNode = doc.SelectSingleNode($"/RequestSharing/Request[@key={EscapeXmlAttribute(requestKey)}]")
+        Dim existing As XmlNode = doc.SelectSingleNode($"/RequestSharing/Request[@key={EscapeXPathValue(requestKey)}]")
         If existing IsNot Nothing Then
             existing.ParentNode?.RemoveChild(existing)
         End If
@@ -947,7 +947,7 @@ Friend Class XmlRepositoryStore
         ' This creates an empty RequestSharing.xml if none exists, even when there is nothing to
         ' delete.
         Dim doc As XmlDocument = LoadOrCreateXml("RequestSharing.xml", "<?xml version=""1.0"" encoding=""utf-8""?><RequestSharing></RequestSharing>")
-        Dim existing As XmlNode = doc.SelectSingleNode($"/RequestSharing/Request[@key={EscapeXmlAttribute(requestKey)}]")
+        Dim existing As XmlNode = doc.SelectSingleNode($"/RequestSharing/Request[@key={EscapeXPathValue(requestKey)}]")
         If existing IsNot Nothing Then
             existing.ParentNode?.RemoveChild(existing)
             SaveXml("RequestSharing.xml", doc)
@@ -1058,7 +1058,7 @@ Friend Class XmlRepositoryStore
 
 
     ' Helper to quote a value as an XPath string literal
-    Private Function EscapeXmlAttribute(value As String) As String
+    Private Function EscapeXPathValue(value As String) As String
         ' XPath reads no entity references, so the value goes in as it is, quotes included.
         ' Nothing becomes an empty string; a value with both quote kinds is built with concat().
         Dim text As String = If(value, String.Empty)
