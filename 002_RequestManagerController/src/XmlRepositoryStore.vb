@@ -974,34 +974,34 @@ Friend Class XmlRepositoryStore
     End Function
 
     ' Helper to load required XML file (throws if not found)
-    Private Function LoadRequiredXml(itemKey As String) As XmlDocument
-        Dim path As String = GetPath(itemKey)
+    Private Function LoadRequiredXml(fileName As String) As XmlDocument
+        Dim path As String = GetPath(fileName)
         ' Roles.xml and Users.xml must exist for reads. They are created only by the add, update
         ' and delete paths.
-        If Not File.Exists(path) Then Throw New FileNotFoundException($"{itemKey} file not found", path)
+        If Not File.Exists(path) Then Throw New FileNotFoundException($"{fileName} file not found", path)
         Return XmlFileHelper.LoadXmlDocument(path)
     End Function
 
     ' Helper to load XML file or create it with default content if it doesn't exist
-    Private Function LoadOrCreateXml(itemKey As String, defaultXml As String) As XmlDocument
+    Private Function LoadOrCreateXml(fileName As String, defaultXml As String) As XmlDocument
         ' The default document is written to disk right away. A Delete or Update call on a missing
         ' file therefore creates the file and then fails with "not found".
-        Dim path As String = GetPath(itemKey)
+        Dim path As String = GetPath(fileName)
         If File.Exists(path) Then
             Return XmlFileHelper.LoadXmlDocument(path)
         Else
             ' Create file with default XML
             Dim doc As New XmlDocument()
             doc.LoadXml(defaultXml)
-            SaveXml(itemKey, doc)
+            SaveXml(fileName, doc)
             Return doc
         End If
     End Function
 
     ' Helper to save XML using XmlFileHelper
-    Private Sub SaveXml(itemKey As String, xmlDoc As XmlDocument)
+    Private Sub SaveXml(fileName As String, xmlDoc As XmlDocument)
         ' All writes go through SaveXmlDocumentAtomic, and each call rewrites the whole file.
-        XmlFileHelper.SaveXmlDocumentAtomic(xmlDoc, GetPath(itemKey))
+        XmlFileHelper.SaveXmlDocumentAtomic(xmlDoc, GetPath(fileName))
     End Sub
 
     ' Helper to set or create a child node
