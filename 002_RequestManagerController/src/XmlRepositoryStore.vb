@@ -617,8 +617,7 @@ Friend Class XmlRepositoryStore
     End Sub
 
     Public Function GetDataRequestsXml() As String Implements IRequestRepository.GetDataRequestsXml
-        Dim xmlPath As String = GetPath("DataRequests.xml")
-        Return XmlFileHelper.ReadAllText(xmlPath)
+        Return XmlFileHelper.ReadAllText(GetPath("DataRequests.xml"))
     End Function
 
     Public Sub SaveDataRequestsXml(rawXml As String) Implements IRequestRepository.SaveDataRequestsXml
