@@ -837,9 +837,9 @@ Friend Class SqlRepositoryStore
 
                                 ' As in UpsertDataRequest, the Owner column falls back to
                                 ' UpdatedBy only when the Owner element is absent.
-                                Dim updateBy = node.SelectSingleNode("Owner")?.InnerText
-                                If updateBy Is Nothing Then
-                                    updateBy = node.SelectSingleNode("UpdatedBy")?.InnerText
+                                Dim owner = node.SelectSingleNode("Owner")?.InnerText
+                                If owner Is Nothing Then
+                                    owner = node.SelectSingleNode("UpdatedBy")?.InnerText
                                 End If
 
                                 ' Request-level sharing is not kept in the request XML; it lives in the sharing tables.
@@ -857,7 +857,7 @@ Friend Class SqlRepositoryStore
                                     requestCmd.Parameters.AddWithValue("@HashKey", If(node.SelectSingleNode("HashKey")?.InnerText, ""))
                                     requestCmd.Parameters.AddWithValue("@LastUpdate", If(node.SelectSingleNode("LastUpdate")?.InnerText, ""))
                                     requestCmd.Parameters.AddWithValue("@UpdatedBy", If(node.SelectSingleNode("UpdatedBy")?.InnerText, ""))
-                                    requestCmd.Parameters.AddWithValue("@Owner", If(updateBy, ""))
+                                    requestCmd.Parameters.AddWithValue("@Owner", If(owner, ""))
                                     requestCmd.Parameters.AddWithValue("@RawRequestXml", requestNodeWithoutSharing.OuterXml)
                                     requestCmd.ExecuteNonQuery()
                                 End Using
