@@ -1026,7 +1026,7 @@ Friend Class SqlRepositoryStore
                 Try
                     Dim removedRaw As String = String.Empty
                     Dim removedJson As String = String.Empty
-                    Dim updatedBy As String = If(deletedBy, String.Empty)
+                    Dim deletedUser As String = If(deletedBy, String.Empty)
 
                     Using readCmd As New SqlCommand("SELECT RawRequestXml, UpdatedBy FROM Rqm_DataRequests WHERE [Key]=@Key", conn, tx)
                         readCmd.Parameters.AddWithValue("@Key", requestKey)
@@ -1036,8 +1036,8 @@ Friend Class SqlRepositoryStore
                                 removedJson = ConvertRequestXmlToJson(removedRaw)
                                 ' An explicit deletedBy wins. When it is blank, the request's
                                 ' last stored UpdatedBy is recorded as the one who deleted it.
-                                If String.IsNullOrWhiteSpace(updatedBy) Then
-                                    updatedBy = (If(rdr("UpdatedBy"), "")).ToString()
+                                If String.IsNullOrWhiteSpace(deletedUser) Then
+                                    deletedUser = (If(rdr("UpdatedBy"), "")).ToString()
                                 End If
                             Else
                                 ' Returning from inside the Using disposes the transaction
@@ -1072,7 +1072,7 @@ Friend Class SqlRepositoryStore
                         insertHistCmd.Parameters.AddWithValue("@Timestamp", DateTime.UtcNow.ToString("o"))
                         insertHistCmd.Parameters.AddWithValue("@RequestKey", requestKey)
                         insertHistCmd.Parameters.AddWithValue("@Action", "DELETE")
-                        insertHistCmd.Parameters.AddWithValue("@ChangedBy", If(updatedBy, ""))
+                        insertHistCmd.Parameters.AddWithValue("@ChangedBy", If(deletedUser, ""))
                         insertHistCmd.Parameters.AddWithValue("@Comment", "")
                         insertHistCmd.Parameters.AddWithValue("@BeforeJson", If(removedJson, ""))
                         insertHistCmd.Parameters.AddWithValue("@AfterJson", "")
