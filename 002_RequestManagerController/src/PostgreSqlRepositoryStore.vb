@@ -498,10 +498,10 @@ Friend Class PostgreSqlRepositoryStore
             Using cmd = New NpgsqlCommand("SELECT GroupId, Username, Access FROM Rqm_GroupMembers", conn)
                 Using reader = cmd.ExecuteReader()
                     While reader.Read()
-                        Dim gid = If(reader("GroupId"), "").ToString()
+                        Dim groupId = If(reader("GroupId"), "").ToString()
                         ' Member rows whose group is not in the map are dropped.
-                        If groupMap.ContainsKey(gid) Then
-                            groupMap(gid).Members.Add(New GroupMember With {
+                        If groupMap.ContainsKey(groupId) Then
+                            groupMap(groupId).Members.Add(New GroupMember With {
                                 .Username = If(reader("Username"), "").ToString(),
                                 .Access = If(reader("Access"), "R").ToString()
                             })

@@ -475,9 +475,9 @@ Friend Class SqlRepositoryStore
             Using cmdMembers As New SqlCommand("SELECT GroupId, Username, Access FROM Rqm_GroupMembers", conn)
                 Using rdr As SqlDataReader = cmdMembers.ExecuteReader()
                     While rdr.Read()
-                        Dim gid = (If(rdr("GroupId"), "")).ToString()
-                        If groupMap.ContainsKey(gid) Then
-                            groupMap(gid).Members.Add(New GroupMember() With {
+                        Dim groupId = (If(rdr("GroupId"), "")).ToString()
+                        If groupMap.ContainsKey(groupId) Then
+                            groupMap(groupId).Members.Add(New GroupMember() With {
                                 .Username = (If(rdr("Username"), "")).ToString(),
                                 .Access = (If(rdr("Access"), "R")).ToString()
                             })
@@ -1271,13 +1271,13 @@ Friend Class SqlRepositoryStore
 
     Private Sub InsertUserRoles(conn As SqlConnection, tx As SqlTransaction, username As String, roles As List(Of String))
         If roles Is Nothing Then Return
-        For Each rid As String In roles
+        For Each roleId As String In roles
             ' Blank role ids are skipped. Each remaining id must exist in Rqm_Roles, or the
             ' foreign key fails the insert and the caller's transaction rolls back.
-            If String.IsNullOrWhiteSpace(rid) Then Continue For
+            If String.IsNullOrWhiteSpace(roleId) Then Continue For
             Using cmd As New SqlCommand("INSERT INTO Rqm_UserRoles(Username, RoleId) VALUES(@Username, @RoleId)", conn, tx)
                 cmd.Parameters.AddWithValue("@Username", username)
-                cmd.Parameters.AddWithValue("@RoleId", rid)
+                cmd.Parameters.AddWithValue("@RoleId", roleId)
                 cmd.ExecuteNonQuery()
             End Using
         Next
