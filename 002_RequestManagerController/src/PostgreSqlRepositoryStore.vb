@@ -511,22 +511,22 @@ Friend Class PostgreSqlRepositoryStore
             End Using
         End Using
 
-        For Each g In groupMap.Values
+        For Each groupData In groupMap.Values
             ' Membership needs a non-blank username. Without it every member test is False
             ' even when a member row has an empty username.
-            Dim isMember = g.Members.Any(Function(m) Not String.IsNullOrWhiteSpace(currentUsername) AndAlso String.Equals(m.Username, currentUsername, StringComparison.OrdinalIgnoreCase))
+            Dim isMember = groupData.Members.Any(Function(m) Not String.IsNullOrWhiteSpace(currentUsername) AndAlso String.Equals(m.Username, currentUsername, StringComparison.OrdinalIgnoreCase))
             Dim canView As Boolean = False
-            If String.Equals(g.Visibility, "public", StringComparison.OrdinalIgnoreCase) Then
+            If String.Equals(groupData.Visibility, "public", StringComparison.OrdinalIgnoreCase) Then
                 canView = True
-            ElseIf String.Equals(g.Visibility, "private", StringComparison.OrdinalIgnoreCase) Then
+            ElseIf String.Equals(groupData.Visibility, "private", StringComparison.OrdinalIgnoreCase) Then
                 If String.IsNullOrWhiteSpace(currentUsername) Then
                     canView = False
-                ElseIf String.Equals(g.Owner, currentUsername, StringComparison.OrdinalIgnoreCase) OrElse isMember Then
+                ElseIf String.Equals(groupData.Owner, currentUsername, StringComparison.OrdinalIgnoreCase) OrElse isMember Then
                     canView = True
                 End If
             End If
 
-            If canView Then groups.Add(g)
+            If canView Then groups.Add(groupData)
         Next
 
         Return groups
