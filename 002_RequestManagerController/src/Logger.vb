@@ -34,20 +34,20 @@ Public Class Logger
     End Property
     Public Shared Sub InitLogger()
         If plInit = False Then
-            Dim l As log4net.ILog = log4net.LogManager.GetLogger("APP Logger")
-            ConfigureLog4NetFromFile(l)
+            Dim appLog As log4net.ILog = log4net.LogManager.GetLogger("APP Logger")
+            ConfigureLog4NetFromFile(appLog)
             If Not LogManager.GetRepository().Configured Then
-                l.Warn("Logger: log4net repository is not configured after initialization.")
+                appLog.Warn("Logger: log4net repository is not configured after initialization.")
             End If
             ' Settings are applied to the appenders loaded from the config file before checking
             ' whether a fallback is needed.
-            ApplyConfiguredFileAppenderSettings(l)
-            EnsureFallbackFileAppender(l)
+            ApplyConfiguredFileAppenderSettings(appLog)
+            EnsureFallbackFileAppender(appLog)
             ' Must run after EnsureFallbackFileAppender, which sets the root level to All when it
             ' adds its appender; running it earlier would leave every level switched on.
-            ApplyConfiguredDebugLevel(l)
+            ApplyConfiguredDebugLevel(appLog)
             EnsureShutdownHooks()
-            l.Info("=== Logger class created ===")
+            appLog.Info("=== Logger class created ===")
             plInit = True
             ''' Create Custom Appender to log memory content
             Appender = New BoundedMemoryAppender()
@@ -62,7 +62,7 @@ Public Class Logger
     End Sub
     Public Shared Sub ApplyConfiguredDebugLevel(Optional logger As log4net.ILog = Nothing)
         Try
-            Dim l As log4net.ILog = If(logger, log4net.LogManager.GetLogger("APP Logger"))
+            Dim appLog As log4net.ILog = If(logger, log4net.LogManager.GetLogger("APP Logger"))
             Dim repository As Hierarchy = DirectCast(LogManager.GetRepository(), Hierarchy)
             Dim configuredLevel As log4net.Core.Level = GetConfiguredDebugLevel()
             repository.Root.Level = configuredLevel
@@ -71,7 +71,7 @@ Public Class Logger
             ' Logging the result is guarded separately so a failure to write it does not go to the
             ' warning path.
             Try
-                l.Info("Logger: Root level set from settings to " & configuredLevel.DisplayName)
+                appLog.Info("Logger: Root level set from settings to " & configuredLevel.DisplayName)
             Catch
             End Try
         Catch ex As Exception
@@ -383,11 +383,11 @@ Public Class Logger
             Dim repository = DirectCast(LogManager.GetRepository, Hierarchy)
             For Each item As IAppender In repository.Root.Appenders
                 If TypeOf item Is FileAppender Then
-                    Dim _appender As FileAppender = DirectCast(item, FileAppender)
+                    Dim target As FileAppender = DirectCast(item, FileAppender)
                     ' Reading this property reactivates the first file appender found when it appends,
                     ' so its file is reopened on every read. Without appending, reopening would empty it.
-                    If _appender.AppendToFile Then _appender.ActivateOptions()
-                    Return _appender.File
+                    If target.AppendToFile Then target.ActivateOptions()
+                    Return target.File
                 End If
             Next
             Return String.Empty
