@@ -227,9 +227,9 @@ Public Class GlobalUtility
     ''' <returns>String</returns>
     ''' <remarks>Function cannot handle the character Æ because the ascii is defined a 198 on the iso-8859-8 table</remarks>
     Public Shared Function RemoveAccent(ByRef tsString As String) As String
-        Dim nString(tsString.Length) As Byte
-        nString = System.Text.Encoding.GetEncoding("ISO-8859-8").GetBytes(tsString)
-        Return (System.Text.Encoding.UTF8.GetString(nString))
+        Dim laBytes(tsString.Length) As Byte
+        laBytes = System.Text.Encoding.GetEncoding("ISO-8859-8").GetBytes(tsString)
+        Return (System.Text.Encoding.UTF8.GetString(laBytes))
 
     End Function
 
@@ -321,8 +321,8 @@ Public Class GlobalUtility
                         ' The stream belongs to the attachment, which the MailMessage disposes
                         ' when its Using block ends. An attachment is added only when bytes are
                         ' non-empty and a file name is given; otherwise it is silently dropped.
-                        Dim lsAttachmentStream As New System.IO.MemoryStream(attachmentBytes)
-                        .Attachments.Add(New System.Net.Mail.Attachment(lsAttachmentStream, attachmentFileName, attachmentMimeType))
+                        Dim loAttachmentStream As New System.IO.MemoryStream(attachmentBytes)
+                        .Attachments.Add(New System.Net.Mail.Attachment(loAttachmentStream, attachmentFileName, attachmentMimeType))
                     End If
 
                     'Set subject
@@ -402,10 +402,10 @@ Public Class GlobalUtility
         Dim lsAlertKey As String = String.Empty
         ' The normalized copy feeds both the key and the mail body. It trims keys and values,
         ' drops blank ones, and merges keys that differ only in case, with the last value winning.
-        Dim lsNormalizedContext As Dictionary(Of String, String) = NormalizeAlertContext(contextInfo)
+        Dim loNormalizedContext As Dictionary(Of String, String) = NormalizeAlertContext(contextInfo)
 
         Try
-            lsAlertKey = BuildServiceAlertKey(errorType, errorMessage, lsNormalizedContext)
+            lsAlertKey = BuildServiceAlertKey(errorType, errorMessage, loNormalizedContext)
             If Not TryBeginServiceAlertWindow(lsAlertKey) Then
                 Return
             End If
@@ -413,7 +413,7 @@ Public Class GlobalUtility
             ' This is fire-and-forget, so the caller never waits on SMTP. Errors from the send are
             ' handled inside SendServiceAlertAsync, because nothing observes this task.
             Task.Run(Sub()
-                         SendServiceAlertAsync(lsAlertKey, errorType, errorMessage, stackTrace, lsNormalizedContext)
+                         SendServiceAlertAsync(lsAlertKey, errorType, errorMessage, stackTrace, loNormalizedContext)
                      End Sub)
         Catch ex As Exception
             ' A failure to queue frees the window, so the next identical alert is not suppressed.
