@@ -415,12 +415,12 @@ Public Class Settings
             End If
         ElseIf normalizedKey.Contains("-") Then
             ' Legacy format (contains -)
-            Dim lastDashIndex As Integer = normalizedKey.IndexOf("-"c)
+            Dim firstDashIndex As Integer = normalizedKey.IndexOf("-"c)
             ' Splits at the first dash: "A-B-C" gives section "A" and key "B-C". A dash at the
             ' start or the end leaves both outputs empty.
-            If lastDashIndex > 0 AndAlso lastDashIndex < normalizedKey.Length - 1 Then
-                sectionName = normalizedKey.Substring(0, lastDashIndex).Trim()
-                settingKey = normalizedKey.Substring(lastDashIndex + 1).Trim()
+            If firstDashIndex > 0 AndAlso firstDashIndex < normalizedKey.Length - 1 Then
+                sectionName = normalizedKey.Substring(0, firstDashIndex).Trim()
+                settingKey = normalizedKey.Substring(firstDashIndex + 1).Trim()
             End If
         End If
     End Sub
