@@ -13,7 +13,7 @@ Public Class EncryptionHelper
     ''' machine name and user name that encrypted it. Rfc2898DeriveBytes needs 8 bytes: a shorter
     ''' salt is padded with zero bytes, a longer one is used as it is.
     ''' </summary>
-    Private Shared ReadOnly entropy As Byte() = PadSalt(Encoding.UTF8.GetBytes(Environment.MachineName & Environment.UserName))
+    Private Shared ReadOnly salt As Byte() = PadSalt(Encoding.UTF8.GetBytes(Environment.MachineName & Environment.UserName))
     Private Shared ReadOnly legacyEncryptionKey As String = "LEGACY_ENCRYPTION_KEY_PLACEHOLDER"
     
     ''' <summary>
@@ -138,7 +138,7 @@ Public Class EncryptionHelper
             Using aes As Aes = Aes.Create()
                 ' The key, salt and iteration count together fix the AES key. Changing any of them
                 ' makes stored values unreadable.
-                Dim keyDerivation As New Rfc2898DeriveBytes(key, entropy, 10000)
+                Dim keyDerivation As New Rfc2898DeriveBytes(key, salt, 10000)
                 aes.Key = keyDerivation.GetBytes(32) ' AES-256
                 ' The IV is read from the same derivation right after the 32 key bytes.
                 ' EncryptWithKey and DecryptWithKey must draw 32 then 16 bytes in this order, or
@@ -173,7 +173,7 @@ Public Class EncryptionHelper
         
         Try
             Using aes As Aes = Aes.Create()
-                Dim keyDerivation As New Rfc2898DeriveBytes(key, entropy, 10000)
+                Dim keyDerivation As New Rfc2898DeriveBytes(key, salt, 10000)
                 aes.Key = keyDerivation.GetBytes(32) ' AES-256
                 aes.IV = keyDerivation.GetBytes(16)  ' 128-bit IV
                 aes.Mode = CipherMode.CBC
