@@ -44,9 +44,9 @@ Public NotInheritable Class DbProviderHelper
     Public Shared Function CreateDataAdapter(ByVal providerName As String, ByVal command As DbCommand) As DbDataAdapter
         ' Only SelectCommand is set, so the adapter can fill but has no commands for writing
         ' changes back.
-        Dim ad As DbDataAdapter = GetFactory(providerName).CreateDataAdapter()
-        ad.SelectCommand = command
-        Return ad
+        Dim adapter As DbDataAdapter = GetFactory(providerName).CreateDataAdapter()
+        adapter.SelectCommand = command
+        Return adapter
     End Function
 
 #End Region
@@ -80,7 +80,7 @@ Public NotInheritable Class DbProviderHelper
     ''' empty string. So does an exception that is neither this SqlException type nor a DbException.
     ''' </summary>
     Public Shared Function FormatDbException(toException As Exception) As String
-        Dim sb As String = String.Empty
+        Dim details As String = String.Empty
         Try
             Dim SqlEx As Object = Nothing
             Try
@@ -100,7 +100,7 @@ Public NotInheritable Class DbProviderHelper
                     Dim source = sqlError.GetType().GetProperty("Source").GetValue(sqlError)
                     Dim procedure = sqlError.GetType().GetProperty("Procedure").GetValue(sqlError)
 
-                    sb &= $"Index #{i.ToString()}" & vbCrLf &
+                    details &= $"Index #{i.ToString()}" & vbCrLf &
                         $"Message: {messageText}" & vbCrLf &
                         $"LineNumber: {lineNumber}" & vbCrLf &
                         $"Source: {source}" & vbCrLf &
@@ -114,34 +114,34 @@ Public NotInheritable Class DbProviderHelper
                     End Try
                     ' The Data entries belong to the exception, so they follow the last error only.
                     If (nData > 0 AndAlso i = nMessage - 1) Then
-                        sb &= "DATA: "
+                        details &= "DATA: "
                         ' Entries are written as a quoted key followed directly by the value, with
                         ' no separator: key "a" with value 1 gives 'a'1.
                         For Each de As DictionaryEntry In SqlEx.Data
-                            sb &= "'" & de.Key.ToString & "'" & de.Value
+                            details &= "'" & de.Key.ToString & "'" & de.Value
                         Next
                     End If
                 Next
-                Return sb
+                Return details
             End If
 
             Dim DbEx As System.Data.Common.DbException
             DbEx = TryCast(toException, Data.Common.DbException)
             If (DbEx IsNot Nothing) Then
-                sb = "Message: " & DbEx.Message & vbCrLf &
+                details = "Message: " & DbEx.Message & vbCrLf &
                     "Source: " & DbEx.Source & vbCrLf
                 If (DbEx.Data.Count > 0) Then
-                    sb &= "DATA: "
+                    details &= "DATA: "
                     Dim de As DictionaryEntry
                     For Each de In DbEx.Data
-                        sb &= "'" & de.Key.ToString & "'" & de.Value
+                        details &= "'" & de.Key.ToString & "'" & de.Value
                     Next
                 End If
             End If
         Catch ex As Exception
-            sb = String.Empty
+            details = String.Empty
         End Try
-        Return sb
+        Return details
     End Function
 
 End Class
