@@ -170,7 +170,7 @@ Public Class EmailResolver
 
             Dim normalizedUsername = username.Trim()
             Dim userNamePart = normalizedUsername
-            Dim domainPart = normalizedUsername
+            Dim upnPart = normalizedUsername
             Dim slashIndex = normalizedUsername.LastIndexOf("\"c)
             ' The part after the last backslash is used only if something follows it. A
             ' trailing "\" keeps the whole string as the account name.
@@ -224,7 +224,7 @@ Public Class EmailResolver
             propsToLoad.GetType().InvokeMember("Add", BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.InvokeMethod, Nothing, propsToLoad, New Object() {"userPrincipalName"})
 
             Dim samFilterValue = EscapeLdapFilterValue(userNamePart)
-            Dim upnFilterValue = EscapeLdapFilterValue(domainPart)
+            Dim upnFilterValue = EscapeLdapFilterValue(upnPart)
             Dim ldapFilter = "(&(objectCategory=person)(objectClass=user)(|(sAMAccountName=" & samFilterValue & ")(userPrincipalName=" & upnFilterValue & ")))"
             directorySearcherType.GetProperty("Filter").SetValue(searcher, ldapFilter)
 
