@@ -105,13 +105,13 @@ Public Class XMLUtil
             ' Use XmlFileHelper for synchronized file access
             XmlFileHelper.ModifyXmlDocument(GetXmlConfigFilePath(tsFileName), Sub(xmlDoc)
                 ' Time the XPath query
-                Dim xpathStart As DateTime = DateTime.Now
+                Dim phaseStart As DateTime = DateTime.Now
                 Logger.pg.Info(msProcedureName & ": Searching for parent node with XPath...")
                 Dim toParentNode As XmlNode = xmlDoc.SelectSingleNode(tsNode)
-                Logger.pg.Info(msProcedureName & ": XPath search completed in " & DateTime.Now.Subtract(xpathStart).TotalMilliseconds & " ms")
+                Logger.pg.Info(msProcedureName & ": XPath search completed in " & DateTime.Now.Subtract(phaseStart).TotalMilliseconds & " ms")
 
                 ' The same timer variable is reset to time each following phase separately.
-                xpathStart = DateTime.Now
+                phaseStart = DateTime.Now
                 If toParentNode Is Nothing Then
                     Logger.pg.Error(msProcedureName & ": Parent node not found: " & tsNode)
                     Throw New Exception("parentNode not found: " & tsNode)
@@ -121,15 +121,15 @@ Public Class XMLUtil
                 Logger.pg.Info(msProcedureName & ": Creating XML fragment...")
                 Dim toFragment = xmlDoc.CreateDocumentFragment()
                 toFragment.InnerXml = tsXmlFragment
-                Logger.pg.Info(msProcedureName & ": Fragment created in " & DateTime.Now.Subtract(xpathStart).TotalMilliseconds & " ms")
+                Logger.pg.Info(msProcedureName & ": Fragment created in " & DateTime.Now.Subtract(phaseStart).TotalMilliseconds & " ms")
 
                 ' Append the fragment contents to the parent node
-                xpathStart = DateTime.Now
+                phaseStart = DateTime.Now
                 Logger.pg.Info(msProcedureName & ": Appending fragment to parent node...")
                 ' Appending a fragment moves all its children to the end of the parent. Existing
                 ' children are kept, and duplicates are not checked.
                 toParentNode.AppendChild(toFragment)
-                Logger.pg.Info(msProcedureName & ": Fragment appended in " & DateTime.Now.Subtract(xpathStart).TotalMilliseconds & " ms")
+                Logger.pg.Info(msProcedureName & ": Fragment appended in " & DateTime.Now.Subtract(phaseStart).TotalMilliseconds & " ms")
             End Sub)
 
             Dim totalElapsed As Double = DateTime.Now.Subtract(startTime).TotalMilliseconds
