@@ -34,13 +34,13 @@ Public Class CloudConnectorRequestSourceHandler
         End If
 
         Dim tenantId As String = ReadGraphSetting("TenantId")
-        Dim ClientId As String = ReadGraphSetting("ClientId")
+        Dim clientId As String = ReadGraphSetting("ClientId")
         Dim clientSecret As String = ReadGraphSetting("ClientSecret")
         If EncryptionHelper.IsEncrypted(clientSecret) Then
             clientSecret = EncryptionHelper.Decrypt(clientSecret)
         End If
 
-        Dim graphCredential As New ClientSecretCredential(tenantId, ClientId, clientSecret)
+        Dim graphCredential As New ClientSecretCredential(tenantId, clientId, clientSecret)
         ' The token is fetched once and reused for every page of this run.
         Dim graphAccessToken As AccessToken = graphCredential.GetToken(
             New TokenRequestContext({"https://graph.microsoft.com/.default"}),
