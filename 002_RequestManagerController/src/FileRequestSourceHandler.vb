@@ -62,19 +62,19 @@ Public Class FileRequestSourceHandler
             ' A setting other than True or False makes Boolean.Parse throw.
             If Not Boolean.Parse(Settings.GetConfigXML("Email/Enabled").Value) Then Throw New InvalidOperationException("Email must be enabled for move-only file requests.")
             Dim oRunDate As DateTime = DateTime.Now
-            For Each o In orderedFiles
+            For Each sourceFile In orderedFiles
                 ' An exclusive open fails while another process holds any file, so nothing is
                 ' archived unless all files are free.
-                Using oStream = New FileStream(o.FullName, FileMode.Open, FileAccess.Read, FileShare.None) : End Using
+                Using oStream = New FileStream(sourceFile.FullName, FileMode.Open, FileAccess.Read, FileShare.None) : End Using
             Next
             ' Files move before the email is sent. A failed send does not put them back for
             ' another run.
             ArchiveFiles(orderedFiles, archivePath, request.ArchiveTimestampPosition, request.RequestKey)
             Dim oFileItems As New StringBuilder
             oFileItems.Append("<p>" & oRunDate.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture) & "</p><ul>")
-            For Each o As FileInfo In orderedFiles
+            For Each sourceFile As FileInfo In orderedFiles
                 ' Names are encoded because the body is HTML.
-                oFileItems.Append("<li>" & WebUtility.HtmlEncode(o.Name) & "</li>")
+                oFileItems.Append("<li>" & WebUtility.HtmlEncode(sourceFile.Name) & "</li>")
             Next
             oFileItems.Append("</ul>")
             GlobalUtility.SendApplicationEmail(request.EmailFROM, request.EmailTO, request.EmailCC, request.EmailBCC, request.Title, oFileItems.ToString(), Nothing, "", "application/octet-stream")
