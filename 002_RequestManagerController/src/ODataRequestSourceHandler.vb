@@ -36,7 +36,7 @@ Public Class ODataRequestSourceHandler
                 ' Header values may reference environment variables such as %NAME%, expanded
                 ' at run time.
                 AddHeaders(client, request.ODataHeaders)
-                Dim page As Sources.PagedJsonResult = Sources.TabularJsonReader.ReadPaged(
+                Dim pagedResult As Sources.PagedJsonResult = Sources.TabularJsonReader.ReadPaged(
                     request.ODataUrl,
                     Function(url)
                         ' Every page URL, the first included, is checked against the first
@@ -50,18 +50,18 @@ Public Class ODataRequestSourceHandler
                     End Function,
                     context.CancellationToken, request.MaxPages, Transformations.DataTransformationEngine.GetJsonPath(request.TransformationDefinition))
 
-                Dim initialField As String = "odata-" & (request.IncrementalField & "")
+                Dim checkpointType As String = "odata-" & (request.IncrementalField & "")
                 ' The checkpoint is keyed by request key plus "odata-" and the field name.
                 ' When empty or disabled, the configured initial value is used.
-                Dim initialValue As String = If(request.IncrementalEnabled, Sources.SourceCheckpointStore.Read(request.RequestKey, initialField), "")
+                Dim initialValue As String = If(request.IncrementalEnabled, Sources.SourceCheckpointStore.Read(request.RequestKey, checkpointType), "")
                 If String.IsNullOrWhiteSpace(initialValue) Then initialValue = request.IncrementalInitialValue
                 Dim stateValue As String = initialValue
-                Dim filtered As DataSet = If(request.IncrementalEnabled, Sources.TabularJsonReader.FilterIncremental(page.Data, request.IncrementalField, initialValue, stateValue), page.Data)
+                Dim filtered As DataSet = If(request.IncrementalEnabled, Sources.TabularJsonReader.FilterIncremental(pagedResult.Data, request.IncrementalField, initialValue, stateValue), pagedResult.Data)
                 Dim executed As Boolean = request.ExecuteTabularSourceHandler(filtered)
                 ' The checkpoint is saved only after delivery succeeds. A failed delivery
                 ' therefore fetches the same rows again next run.
                 If executed AndAlso request.IncrementalEnabled AndAlso Not String.IsNullOrWhiteSpace(stateValue) Then
-                    Sources.SourceCheckpointStore.Write(request.RequestKey, initialField, stateValue)
+                    Sources.SourceCheckpointStore.Write(request.RequestKey, checkpointType, stateValue)
                 End If
                 Return executed
             End Using
