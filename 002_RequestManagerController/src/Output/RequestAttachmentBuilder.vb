@@ -120,13 +120,13 @@ Namespace Output
             Dim table As DataTable = data.Tables(0)
             Dim array As New JArray()
             For Each row As DataRow In table.Rows
-                Dim obj As New JObject()
+                Dim record As New JObject()
                 For index As Integer = 0 To table.Columns.Count - 1
                     ' DBNull becomes JSON null rather than an empty string. Other values go
                     ' through JToken.FromObject, so numbers and booleans keep their JSON types.
-                    obj(table.Columns(index).ColumnName) = If(row.IsNull(index), CType(JValue.CreateNull(), JToken), JToken.FromObject(row(index)))
+                    record(table.Columns(index).ColumnName) = If(row.IsNull(index), CType(JValue.CreateNull(), JToken), JToken.FromObject(row(index)))
                 Next
-                array.Add(obj)
+                array.Add(record)
             Next
             Return Encoding.UTF8.GetBytes(array.ToString(Newtonsoft.Json.Formatting.Indented))
         End Function
