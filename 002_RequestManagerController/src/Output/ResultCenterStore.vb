@@ -272,12 +272,12 @@ Namespace Output
             ' Only these extensions can be built into a path, so a tampered format attribute
             ' cannot choose another file type.
             If Not {"csv", "xml", "json", "txt", "html", "xlsx", "pdf"}.Contains(normalizedFormat) Then Throw New InvalidDataException("Stored result format is invalid.")
-            Dim raw = Path.GetFullPath(Path.Combine(_artifactsRoot, id & "." & normalizedFormat))
+            Dim artifactPath = Path.GetFullPath(Path.Combine(_artifactsRoot, id & "." & normalizedFormat))
             Dim root = Path.GetFullPath(_artifactsRoot).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
             ' The separator is added before the prefix test so that a sibling folder such as
             ' "artifacts2" does not pass as inside the root.
-            If Not raw.StartsWith(root, StringComparison.OrdinalIgnoreCase) Then Throw New SecurityException("Result artifact path escapes its configured root.")
-            Return raw
+            If Not artifactPath.StartsWith(root, StringComparison.OrdinalIgnoreCase) Then Throw New SecurityException("Result artifact path escapes its configured root.")
+            Return artifactPath
         End Function
 
         Private Shared Sub ValidateId(id As String)
