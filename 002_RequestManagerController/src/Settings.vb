@@ -407,7 +407,7 @@ Public Class Settings
         If normalizedKey.Contains("/") Then
             ' Only the first two parts are used: "A/B/C" gives section "A" and key "B", while
             ' "/B" gives an empty section.
-            Dim parts As String() = normalizedKey.Split(CChar("/"))
+            Dim parts As String() = normalizedKey.Split("/"c)
             If parts.Length >= 2 Then
                 sectionName = parts(0).Trim()
                 settingKey = parts(1).Trim()

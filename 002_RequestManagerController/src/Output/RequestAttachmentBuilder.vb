@@ -124,7 +124,7 @@ Namespace Output
                 For index As Integer = 0 To table.Columns.Count - 1
                     ' DBNull becomes JSON null rather than an empty string. Other values go
                     ' through JToken.FromObject, so numbers and booleans keep their JSON types.
-                    record(table.Columns(index).ColumnName) = If(row.IsNull(index), CType(JValue.CreateNull(), JToken), JToken.FromObject(row(index)))
+                    record(table.Columns(index).ColumnName) = If(row.IsNull(index), JValue.CreateNull(), JToken.FromObject(row(index)))
                 Next
                 array.Add(record)
             Next

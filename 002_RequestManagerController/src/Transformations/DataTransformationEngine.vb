@@ -322,8 +322,8 @@ Public NotInheritable Class DataTransformationEngine
         Dim numbers = rows.Select(Function(row) row(rule.Column)).Where(Function(value) value IsNot Nothing AndAlso Not Object.ReferenceEquals(value, DBNull.Value)).ToList()
         If numbers.Count = 0 Then Return DBNull.Value
         ' Values are converted to Decimal, so a non-numeric value makes the conversion throw.
-        If functionName = "min" Then Return Convert.ToDecimal(numbers.Min(Function(value) Convert.ToDecimal(value, CultureInfo.InvariantCulture)))
-        If functionName = "max" Then Return Convert.ToDecimal(numbers.Max(Function(value) Convert.ToDecimal(value, CultureInfo.InvariantCulture)))
+        If functionName = "min" Then Return numbers.Min(Function(value) Convert.ToDecimal(value, CultureInfo.InvariantCulture))
+        If functionName = "max" Then Return numbers.Max(Function(value) Convert.ToDecimal(value, CultureInfo.InvariantCulture))
         Dim values = numbers.Select(Function(value) Convert.ToDecimal(value, CultureInfo.InvariantCulture)).ToList()
         If functionName = "sum" Then Return values.Sum()
         If functionName = "avg" OrElse functionName = "average" Then Return values.Average()
