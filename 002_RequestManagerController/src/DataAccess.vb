@@ -7,8 +7,6 @@ Imports System.Net.Mail
 Imports System.Web.HttpUtility
 Imports System.Configuration
 Imports System.Data.Common
-Imports RequestManager.Engine
-Imports RequestManager.Contract.Request
 
 #End Region
 
