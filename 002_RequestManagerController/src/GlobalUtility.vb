@@ -354,8 +354,7 @@ Public Class GlobalUtility
                         lo_SmtpClient.UseDefaultCredentials = True
                     Else
                         lo_SmtpClient.UseDefaultCredentials = False
-                        Dim laCredentials = New System.Net.NetworkCredential(SmtpUser, SmtpPassword)
-                        lo_SmtpClient.Credentials = laCredentials
+                        lo_SmtpClient.Credentials = New System.Net.NetworkCredential(SmtpUser, SmtpPassword)
                     End If
 
                     lo_SmtpClient.DeliveryMethod = System.Net.Mail.SmtpDeliveryMethod.Network
