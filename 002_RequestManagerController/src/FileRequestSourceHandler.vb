@@ -189,8 +189,8 @@ Public Class FileRequestSourceHandler
         Dim quoted As Boolean
         For index As Integer = 0 To line.Length - 1
             Dim character As Char = line(index)
-            If character = Chr(34) Then
-                If quoted AndAlso index + 1 < line.Length AndAlso line(index + 1) = Chr(34) Then
+            If character = ControlChars.Quote Then
+                If quoted AndAlso index + 1 < line.Length AndAlso line(index + 1) = ControlChars.Quote Then
                     current.Append(character) : index += 1
                 Else
                     quoted = Not quoted
