@@ -433,29 +433,29 @@ Public Class GlobalUtility
                                              ByVal contextInfo As IDictionary(Of String, String))
         Try
             ' Read alert configuration from settings
-            Dim psToAddresses As String = GetConfigValue("Email-ToAddresses", "")
-            Dim psCcAddresses As String = GetConfigValue("Email-CcAddresses", "")
-            Dim psBccAddresses As String = GetConfigValue("Email-BccAddresses", "")
-            Dim psFromAddress As String = GetConfigValue("Email-FromAddress", "")
-            Dim psSubjectPrefix As String = GetConfigValue("Email-SubjectPrefix", "[Request Manager Alert]")
+            Dim lsToAddresses As String = GetConfigValue("Email-ToAddresses", "")
+            Dim lsCcAddresses As String = GetConfigValue("Email-CcAddresses", "")
+            Dim lsBccAddresses As String = GetConfigValue("Email-BccAddresses", "")
+            Dim lsFromAddress As String = GetConfigValue("Email-FromAddress", "")
+            Dim lsSubjectPrefix As String = GetConfigValue("Email-SubjectPrefix", "[Request Manager Alert]")
 
             ' Without a To or From address nothing is sent. The window is freed so that, once the
             ' configuration is fixed, the next occurrence goes out without waiting for the
             ' interval.
-            If String.IsNullOrWhiteSpace(psToAddresses) OrElse String.IsNullOrWhiteSpace(psFromAddress) Then
+            If String.IsNullOrWhiteSpace(lsToAddresses) OrElse String.IsNullOrWhiteSpace(lsFromAddress) Then
                 ReleaseServiceAlertWindow(alertKey)
                 Logger.pg.Warn("GlobalUtility.SendServiceAlert: Email configuration incomplete. Alert not sent.")
                 Return
             End If
 
             ' Build email body with error details
-            Dim psHtmlBody As String = BuildServiceAlertHtmlBody(errorType, errorMessage, stackTrace, contextInfo)
+            Dim lsHtmlBody As String = BuildServiceAlertHtmlBody(errorType, errorMessage, stackTrace, contextInfo)
 
             ' Build email subject
-            Dim psSubject As String = psSubjectPrefix & " " & errorType & " at " & DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")
+            Dim lsSubject As String = lsSubjectPrefix & " " & errorType & " at " & DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")
 
             ' Send using SendApplicationEmail which handles the actual SMTP
-            SendApplicationEmail(psFromAddress, psToAddresses, psCcAddresses, psBccAddresses, psSubject, psHtmlBody)
+            SendApplicationEmail(lsFromAddress, lsToAddresses, lsCcAddresses, lsBccAddresses, lsSubject, lsHtmlBody)
 
             Logger.pg.Info("GlobalUtility.SendServiceAlert: Alert email sent successfully for [" & errorType & "]")
 
