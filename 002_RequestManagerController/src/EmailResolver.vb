@@ -288,12 +288,12 @@ Public Class EmailResolver
         Try
             ' All four AccountManagement types load from this one assembly name. If any of
             ' them is missing, the probe returns "".
-            Dim amsmAssembly = "System.DirectoryServices.AccountManagement, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"
+            Dim accountManagementAssembly = "System.DirectoryServices.AccountManagement, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b77a5c561934e089"
 
-            Dim principalContextType = Type.GetType("System.DirectoryServices.AccountManagement.PrincipalContext, " & amsmAssembly, False)
-            Dim userPrincipalType = Type.GetType("System.DirectoryServices.AccountManagement.UserPrincipal, " & amsmAssembly, False)
-            Dim contextTypeEnumType = Type.GetType("System.DirectoryServices.AccountManagement.ContextType, " & amsmAssembly, False)
-            Dim identityTypeEnumType = Type.GetType("System.DirectoryServices.AccountManagement.IdentityType, " & amsmAssembly, False)
+            Dim principalContextType = Type.GetType("System.DirectoryServices.AccountManagement.PrincipalContext, " & accountManagementAssembly, False)
+            Dim userPrincipalType = Type.GetType("System.DirectoryServices.AccountManagement.UserPrincipal, " & accountManagementAssembly, False)
+            Dim contextTypeEnumType = Type.GetType("System.DirectoryServices.AccountManagement.ContextType, " & accountManagementAssembly, False)
+            Dim identityTypeEnumType = Type.GetType("System.DirectoryServices.AccountManagement.IdentityType, " & accountManagementAssembly, False)
 
             If principalContextType Is Nothing OrElse userPrincipalType Is Nothing OrElse contextTypeEnumType Is Nothing OrElse identityTypeEnumType Is Nothing Then
                 Logger.Log.Debug("EmailResolver.TryResolveEmailFromLocalMachineAccount: AccountManagement types not available")
