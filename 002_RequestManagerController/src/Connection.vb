@@ -20,7 +20,7 @@ Public Class Connection
     ''' ErrorMessage, so callers must check the result.
     ''' </summary>
     Public Shared Function TestConnection(ByVal connectionString As String, ByVal provider As String) As ConnectionTestResult
-        Logger.pg.Warn(": TestConnection " & provider)
+        Logger.Log.Warn(": TestConnection " & provider)
         Dim result As New ConnectionTestResult
         Try
             ' A missing provider counts as sqlserver and matching ignores case. For "file" the
@@ -44,7 +44,7 @@ Public Class Connection
             result.IsSuccess = False
             result.ErrorMessage = ex.Message
         End Try
-        Logger.pg.Warn(": TestConnection result.IsSuccess " & result.IsSuccess)
+        Logger.Log.Warn(": TestConnection result.IsSuccess " & result.IsSuccess)
         Return result
     End Function
 

@@ -832,7 +832,7 @@ Public Class DataRequest
                 psProvider = If(foundConnection.Provider, "sqlserver")
                 psConnectionString = If(foundConnection.ConnectionString, "")
             Else
-                Logger.pg.Warn(Me.GetType().Name & ": ConnectionId '" & psConnectionId & "' not found in Connections.xml for request [" & psKey & "]")
+                Logger.Log.Warn(Me.GetType().Name & ": ConnectionId '" & psConnectionId & "' not found in Connections.xml for request [" & psKey & "]")
             End If
         End If
 
@@ -1114,7 +1114,7 @@ Public Class DataRequest
     Private Function executeNormalRequest(ByRef toCommand As Common.DbCommand) As Boolean
         Try
             If Not String.Equals(Status, "ACTIVE", StringComparison.OrdinalIgnoreCase) Then Return False
-            Logger.pg.Info(Me.GetType().Name & ":executeNormalRequest: Request # " & RequestKey & " " & psTitle & " - Start")
+            Logger.Log.Info(Me.GetType().Name & ":executeNormalRequest: Request # " & RequestKey & " " & psTitle & " - Start")
 
             Dim LOC_ExecutionStartTime As DateTime = Date.Now
             Dim LOC_Title As String = Me.Title
@@ -1178,14 +1178,14 @@ Public Class DataRequest
                 ArchiveResult(LOC_Data, LOC_Title)
             End If
 
-            Logger.pg.Info(Me.GetType().Name & ":executeNormalRequest: Request # " & RequestKey & " - Record Count := " & LOC_RecordCount)
+            Logger.Log.Info(Me.GetType().Name & ":executeNormalRequest: Request # " & RequestKey & " - Record Count := " & LOC_RecordCount)
             LOC_Data.Dispose()
 
             executeNormalRequest = True
 
         Catch ex As Exception
-            Logger.pg.Error("Error during execution of the request # " & RequestKey & " " & psTitle & " := " & psDataRequest)
-            Logger.pg.Error("-- " & ex.Message)
+            Logger.Log.Error("Error during execution of the request # " & RequestKey & " " & psTitle & " := " & psDataRequest)
+            Logger.Log.Error("-- " & ex.Message)
             Throw New Exception(BuildExecutionErrorMessage("Error during execution of the request #" & RequestKey & " " & psTitle, ex), ex)
         End Try
     End Function
@@ -1219,11 +1219,11 @@ Public Class DataRequest
                 Throw New IO.FileNotFoundException("XSLT file doesn't exist.", XsltFileName)
             End If
         End If
-        If Logger.pg.IsDebugEnabled Then
+        If Logger.Log.IsDebugEnabled Then
             If LOC_HasXsltContent Then
-                Logger.pg.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Using inline XsltContent")
+                Logger.Log.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Using inline XsltContent")
             Else
-                Logger.pg.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Using XSLT file [" & XsltFileName & "]")
+                Logger.Log.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Using XSLT file [" & XsltFileName & "]")
             End If
         End If
         Try
@@ -1323,7 +1323,7 @@ Public Class DataRequest
             Dim LOC_Title = Me.Title
 
             If sourceStatus = "ACTIVE" Then
-                Logger.pg.Info(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " " & psTitle & " - Start")
+                Logger.Log.Info(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " " & psTitle & " - Start")
 
                 ' Add an intro if any
                 LOC_Intro = If(HTML_Top, String.Empty)
@@ -1403,15 +1403,15 @@ Public Class DataRequest
                     GlobalUtility.SendApplicationEmail(psEmailFROM, Email_NODATA, String.Empty, String.Empty, LOC_Title, NotificationLocalization.NoDataMessage())
                 End If
 
-                Logger.pg.Info(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " " & psTitle & " - Record Count := " & LOC_RecordCount)
+                Logger.Log.Info(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " " & psTitle & " - Record Count := " & LOC_RecordCount)
 
                 LOC_result = True
             End If
 
         Catch ex As Exception
             LOC_result = False
-            Logger.pg.Error("Error during execution of the request # " & RequestKey & " " & psTitle & " := " & psDataRequest)
-            Logger.pg.Error("-- " & ex.Message.ToString)
+            Logger.Log.Error("Error during execution of the request # " & RequestKey & " " & psTitle & " := " & psDataRequest)
+            Logger.Log.Error("-- " & ex.Message.ToString)
             Throw New Exception(BuildExecutionErrorMessage("Error during execution of the request #" & RequestKey & " " & psTitle, ex), ex)
         End Try
 
@@ -1439,7 +1439,7 @@ Public Class DataRequest
             Dim LOC_RowXmlData As String = String.Empty
 
             If sourceStatus = "ACTIVE" Then
-                Logger.pg.Info(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Requête # " & RequestKey & " " & psTitle & " - Start")
+                Logger.Log.Info(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Requête # " & RequestKey & " " & psTitle & " - Start")
 
                 ' Add an intro if any
                 LOC_Intro = If(HTML_Top, String.Empty)
@@ -1501,7 +1501,7 @@ Public Class DataRequest
                     LOC_RecordCount = resultTable.Rows.Count
                     LOC_Data.Dispose()
 
-                    Logger.pg.Info(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Requête # " & RequestKey & " " & psTitle & " - Record Count := " & LOC_RecordCount)
+                    Logger.Log.Info(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Requête # " & RequestKey & " " & psTitle & " - Record Count := " & LOC_RecordCount)
                     LOC_result = True
                     Return LOC_result
                 End If
@@ -1581,15 +1581,15 @@ Public Class DataRequest
 
                 LOC_Data.Dispose()
 
-                Logger.pg.Info(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " " & psTitle & " - Record Count := " & LOC_RecordCount)
+                Logger.Log.Info(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " " & psTitle & " - Record Count := " & LOC_RecordCount)
 
                 LOC_result = True
             End If
 
         Catch ex As Exception
             LOC_result = False
-            Logger.pg.Error("Error during execution of the request # " & RequestKey & " " & psTitle & " := " & psDataRequest)
-            Logger.pg.Error("-- " & ex.Message.ToString)
+            Logger.Log.Error("Error during execution of the request # " & RequestKey & " " & psTitle & " := " & psDataRequest)
+            Logger.Log.Error("-- " & ex.Message.ToString)
             Throw New Exception(BuildExecutionErrorMessage("Error during execution of the request #" & RequestKey & " " & psTitle, ex), ex)
         End Try
 
@@ -1607,7 +1607,7 @@ Public Class DataRequest
             Dim LOC_Title As String = Me.Title
             Dim LOC_Content As String = String.Empty
 
-            Logger.pg.Info(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " " & psTitle & " - Start")
+            Logger.Log.Info(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " " & psTitle & " - Start")
 
             If Not String.IsNullOrEmpty(HTML_Top) Then LOC_Content &= HTML_Top
 
@@ -1628,8 +1628,8 @@ Public Class DataRequest
             Dim xsltWasApplied As Boolean = False
             Dim xsltConfigured As Boolean = (Not String.IsNullOrWhiteSpace(XsltFileName) OrElse Not String.IsNullOrWhiteSpace(XsltContent))
 
-            If Logger.pg.IsDebugEnabled Then
-                Logger.pg.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Applying XSLT configured=" & xsltConfigured.ToString() & " XsltFileName=[" & XsltFileName & "] InlineXsltLength=" & (If(XsltContent, String.Empty)).Length.ToString())
+            If Logger.Log.IsDebugEnabled Then
+                Logger.Log.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Applying XSLT configured=" & xsltConfigured.ToString() & " XsltFileName=[" & XsltFileName & "] InlineXsltLength=" & (If(XsltContent, String.Empty)).Length.ToString())
             End If
 
             ' Convert JSON response to XML if requested
@@ -1637,15 +1637,15 @@ Public Class DataRequest
                 Try
                     LOC_SourceXml = ConvertJsonBodyToXml(webServiceResponse.Body)
 
-                    If Logger.pg.IsDebugEnabled AndAlso Not String.IsNullOrWhiteSpace(LOC_SourceXml) Then
-                        Logger.pg.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - JSON response converted to XML before XSLT")
+                    If Logger.Log.IsDebugEnabled AndAlso Not String.IsNullOrWhiteSpace(LOC_SourceXml) Then
+                        Logger.Log.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - JSON response converted to XML before XSLT")
                     End If
 
                     If Not String.IsNullOrWhiteSpace(LOC_SourceXml) AndAlso Not xsltConfigured Then
                         LOC_RawBody = LOC_SourceXml
                     End If
                 Catch ex As Exception
-                    Logger.pg.Warn(Me.GetType().Name & ": JSON to XML conversion failed for request #" & RequestKey, ex)
+                    Logger.Log.Warn(Me.GetType().Name & ": JSON to XML conversion failed for request #" & RequestKey, ex)
                 End Try
             End If
 
@@ -1658,20 +1658,20 @@ Public Class DataRequest
                 End If
 
                 If Not String.IsNullOrWhiteSpace(LOC_XmlSource) Then
-                    If Logger.pg.IsDebugEnabled Then
-                        Logger.pg.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Applying XSLT to web service response")
+                    If Logger.Log.IsDebugEnabled Then
+                        Logger.Log.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Applying XSLT to web service response")
                     End If
 
                     LOC_Content = parseXmlResultByXslt(LOC_XmlSource, LOC_Content)
                     xsltWasApplied = True
-                    If Logger.pg.IsDebugEnabled Then
-                        Logger.pg.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - XSLT applied successfully")
+                    If Logger.Log.IsDebugEnabled Then
+                        Logger.Log.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - XSLT applied successfully")
                     End If
-                ElseIf Logger.pg.IsDebugEnabled Then
-                    Logger.pg.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Applying XSLT skipped because XML source is empty")
+                ElseIf Logger.Log.IsDebugEnabled Then
+                    Logger.Log.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Applying XSLT skipped because XML source is empty")
                 End If
-            ElseIf Logger.pg.IsDebugEnabled Then
-                Logger.pg.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Applying XSLT skipped because no XSLT is configured")
+            ElseIf Logger.Log.IsDebugEnabled Then
+                Logger.Log.Debug(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " - Applying XSLT skipped because no XSLT is configured")
             End If
 
             If Not xsltWasApplied AndAlso Not String.IsNullOrWhiteSpace(LOC_RawBody) Then
@@ -1688,13 +1688,13 @@ Public Class DataRequest
             LOC_Table.Rows.Add(webServiceResponse.StatusCode, webServiceResponse.ReasonPhrase, If(webServiceResponse.Body, String.Empty))
             DeliverResult(LOC_Dataset, LOC_Title, LOC_Content, EmailTO, EmailCC, EmailBCC)
 
-            Logger.pg.Info(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " " & psTitle & " - Web service call succeeded")
+            Logger.Log.Info(Me.GetType().Name & ":" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Request # " & RequestKey & " " & psTitle & " - Web service call succeeded")
             LOC_Result = True
 
         Catch ex As Exception
             LOC_Result = False
-            Logger.pg.Error("Error during web service execution of the request # " & RequestKey & " " & psTitle & " := " & psWebServiceUrl)
-            Logger.pg.Error("-- " & ex.Message.ToString())
+            Logger.Log.Error("Error during web service execution of the request # " & RequestKey & " " & psTitle & " := " & psWebServiceUrl)
+            Logger.Log.Error("-- " & ex.Message.ToString())
             Throw New Exception("Error during web service execution of the request #" & RequestKey & " " & psTitle, ex)
         End Try
 
@@ -1747,7 +1747,7 @@ Public Class DataRequest
             Try
                 responseJson("Xml") = ConvertJsonBodyToXml(httpResponse.Body)
             Catch ex As Exception
-                Logger.pg.Warn("ExecuteWebServiceTest: JSON to XML conversion failed", ex)
+                Logger.Log.Warn("ExecuteWebServiceTest: JSON to XML conversion failed", ex)
             End Try
         End If
 
@@ -2042,7 +2042,7 @@ Public Class DataRequest
             ArchiveResult(data, title)
         End If
 
-        Logger.pg.Info(Me.GetType().Name & ":ExecuteTabularSourceHandler: Request # " & RequestKey & " - Record Count := " & recordCount)
+        Logger.Log.Info(Me.GetType().Name & ":ExecuteTabularSourceHandler: Request # " & RequestKey & " - Record Count := " & recordCount)
         Return True
     End Function
 
@@ -2176,7 +2176,7 @@ Public Class DataRequest
 
             Return Xml.Linq.XNode.DeepEquals(oldSnapshot, newSnapshot)
         Catch ex As Exception
-            Logger.pg.Warn(Me.GetType().Name & ": Unable to determine whether the update only changes Force for request #" & RequestKey, ex)
+            Logger.Log.Warn(Me.GetType().Name & ": Unable to determine whether the update only changes Force for request #" & RequestKey, ex)
             Return False
         End Try
     End Function
@@ -2360,7 +2360,7 @@ Public Class DataRequest
         Else
             ' Hash invalide: log et met à jour
             Try
-                Logger.pg.Warn(Me.GetType().Name & ": Hash mismatch detected for request #" & RequestKey & ".")
+                Logger.Log.Warn(Me.GetType().Name & ": Hash mismatch detected for request #" & RequestKey & ".")
             Catch
             End Try
 
@@ -2368,12 +2368,12 @@ Public Class DataRequest
             If {"APPROVED", "AUTO_APPROVED", "SELF_APPROVED"}.Contains(currentReview) Then
                 psReviewStatus = "MODIFIED"
                 Try
-                    Logger.pg.Warn(Me.GetType().Name & ": Review status switched to MODIFIED due to hash mismatch for request #" & RequestKey)
+                    Logger.Log.Warn(Me.GetType().Name & ": Review status switched to MODIFIED due to hash mismatch for request #" & RequestKey)
                 Catch
                 End Try
             Else
                 Try
-                    Logger.pg.Warn(Me.GetType().Name & ": Keeping review status '" & currentReview & "' despite hash mismatch for request #" & RequestKey)
+                    Logger.Log.Warn(Me.GetType().Name & ": Keeping review status '" & currentReview & "' despite hash mismatch for request #" & RequestKey)
                 Catch
                 End Try
             End If
@@ -2509,7 +2509,7 @@ Public Class DataRequest
             Dim LOC_CurrentXml As String = LOC_DataProvider.GetDataRequestsXml()
 
             If String.IsNullOrWhiteSpace(LOC_CurrentXml) Then
-                Logger.pg.Warn(Me.GetType().Name & ": PersistCurrentStateToXml skipped: request storage is empty")
+                Logger.Log.Warn(Me.GetType().Name & ": PersistCurrentStateToXml skipped: request storage is empty")
                 Return
             End If
 
@@ -2558,7 +2558,7 @@ Public Class DataRequest
 
             LOC_DataProvider.SaveDataRequestsXml(LOC_RequestsDoc.OuterXml)
         Catch ex As Exception
-            Logger.pg.Warn(Me.GetType().Name & ": PersistCurrentStateToXml failed for request #" & RequestKey, ex)
+            Logger.Log.Warn(Me.GetType().Name & ": PersistCurrentStateToXml failed for request #" & RequestKey, ex)
         End Try
     End Sub
 

@@ -30,7 +30,7 @@ Public Class EncryptionHelper
             ' Base64 never contains ':', so the prefix cannot clash with the cipher text.
             Return CurrentCipherPrefix & EncryptWithKey(plainText, encryptionKey)
         Catch ex As Exception
-            Logger.pg.Error("EncryptionHelper.Encrypt failed: " & ex.Message)
+            Logger.Log.Error("EncryptionHelper.Encrypt failed: " & ex.Message)
             ' Key-file errors are also wrapped here, so callers find the FileNotFoundException or
             ' InvalidDataException as the InnerException.
             Throw New Exception("Failed to encrypt data", ex)
@@ -55,7 +55,7 @@ Public Class EncryptionHelper
 
             Return DecryptWithKey(encryptedText, legacyEncryptionKey)
         Catch ex As Exception
-            Logger.pg.Error("EncryptionHelper.Decrypt failed: " & ex.Message)
+            Logger.Log.Error("EncryptionHelper.Decrypt failed: " & ex.Message)
             Throw New Exception("Failed to decrypt data", ex)
         End Try
     End Function
@@ -154,7 +154,7 @@ Public Class EncryptionHelper
                 End Using
             End Using
         Catch ex As Exception
-            Logger.pg.Error("EncryptionHelper.EncryptWithKey failed: " & ex.Message)
+            Logger.Log.Error("EncryptionHelper.EncryptWithKey failed: " & ex.Message)
             Throw New Exception("Failed to encrypt data with custom key", ex)
         End Try
     End Function
@@ -187,7 +187,7 @@ Public Class EncryptionHelper
                 End Using
             End Using
         Catch ex As Exception
-            Logger.pg.Error("EncryptionHelper.DecryptWithKey failed: " & ex.Message)
+            Logger.Log.Error("EncryptionHelper.DecryptWithKey failed: " & ex.Message)
             Throw New Exception("Failed to decrypt data with custom key", ex)
         End Try
     End Function

@@ -51,7 +51,7 @@ Public Class FileRequestSourceHandler
         ' first, with name breaking ties, gives a repeatable merge order.
         Dim orderedFiles = Directory.GetFiles(sourcePath, pattern, SearchOption.TopDirectoryOnly).Select(Function(path) New FileInfo(path)).Where(Function(info) info.LastWriteTimeUtc <= eligibleBefore).OrderBy(Function(info) info.LastWriteTimeUtc).ThenBy(Function(info) info.Name, StringComparer.OrdinalIgnoreCase).ToList
         If orderedFiles.Count = 0 Then
-            Logger.pg.Info("File source: no new file for request [" & request.RequestKey & "] pattern [" & pattern & "]")
+            Logger.Log.Info("File source: no new file for request [" & request.RequestKey & "] pattern [" & pattern & "]")
             ' No eligible file counts as success, so the retry policy is not triggered.
             Return True
         End If
@@ -296,7 +296,7 @@ Public Class FileRequestSourceHandler
                 End While
                 File.Move(sourceFile.FullName, destination)  ' Move source to archive.
             Catch ex As Exception
-                Logger.pg.Error("File source archive failed after delivery. RequestKey=[" & requestKey & "] File=[" & sourceFile.FullName & "] Archive=[" & archive & "]. Delivery may be repeated.", ex)
+                Logger.Log.Error("File source archive failed after delivery. RequestKey=[" & requestKey & "] File=[" & sourceFile.FullName & "] Archive=[" & archive & "]. Delivery may be repeated.", ex)
                 ' Rethrowing leaves the remaining files in place. Their rows were already
                 ' delivered and go out again next run.
                 Throw

@@ -122,7 +122,7 @@ Public Class GlobalUtility
                     ' folder won. Trailing backslashes are ignored in that comparison.
                     If Not String.IsNullOrWhiteSpace(configuredPath) _
                         AndAlso Not String.Equals(lsPath.TrimEnd("\"c), configuredPath.TrimEnd("\"c), StringComparison.OrdinalIgnoreCase) Then
-                        Logger.pg.Warn(String.Format("AdministrationManager: Config path [{0}] unavailable. Using [{1}] instead.", configuredPath, lsPath))
+                        Logger.Log.Warn(String.Format("AdministrationManager: Config path [{0}] unavailable. Using [{1}] instead.", configuredPath, lsPath))
                     End If
                     Return lsPath
                 End If
@@ -212,7 +212,7 @@ Public Class GlobalUtility
                 End If
             Catch ex As Exception
                 Try
-                    Logger.pg.Warn("GlobalUtility.SmtpPassword: Failed to decrypt configured SMTP password. Falling back to raw value.")
+                    Logger.Log.Warn("GlobalUtility.SmtpPassword: Failed to decrypt configured SMTP password. Falling back to raw value.")
                 Catch
                 End Try
             End Try
@@ -294,7 +294,7 @@ Public Class GlobalUtility
         ' The switch defaults to enabled when the setting is missing or not a valid Boolean.
         If Not IsEmailOptionEnabled("Email-Enabled", True) Then
             Try
-                Logger.pg.Info("GlobalUtility.SendApplicationEmail: Email is disabled in settings. Skipping send.")
+                Logger.Log.Info("GlobalUtility.SendApplicationEmail: Email is disabled in settings. Skipping send.")
             Catch
             End Try
             Return
@@ -392,7 +392,7 @@ Public Class GlobalUtility
         ' suppression slot.
         If Not ShouldSendAlertEmail(errorType) Then
             Try
-                Logger.pg.Info("GlobalUtility.SendServiceAlert: Alert email disabled by settings for [" & errorType & "].")
+                Logger.Log.Info("GlobalUtility.SendServiceAlert: Alert email disabled by settings for [" & errorType & "].")
             Catch
             End Try
             Return
@@ -420,7 +420,7 @@ Public Class GlobalUtility
                 ReleaseServiceAlertWindow(lsAlertKey)
             End If
             Try
-                Logger.pg.Error("GlobalUtility.SendServiceAlert: Failed to queue alert email", ex)
+                Logger.Log.Error("GlobalUtility.SendServiceAlert: Failed to queue alert email", ex)
             Catch
             End Try
         End Try
@@ -444,7 +444,7 @@ Public Class GlobalUtility
             ' interval.
             If String.IsNullOrWhiteSpace(lsToAddresses) OrElse String.IsNullOrWhiteSpace(lsFromAddress) Then
                 ReleaseServiceAlertWindow(alertKey)
-                Logger.pg.Warn("GlobalUtility.SendServiceAlert: Email configuration incomplete. Alert not sent.")
+                Logger.Log.Warn("GlobalUtility.SendServiceAlert: Email configuration incomplete. Alert not sent.")
                 Return
             End If
 
@@ -457,13 +457,13 @@ Public Class GlobalUtility
             ' Send using SendApplicationEmail which handles the actual SMTP
             SendApplicationEmail(lsFromAddress, lsToAddresses, lsCcAddresses, lsBccAddresses, lsSubject, lsHtmlBody)
 
-            Logger.pg.Info("GlobalUtility.SendServiceAlert: Alert email sent successfully for [" & errorType & "]")
+            Logger.Log.Info("GlobalUtility.SendServiceAlert: Alert email sent successfully for [" & errorType & "]")
 
         Catch ex As Exception
             ' Don't throw - just log the error to avoid recursion
             ReleaseServiceAlertWindow(alertKey)
             Try
-                Logger.pg.Error("GlobalUtility.SendServiceAlertAsync: Failed to send alert email", ex)
+                Logger.Log.Error("GlobalUtility.SendServiceAlertAsync: Failed to send alert email", ex)
             Catch
                 ' Silently fail to prevent infinite loops
             End Try
@@ -557,7 +557,7 @@ Public Class GlobalUtility
             End If
         Catch ex As Exception
             Try
-                Logger.pg.Warn("GlobalUtility.GetConfigValue: Failed to load [" & configPath & "]", ex)
+                Logger.Log.Warn("GlobalUtility.GetConfigValue: Failed to load [" & configPath & "]", ex)
             Catch
             End Try
         End Try
@@ -576,7 +576,7 @@ Public Class GlobalUtility
         End If
 
         Try
-            Logger.pg.Warn("GlobalUtility.GetConfigIntValue: Invalid integer for [" & configPath & "] = [" & lsValue & "]. Using default [" & defaultValue & "].")
+            Logger.Log.Warn("GlobalUtility.GetConfigIntValue: Invalid integer for [" & configPath & "] = [" & lsValue & "]. Using default [" & defaultValue & "].")
         Catch
         End Try
 
@@ -698,7 +698,7 @@ Public Class GlobalUtility
                 ' first accepted alert, not from the latest repeat.
                 If (loNowUtc - loLastSentUtc).TotalMinutes < lnIntervalMinutes Then
                     Try
-                        Logger.pg.Info("GlobalUtility.SendServiceAlert: Duplicate alert suppressed for [" & alertKey & "] during the configured interval of " & lnIntervalMinutes & " minute(s).")
+                        Logger.Log.Info("GlobalUtility.SendServiceAlert: Duplicate alert suppressed for [" & alertKey & "] during the configured interval of " & lnIntervalMinutes & " minute(s).")
                     Catch
                     End Try
                     Return False

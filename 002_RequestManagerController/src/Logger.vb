@@ -17,11 +17,6 @@ Public Class Logger
     ''' Loggers
     Private Shared _Logger As log4net.ILog = log4net.LogManager.GetLogger(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType)
     ''' Default Logger
-    Public Shared ReadOnly Property pg As log4net.ILog
-        Get
-            Return _Logger
-        End Get
-    End Property
     Public Shared ReadOnly Property Log As log4net.ILog
         Get
             Return _Logger

@@ -902,7 +902,7 @@ Friend Class PostgreSqlRepositoryStore
                                 End Using
 
                                 ' Sharing groups and users are kept in their own tables and are not erased here.
-                                Logger.pg.Debug(Me.GetType.Name & ".SaveDataRequestsXml: Sharing rows already managed separately for request [" & key & "] groups=" & sharingGroupCount & ", users=" & sharingUserCount)
+                                Logger.Log.Debug(Me.GetType.Name & ".SaveDataRequestsXml: Sharing rows already managed separately for request [" & key & "] groups=" & sharingGroupCount & ", users=" & sharingUserCount)
 
                             Next
                         End If

@@ -68,7 +68,7 @@ Public Class RequestDetails
         End If
 
         ' Only the count is logged, not the user or group names.
-        Logger.pg.Info(Me.GetType().Name & ".GetXmlFromRequestDetails: Building XML with " & sharingElements.Count & " sharing elements")
+        Logger.Log.Info(Me.GetType().Name & ".GetXmlFromRequestDetails: Building XML with " & sharingElements.Count & " sharing elements")
 
         ' Null string values become empty elements. Some defaults apply only here. LastUpdate
         ' becomes the current UTC time in round-trip "o" form when it is Nothing; an empty string
@@ -166,7 +166,7 @@ Public Class RequestDetails
         Dim result As String = xmlDoc.Root.ToString()
         ' The length is logged rather than the XML, which can contain connection strings, headers
         ' and mail addresses.
-        Logger.pg.Info(Me.GetType().Name & ".GetXmlFromRequestDetails: Returning XML fragment with " & result.Length & " chars")
+        Logger.Log.Info(Me.GetType().Name & ".GetXmlFromRequestDetails: Returning XML fragment with " & result.Length & " chars")
         Return result
     End Function
 End Class

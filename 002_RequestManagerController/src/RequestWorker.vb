@@ -64,7 +64,7 @@ Public Class RequestWorker
             Catch ex As Exception
                 initialResults = New List(Of DataRequestExecutionResult)()
                 Try
-                    Logger.pg.[Error](Me.[GetType]().Name & ": Error fetching last execution results after Execute()", ex)
+                    Logger.Log.[Error](Me.[GetType]().Name & ": Error fetching last execution results after Execute()", ex)
                 Catch
                 End Try
             End Try
@@ -73,7 +73,7 @@ Public Class RequestWorker
                 _lastExecutionResults = initialResults
             End If
         Catch ex As Exception
-            Logger.pg.[Error](Me.[GetType]().Name & ": Failed to initialize DataRequests", ex)
+            Logger.Log.[Error](Me.[GetType]().Name & ": Failed to initialize DataRequests", ex)
         End Try
 
         ' The cleanup timer is set up here, not in Start, so pruning continues while the
@@ -102,7 +102,7 @@ Public Class RequestWorker
             Catch ex As Exception
                 _isFaulted = True
                 _lastFaultException = ex
-                Logger.pg.[Error](Me.[GetType]().Name & ": Failed to start RequestWorker", ex)
+                Logger.Log.[Error](Me.[GetType]().Name & ": Failed to start RequestWorker", ex)
                 GlobalUtility.SendServiceAlert("RequestWorker Start Failed", "Failed to initialize timer: " & ex.Message, ex.StackTrace, Nothing)
                 ' The fault is recorded before rethrowing, so GetStatus reports Faulted after
                 ' a failed Start.
@@ -128,7 +128,7 @@ Public Class RequestWorker
                 _timer?.Change(Timeout.Infinite, Timeout.Infinite)
             Catch ex As Exception
                 Try
-                    Logger.pg.Error(Me.[GetType]().Name & ": Error when changing timer in Stop()", ex)
+                    Logger.Log.Error(Me.[GetType]().Name & ": Error when changing timer in Stop()", ex)
                 Catch
                     ' swallow logging errors
                 End Try
@@ -208,7 +208,7 @@ Public Class RequestWorker
         ' statistics and is not counted as a skipped cycle.
         If AdministrationManager.IsVersionExpired() Then
             Try
-                Logger.pg.Warn(Me.[GetType]().Name & ": License is expired. Request execution is suspended.")
+                Logger.Log.Warn(Me.[GetType]().Name & ": License is expired. Request execution is suspended.")
             Catch
             End Try
             Return
@@ -242,7 +242,7 @@ Public Class RequestWorker
                 Dim isEnabled As Boolean = (normalizedValue = "true" OrElse normalizedValue = "1" OrElse normalizedValue = "yes" OrElse normalizedValue = "y")
                 If Not isEnabled Then
                     Try
-                        Logger.pg.Info(Me.[GetType]().Name & ": ExecuteRequest is disabled by configuration. Skipping execution.")
+                        Logger.Log.Info(Me.[GetType]().Name & ": ExecuteRequest is disabled by configuration. Skipping execution.")
                     Catch
                     End Try
                     Return
@@ -257,7 +257,7 @@ Public Class RequestWorker
         SyncLock _lock
             If _isBusy Then
                 _skippedOverlappingCycles += 1
-                Logger.pg.Warn(Me.[GetType]().Name & ": Poll skipped because the previous execution cycle is still running.")
+                Logger.Log.Warn(Me.[GetType]().Name & ": Poll skipped because the previous execution cycle is still running.")
                 Return
             End If
 
@@ -307,7 +307,7 @@ Public Class RequestWorker
             Catch ex As Exception
                 executionResults = New List(Of DataRequestExecutionResult)()
                 Try
-                    Logger.pg.[Error](Me.[GetType]().Name & ": Error fetching last execution results after Execute()", ex)
+                    Logger.Log.[Error](Me.[GetType]().Name & ": Error fetching last execution results after Execute()", ex)
                 Catch
                 End Try
             End Try
@@ -342,7 +342,7 @@ Public Class RequestWorker
                 End If
             End SyncLock
 
-            Logger.pg.Info(Me.[GetType]().Name & ": Execution cycle completed. Requests=" & currentBatchResults.Count & " Succeeded=" & successCount & " Failed=" & failureCount)
+            Logger.Log.Info(Me.[GetType]().Name & ": Execution cycle completed. Requests=" & currentBatchResults.Count & " Succeeded=" & successCount & " Failed=" & failureCount)
 
             ' Reset back to normal interval after successful execution
             Try
@@ -353,12 +353,12 @@ Public Class RequestWorker
             Catch ex As ObjectDisposedException
                 ' Timer was disposed, ignore - this can happen during shutdown
                 Try
-                    Logger.pg.Info(Me.[GetType]().Name & ": Timer was disposed when changing to normal interval.")
+                    Logger.Log.Info(Me.[GetType]().Name & ": Timer was disposed when changing to normal interval.")
                 Catch
                 End Try
             Catch ex As Exception
                 Try
-                    Logger.pg.Error(Me.[GetType]().Name & ": Error when changing timer to normal interval.", ex)
+                    Logger.Log.Error(Me.[GetType]().Name & ": Error when changing timer to normal interval.", ex)
                 Catch
                 End Try
             End Try
@@ -366,7 +366,7 @@ Public Class RequestWorker
         Catch ex As OperationCanceledException
             ' Graceful cancellation - don't increase error count
             Try
-                Logger.pg.Info(Me.[GetType]().Name & ": Execution was cancelled (likely due to Stop() call).")
+                Logger.Log.Info(Me.[GetType]().Name & ": Execution was cancelled (likely due to Stop() call).")
             Catch
             End Try
         Catch ex As Exception
@@ -379,7 +379,7 @@ Public Class RequestWorker
                 _consecutiveFailedCycles += 1
             End SyncLock
             Try
-                Logger.pg.Error(Me.[GetType]().Name & ": ExecuteWork failed.", ex)
+                Logger.Log.Error(Me.[GetType]().Name & ": ExecuteWork failed.", ex)
             Catch
             End Try
 
@@ -408,7 +408,7 @@ Public Class RequestWorker
                 _timer?.Change(_errorInterval, _errorInterval)
             Catch ex2 As Exception
                 Try
-                    Logger.pg.Error(Me.[GetType]().Name & ": Error when changing timer to error interval.", ex2)
+                    Logger.Log.Error(Me.[GetType]().Name & ": Error when changing timer to error interval.", ex2)
                 Catch
                 End Try
             End Try
@@ -434,7 +434,7 @@ Public Class RequestWorker
                         _cachedDataRequests = New DataRequests()
                         previousRequests?.Dispose()
                     Catch ex As Exception
-                        Logger.pg.[Error](Me.[GetType]().Name & ": Failed to rebuild DataRequests after the execution cycle", ex)
+                        Logger.Log.[Error](Me.[GetType]().Name & ": Failed to rebuild DataRequests after the execution cycle", ex)
                     End Try
                 End If
             End SyncLock
@@ -520,7 +520,7 @@ Public Class RequestWorker
 
             Return currentRequests.GetRequestListInfo()
         Catch ex As Exception
-            Logger.pg.[Error](Me.[GetType]().Name & ": GetRequestList failed", ex)
+            Logger.Log.[Error](Me.[GetType]().Name & ": GetRequestList failed", ex)
             Return New List(Of RequestListItem)()
         End Try
     End Function
@@ -550,7 +550,7 @@ Public Class RequestWorker
 
             Return currentRequests.GetRequestDetailsInfo(requestKey)
         Catch ex As Exception
-            Logger.pg.[Error](Me.[GetType]().Name & ": GetRequestDetails failed for key [" & requestKey & "]", ex)
+            Logger.Log.[Error](Me.[GetType]().Name & ": GetRequestDetails failed for key [" & requestKey & "]", ex)
             Throw
         End Try
     End Function
@@ -594,7 +594,7 @@ Public Class RequestWorker
 
             Return requestNode.OuterXml
         Catch ex As Exception
-            Logger.pg.[Error](Me.[GetType]().Name & ": GetRequestXml failed", ex)
+            Logger.Log.[Error](Me.[GetType]().Name & ": GetRequestXml failed", ex)
             Throw
         End Try
     End Function
@@ -690,9 +690,9 @@ Public Class RequestWorker
             Dim initialDelay = If(retentionDays = 0, 0, cleanupIntervalMilliseconds)
             _executionHistoryCleanupTimer = New Timer(AddressOf CleanupExecutionHistory, Nothing, initialDelay, cleanupIntervalMilliseconds)
             If retentionDays = 0 Then
-                Logger.pg.Info(Me.[GetType]().Name & ": Execution history is disabled; saved history will be deleted.")
+                Logger.Log.Info(Me.[GetType]().Name & ": Execution history is disabled; saved history will be deleted.")
             Else
-                Logger.pg.Info(Me.[GetType]().Name & ": Execution history cleanup timer started with an interval of " & cleanupIntervalHours.ToString() & " hour(s).")
+                Logger.Log.Info(Me.[GetType]().Name & ": Execution history cleanup timer started with an interval of " & cleanupIntervalHours.ToString() & " hour(s).")
             End If
         End SyncLock
     End Sub
@@ -724,9 +724,9 @@ Public Class RequestWorker
             SyncLock _lock
                 _lastExecutionResults = freshResults
             End SyncLock
-            Logger.pg.Info(Me.[GetType]().Name & ": Daily execution history cleanup completed. Deleted=" & deletedCount.ToString())
+            Logger.Log.Info(Me.[GetType]().Name & ": Daily execution history cleanup completed. Deleted=" & deletedCount.ToString())
         Catch ex As Exception
-            Logger.pg.[Error](Me.[GetType]().Name & ": Daily execution history cleanup failed.", ex)
+            Logger.Log.[Error](Me.[GetType]().Name & ": Daily execution history cleanup failed.", ex)
         Finally
             Interlocked.Exchange(_executionHistoryCleanupRunning, 0)
         End Try
@@ -748,7 +748,7 @@ Public Class RequestWorker
             End If
         Catch ex As Exception
             Try
-                Logger.pg.Warn(Me.[GetType]().Name & ": Failed to load config value from [" & configPath & "], using default value [" & defaultValue & "]", ex)
+                Logger.Log.Warn(Me.[GetType]().Name & ": Failed to load config value from [" & configPath & "], using default value [" & defaultValue & "]", ex)
             Catch
             End Try
         End Try
@@ -788,7 +788,7 @@ Public Class RequestWorker
                 _cachedDataRequests.UpdateRequest(request)
                 RebuildAfterWrite()
             Catch ex As Exception
-                Logger.pg.[Error](Me.[GetType]().Name & ": UpdateRequest failed for key [" & request.Key & "] - " & ex.Message, ex)
+                Logger.Log.[Error](Me.[GetType]().Name & ": UpdateRequest failed for key [" & request.Key & "] - " & ex.Message, ex)
                 Throw ex
             End Try
         End SyncLock
@@ -812,7 +812,7 @@ Public Class RequestWorker
                 _cachedDataRequests.UpdateRequestReviewStatus(requestKey, reviewStatus, approver, comment)
                 RebuildAfterWrite()
             Catch ex As Exception
-                Logger.pg.[Error](Me.[GetType]().Name & ": UpdateRequestReviewStatus failed for key [" &
+                Logger.Log.[Error](Me.[GetType]().Name & ": UpdateRequestReviewStatus failed for key [" &
                               requestKey & "] - " & ex.Message, ex)
                 Throw
             End Try
@@ -838,7 +838,7 @@ Public Class RequestWorker
                 _cachedDataRequests.UpdateSharing(requestKey, sharing)
                 RebuildAfterWrite()
             Catch ex As Exception
-                Logger.pg.[Error](Me.[GetType]().Name & ": UpdateSharing failed for key [" & requestKey & "] - " & ex.Message, ex)
+                Logger.Log.[Error](Me.[GetType]().Name & ": UpdateSharing failed for key [" & requestKey & "] - " & ex.Message, ex)
                 Throw
             End Try
         End SyncLock
@@ -857,7 +857,7 @@ Public Class RequestWorker
                 _cachedDataRequests.AddRequest(request)
                 RebuildAfterWrite()
             Catch ex As Exception
-                Logger.pg.[Error](Me.[GetType]().Name & ": AddRequest failed for key [" & request.Key & "] - " & ex.Message, ex)
+                Logger.Log.[Error](Me.[GetType]().Name & ": AddRequest failed for key [" & request.Key & "] - " & ex.Message, ex)
                 Throw ex
             End Try
         End SyncLock
@@ -877,7 +877,7 @@ Public Class RequestWorker
                 _cachedDataRequests.DeleteRequest(requestKey, deletedBy)
                 RebuildAfterWrite()
             Catch ex As Exception
-                Logger.pg.[Error](Me.[GetType]().Name & ": DeleteRequest failed for key [" & requestKey & "] - " & ex.Message, ex)
+                Logger.Log.[Error](Me.[GetType]().Name & ": DeleteRequest failed for key [" & requestKey & "] - " & ex.Message, ex)
                 Throw ex
             End Try
         End SyncLock
@@ -909,11 +909,11 @@ Public Class RequestWorker
             Dim result As ConnectionTestResult = Connection.TestConnection(
             connectionInfo.ConnectionString,
             connectionInfo.Provider)
-            Logger.pg.Error(Me.[GetType]().Name & ": result.IsSuccess " & result.IsSuccess.ToString)
-            Logger.pg.Error(Me.[GetType]().Name & ": result.ErrorMessage " & result.ErrorMessage.ToString)
+            Logger.Log.Error(Me.[GetType]().Name & ": result.IsSuccess " & result.IsSuccess.ToString)
+            Logger.Log.Error(Me.[GetType]().Name & ": result.ErrorMessage " & result.ErrorMessage.ToString)
             Return result
         Catch ex As Exception
-            Logger.pg.[Error](Me.[GetType]().Name & ": TestConnection failed", ex)
+            Logger.Log.[Error](Me.[GetType]().Name & ": TestConnection failed", ex)
             Return New ConnectionTestResult With {
                 .IsSuccess = False,
                 .ErrorMessage = ex.Message

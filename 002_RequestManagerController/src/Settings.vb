@@ -29,7 +29,7 @@ Public NotInheritable Class OperationalSettings
             End If
         Catch ex As Exception
             Try
-                Logger.pg.Warn($"Unable to read operational setting {sectionName}/{key}; using {defaultValue}.", ex)
+                Logger.Log.Warn($"Unable to read operational setting {sectionName}/{key}; using {defaultValue}.", ex)
             Catch
             End Try
         End Try
@@ -49,7 +49,7 @@ Public NotInheritable Class OperationalSettings
             End If
         Catch ex As Exception
             Try
-                Logger.pg.Warn($"Unable to read operational setting {sectionName}/{key}; using {defaultValue}.", ex)
+                Logger.Log.Warn($"Unable to read operational setting {sectionName}/{key}; using {defaultValue}.", ex)
             Catch
             End Try
         End Try
@@ -70,7 +70,7 @@ Public NotInheritable Class OperationalSettings
             End If
         Catch ex As Exception
             Try
-                Logger.pg.Warn($"Unable to read operational setting {sectionName}/{key}; using the default value.", ex)
+                Logger.Log.Warn($"Unable to read operational setting {sectionName}/{key}; using the default value.", ex)
             Catch
             End Try
         End Try
@@ -176,7 +176,7 @@ Public Class Settings
             ' Slash-separated keys are accepted: "Section/Key" is looked up as "Section-Key".
             Dim sKey As String = tsKey.Replace("/", "-")
             If Not poConfig.ContainsKey(sKey) Then
-                Logger.pg.Warn($"Config key not found: {sKey}")
+                Logger.Log.Warn($"Config key not found: {sKey}")
                 Return Nothing
             Else
                 ' Returns the cached attribute itself. Changing its Value alters what every
@@ -248,7 +248,7 @@ Public Class Settings
             ' next GetConfigXML retries the load.
             plLoaded = False
             poConfig.Clear()
-            Logger.pg.Info("Config: Clearing cache and reloading configuration")
+            Logger.Log.Info("Config: Clearing cache and reloading configuration")
 
             ' Reinitialize the config before the lock is released, so no lookup sees the empty
             ' cache
@@ -267,7 +267,7 @@ Public Class Settings
         ' time. Failures, including a failed reload, are logged and swallowed.
         Try
             If Not File.Exists(psFileName) Then
-                Logger.pg.Warn("Config: Settings file not found, cannot check for modifications")
+                Logger.Log.Warn("Config: Settings file not found, cannot check for modifications")
                 Return
             End If
 
@@ -281,7 +281,7 @@ Public Class Settings
                 If currentModifiedTime > lastModifiedTime Then
                     ' Release read lock before reloading (to allow write lock)
                     configLock.ExitReadLock()
-                    Logger.pg.Info("Config: Settings file modification detected, reloading configuration")
+                    Logger.Log.Info("Config: Settings file modification detected, reloading configuration")
                     ' ReaderWriterLockSlim does not allow taking the write lock while a read
                     ' lock is held, even with recursion enabled. The read lock is therefore
                     ' released first, and the Finally skips a second release.
@@ -295,7 +295,7 @@ Public Class Settings
                 End If
             End Try
         Catch ex As Exception
-            Logger.pg.Error("Config.CheckAndReloadIfModified: " & ex.Message, ex)
+            Logger.Log.Error("Config.CheckAndReloadIfModified: " & ex.Message, ex)
         End Try
     End Sub
 
@@ -307,7 +307,7 @@ Public Class Settings
             If plLoaded Then Exit Sub
 
 
-            Logger.pg.Debug("Config:" & System.Reflection.MethodBase.GetCurrentMethod().Name)
+            Logger.Log.Debug("Config:" & System.Reflection.MethodBase.GetCurrentMethod().Name)
 
             ' The FileName setter takes the write lock again while this method already holds
             ' it. This works only because the lock allows recursion. The file name is reset to
@@ -367,7 +367,7 @@ Public Class Settings
                             ' section "A" with key "B-C" both give "A-B-C".
                             poConfig.Add(compositeKey, valueAttr)
                         Else
-                            Logger.pg.Warn($"Config: Duplicate key found: {compositeKey}")
+                            Logger.Log.Warn($"Config: Duplicate key found: {compositeKey}")
                         End If
                     Next
                 Next
@@ -375,7 +375,7 @@ Public Class Settings
                 ' Track the modification time after successful load
                 lastModifiedTime = File.GetLastWriteTime(FileName)
 
-                Logger.pg.Debug("Config:" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Item count:=" & poConfig.Count)
+                Logger.Log.Debug("Config:" & System.Reflection.MethodBase.GetCurrentMethod().Name & ": Item count:=" & poConfig.Count)
             Catch ex As Exception
                 plLoaded = False
                 Throw New Exception("Error when reading Settings.xml file: " & ex.Message, ex)

@@ -881,7 +881,7 @@ Friend Class SqlRepositoryStore
                                     sharingUsersCount = Convert.ToInt32(requestCmdCheckUsers.ExecuteScalar())
                                 End Using
 
-                                Logger.pg.Debug(Me.GetType().Name & ".SaveDataRequestsXml: Sharing rows already managed separately for request [" & key & "] groups=" & sharingGroupsCount & ", users=" & sharingUsersCount)
+                                Logger.Log.Debug(Me.GetType().Name & ".SaveDataRequestsXml: Sharing rows already managed separately for request [" & key & "] groups=" & sharingGroupsCount & ", users=" & sharingUsersCount)
                             Next
                         End If
                     End If

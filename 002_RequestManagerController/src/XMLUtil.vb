@@ -42,9 +42,9 @@ Public Class XMLUtil
         Dim startTime As DateTime = DateTime.Now
 
         Try
-            Logger.pg.Info(msProcedureName & ": START - XPath: " & tsNode)
+            Logger.Log.Info(msProcedureName & ": START - XPath: " & tsNode)
             ' A Nothing fragment fails here on .Length, before the file is opened.
-            Logger.pg.Info(msProcedureName & ": Fragment size: " & tsXmlFragment.Length & " chars")
+            Logger.Log.Info(msProcedureName & ": Fragment size: " & tsXmlFragment.Length & " chars")
 
             ' Use XmlFileHelper for synchronized file access
             XmlFileHelper.ModifyXmlDocument(GetXmlConfigFilePath(tsFileName), Sub(xmlDoc)
@@ -52,7 +52,7 @@ Public Class XMLUtil
                 ' repeat the element if it should stay.
                 Dim toNode As XmlNode = xmlDoc.SelectSingleNode(tsNode)
                 If toNode Is Nothing Then
-                    Logger.pg.Error(msProcedureName & ": Node not found with XPath: " & tsNode)
+                    Logger.Log.Error(msProcedureName & ": Node not found with XPath: " & tsNode)
                     Throw New Exception("Node not found: " & tsNode)
                 End If
 
@@ -76,12 +76,12 @@ Public Class XMLUtil
 
             ' Elapsed time covers load, modification and save together.
             Dim totalElapsed As Double = DateTime.Now.Subtract(startTime).TotalMilliseconds
-            Logger.pg.Info(msProcedureName & ": COMPLETED in " & totalElapsed & " ms (" & (totalElapsed / 1000).ToString("F2") & " seconds)")
+            Logger.Log.Info(msProcedureName & ": COMPLETED in " & totalElapsed & " ms (" & (totalElapsed / 1000).ToString("F2") & " seconds)")
         Catch ex As Exception
             Dim totalElapsed As Double = DateTime.Now.Subtract(startTime).TotalMilliseconds
-            Logger.pg.Error(msProcedureName & ": FAILED after " & totalElapsed & " ms - " & ex.Message, ex)
+            Logger.Log.Error(msProcedureName & ": FAILED after " & totalElapsed & " ms - " & ex.Message, ex)
             ' The file name is logged only on failure.
-            Logger.pg.Info(msProcedureName & ": filename: " & tsFileName)
+            Logger.Log.Info(msProcedureName & ": filename: " & tsFileName)
             Throw New Exception(msProcedureName & ": " & ex.Message, ex)
         End Try
     End Sub
@@ -98,45 +98,45 @@ Public Class XMLUtil
         Dim startTime As DateTime = DateTime.Now
 
         Try
-            Logger.pg.Info(msProcedureName & ": START - Parent XPath: " & tsNode)
+            Logger.Log.Info(msProcedureName & ": START - Parent XPath: " & tsNode)
             ' A Nothing fragment fails here on .Length, before the file is opened.
-            Logger.pg.Info(msProcedureName & ": Fragment size: " & tsXmlFragment.Length & " chars")
+            Logger.Log.Info(msProcedureName & ": Fragment size: " & tsXmlFragment.Length & " chars")
 
             ' Use XmlFileHelper for synchronized file access
             XmlFileHelper.ModifyXmlDocument(GetXmlConfigFilePath(tsFileName), Sub(xmlDoc)
                 ' Time the XPath query
                 Dim phaseStart As DateTime = DateTime.Now
-                Logger.pg.Info(msProcedureName & ": Searching for parent node with XPath...")
+                Logger.Log.Info(msProcedureName & ": Searching for parent node with XPath...")
                 Dim toParentNode As XmlNode = xmlDoc.SelectSingleNode(tsNode)
-                Logger.pg.Info(msProcedureName & ": XPath search completed in " & DateTime.Now.Subtract(phaseStart).TotalMilliseconds & " ms")
+                Logger.Log.Info(msProcedureName & ": XPath search completed in " & DateTime.Now.Subtract(phaseStart).TotalMilliseconds & " ms")
 
                 ' The same timer variable is reset to time each following phase separately.
                 phaseStart = DateTime.Now
                 If toParentNode Is Nothing Then
-                    Logger.pg.Error(msProcedureName & ": Parent node not found: " & tsNode)
+                    Logger.Log.Error(msProcedureName & ": Parent node not found: " & tsNode)
                     Throw New Exception("parentNode not found: " & tsNode)
                 End If
 
                 ' Create a document fragment from the XML string
-                Logger.pg.Info(msProcedureName & ": Creating XML fragment...")
+                Logger.Log.Info(msProcedureName & ": Creating XML fragment...")
                 Dim toFragment = xmlDoc.CreateDocumentFragment()
                 toFragment.InnerXml = tsXmlFragment
-                Logger.pg.Info(msProcedureName & ": Fragment created in " & DateTime.Now.Subtract(phaseStart).TotalMilliseconds & " ms")
+                Logger.Log.Info(msProcedureName & ": Fragment created in " & DateTime.Now.Subtract(phaseStart).TotalMilliseconds & " ms")
 
                 ' Append the fragment contents to the parent node
                 phaseStart = DateTime.Now
-                Logger.pg.Info(msProcedureName & ": Appending fragment to parent node...")
+                Logger.Log.Info(msProcedureName & ": Appending fragment to parent node...")
                 ' Appending a fragment moves all its children to the end of the parent. Existing
                 ' children are kept, and duplicates are not checked.
                 toParentNode.AppendChild(toFragment)
-                Logger.pg.Info(msProcedureName & ": Fragment appended in " & DateTime.Now.Subtract(phaseStart).TotalMilliseconds & " ms")
+                Logger.Log.Info(msProcedureName & ": Fragment appended in " & DateTime.Now.Subtract(phaseStart).TotalMilliseconds & " ms")
             End Sub)
 
             Dim totalElapsed As Double = DateTime.Now.Subtract(startTime).TotalMilliseconds
-            Logger.pg.Info(msProcedureName & ": COMPLETED in " & totalElapsed & " ms (" & (totalElapsed / 1000).ToString("F2") & " seconds)")
+            Logger.Log.Info(msProcedureName & ": COMPLETED in " & totalElapsed & " ms (" & (totalElapsed / 1000).ToString("F2") & " seconds)")
         Catch ex As Exception
             Dim totalElapsed As Double = DateTime.Now.Subtract(startTime).TotalMilliseconds
-            Logger.pg.Error(msProcedureName & ": FAILED after " & totalElapsed & " ms - " & ex.Message, ex)
+            Logger.Log.Error(msProcedureName & ": FAILED after " & totalElapsed & " ms - " & ex.Message, ex)
             Throw New Exception(msProcedureName & ": " & ex.Message, ex)
         End Try
     End Sub

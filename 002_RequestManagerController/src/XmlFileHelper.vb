@@ -155,9 +155,9 @@ Public Class XmlFileHelper
             If File.Exists(backupFilePath) AndAlso Not File.Exists(filePath) Then
                 Try
                     File.Copy(backupFilePath, filePath, True)
-                    Logger.pg.Warn($"Restored {filePath} from backup after save failure")
+                    Logger.Log.Warn($"Restored {filePath} from backup after save failure")
                 Catch restoreEx As Exception
-                    Logger.pg.Error($"Failed to restore backup: {restoreEx.Message}")
+                    Logger.Log.Error($"Failed to restore backup: {restoreEx.Message}")
                 End Try
             End If
             

@@ -723,7 +723,7 @@ Friend Class XmlRepositoryStore
                 historyRoot.AppendChild(entryElement)
                 SaveXml("RequestHistory.xml", historyDoc)
             Catch ex As Exception
-                Logger.pg.Warn($"{Me.GetType().Name}: Failed to append update history entry for request [{requestKey}]", ex)
+                Logger.Log.Warn($"{Me.GetType().Name}: Failed to append update history entry for request [{requestKey}]", ex)
             End Try
         End If
     End Sub
@@ -796,7 +796,7 @@ Friend Class XmlRepositoryStore
                 historyRoot.AppendChild(entryElement)
                 SaveXml("RequestHistory.xml", historyDoc)
             Catch ex As Exception
-                Logger.pg.Warn($"{Me.GetType().Name}: Failed to append delete history entry for request [{requestKey}]", ex)
+                Logger.Log.Warn($"{Me.GetType().Name}: Failed to append delete history entry for request [{requestKey}]", ex)
             End Try
         End If
     End Sub

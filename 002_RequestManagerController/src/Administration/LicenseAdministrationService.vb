@@ -84,7 +84,7 @@ Namespace Administration
                 status("isDemo") = False
                 status("licenseReason") = "Licence signée valide."
             Catch ex As Exception
-                Logger.pg.Warn("LicenseAdministrationService.GetStatus: " & ex.Message)
+                Logger.Log.Warn("LicenseAdministrationService.GetStatus: " & ex.Message)
                 Return WithReason(status, "La validation de licence a échoué.")
             End Try
 
@@ -176,7 +176,7 @@ Namespace Administration
                 ' when the swap failed, and then it is removed here.
                 If File.Exists(temporaryPath) Then File.Delete(temporaryPath)
             End Try
-            Logger.pg.Info("LicenseAdministrationService: A valid license was installed.")
+            Logger.Log.Info("LicenseAdministrationService: A valid license was installed.")
             ' FindFile checks the ProgramData licence directory first, so the returned status is
             ' read from the file just written.
             Return GetStatus()
@@ -228,7 +228,7 @@ Namespace Administration
                 status("isDemo") = False
                 status("licenseReason") = "Licence signée valide."
             Catch ex As Exception
-                Logger.pg.Warn("LicenseAdministrationService.ValidateLicenseContent: " & ex.Message)
+                Logger.Log.Warn("LicenseAdministrationService.ValidateLicenseContent: " & ex.Message)
                 Return WithReason(status, "La validation de licence a échoué.")
             End Try
             Return status
@@ -263,7 +263,7 @@ Namespace Administration
                     identity.Fingerprint,
                     DateTime.UtcNow)
             Catch ex As Exception
-                Logger.pg.Warn("LicenseAdministrationService.ReadLocalMachineIdentity: " & ex.Message)
+                Logger.Log.Warn("LicenseAdministrationService.ReadLocalMachineIdentity: " & ex.Message)
                 Return New LicenseValidationResult With {
                     .IsValid = False,
                     .Reason = "Impossible de lire l’identité matérielle de ce poste."
